@@ -69,13 +69,13 @@ Module RedeemProductReport
 
             'หาจำนวน Column
             Select Case viewType
-                Case ViewRedeemProductType.ListMemberDetailByDateAndProduct
+                Case ViewRedeemProductType.ListMemberDetailByProductAndDate
                     colspanSummary = 8
-                Case ViewRedeemProductType.ListProductDetailByProductAndDate
+                Case ViewRedeemProductType.SummaryByMemberByProduct
                     colspanSummary = 6
-                Case ViewRedeemProductType.ListProductDetailByProductAndMember
+                Case ViewRedeemProductType.SummaryByProductPerShop
                     colspanSummary = 4
-                Case ViewRedeemProductType.ListProductDetailByDateAndMember
+                Case ViewRedeemProductType.SummaryByProduct
                     colspanSummary = 3
             End Select
 
@@ -89,12 +89,12 @@ Module RedeemProductReport
             Select Case viewType
                 ' These header cases must list the same views, in the same order, as the row cases
                 ' below. If they differ, the data cells shift under the wrong headers.
-                Case ViewRedeemProductType.ListMemberDetailByDateAndProduct
+                Case ViewRedeemProductType.ListMemberDetailByProductAndDate
                     '1. Shop Branch
                     strHeader = strHeader & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(dtLayoutName, 9, langField, "ร้าน") & "</td>"
                     '2. Redeem Date
                     strHeader = strHeader & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(dtLayoutName, 10, langField, "วันที่แลก") & "</td>"
-                Case ViewRedeemProductType.ListProductDetailByProductAndMember
+                Case ViewRedeemProductType.SummaryByProductPerShop
                     '1. Shop Branch
                     strHeader = strHeader & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(dtLayoutName, 9, langField, "ร้าน") & "</td>"
             End Select
@@ -102,7 +102,7 @@ Module RedeemProductReport
             ' The member columns appear only in these two views, both in the header and in each
             ' row, and colspanSummary counts them.
             Select Case viewType
-                Case ViewRedeemProductType.ListMemberDetailByDateAndProduct, ViewRedeemProductType.ListProductDetailByProductAndDate
+                Case ViewRedeemProductType.ListMemberDetailByProductAndDate, ViewRedeemProductType.SummaryByMemberByProduct
                     '3. Member Group Name
                     strHeader = strHeader & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(dtLayoutName, 18, langField, "กลุ่มสมาชิก") & "</td>"
                     '4. Member Code
@@ -141,7 +141,7 @@ Module RedeemProductReport
                 Select Case viewType
                     ' Only these two views start with the shop column.
                     ' ListMemberDetailByDateAndProduct also adds the redeem date.
-                    Case ViewRedeemProductType.ListMemberDetailByDateAndProduct
+                    Case ViewRedeemProductType.ListMemberDetailByProductAndDate
                         '1. Shop Branch
                         If IsDBNull(dtReport.Rows(countRow).Item("ProductLevelCode")) Then dtReport.Rows(countRow).Item("ProductLevelCode") = "" 'Save
                         If IsDBNull(dtReport.Rows(countRow).Item("ProductLevelName")) Then dtReport.Rows(countRow).Item("ProductLevelName") = "" 'Save
@@ -154,7 +154,7 @@ Module RedeemProductReport
                         ' columns.
                         textReturn.Append("<td align=""center"" class=""" & fieldClass & """>" & fieldText & "</td>")
 
-                    Case ViewRedeemProductType.ListProductDetailByProductAndMember
+                    Case ViewRedeemProductType.SummaryByProductPerShop
                         '1. Shop Branch
                         If IsDBNull(dtReport.Rows(countRow).Item("ProductLevelCode")) Then dtReport.Rows(countRow).Item("ProductLevelCode") = "" 'Save
                         If IsDBNull(dtReport.Rows(countRow).Item("ProductLevelName")) Then dtReport.Rows(countRow).Item("ProductLevelName") = "" 'Save
@@ -164,7 +164,7 @@ Module RedeemProductReport
                 End Select
 
                 Select Case viewType
-                    Case ViewRedeemProductType.ListMemberDetailByDateAndProduct, ViewRedeemProductType.ListProductDetailByProductAndDate
+                    Case ViewRedeemProductType.ListMemberDetailByProductAndDate, ViewRedeemProductType.SummaryByMemberByProduct
                         '3. Member Group Name
                         If IsDBNull(dtReport.Rows(countRow).Item("MemberGroupName")) Then dtReport.Rows(countRow).Item("MemberGroupName") = "" 'Save
                         fieldText = dtReport.Rows(countRow).Item("MemberGroupName")

@@ -685,7 +685,7 @@ Friend Class ReportSQL
 
 
         Select Case viewReportType
-            Case ViewRedeemProductType.VIEW_BY_SHOP_MEMBER
+            Case ViewRedeemProductType.ListMemberDetailByProductAndDate
                 Dim strSQL As String = "Select ot.RedeemDate, ot.MemberID, p.ProductCode, p.ProductName, pp.ProductPrice, od.TotalPoint, od.Amount, " & _
                     " m.MemberCode, m.MemberFirstName, m.MemberLastName, mg.MemberGroupCode, mg.MemberGroupName, pl.ProductLevelCode, pl.ProductLevelName " & _
                     "From RedeemPointOrderTransaction ot INNER JOIN RedeemPointOrderDetail od ON ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
@@ -698,7 +698,7 @@ Friend Class ReportSQL
                     "Where od.IsCreateVoucherCoupon = 0 AND ot.IsForPayment = 0  " & strCon & _
                     "Order By pl.ProductLevelCode, pl.ProductLevelName, ot.RedeemDate, MemberGroupCode, MemberCode, ProductCode "
                 Return dbUtil.List(strSQL, objCnn)
-            Case ViewRedeemProductType.VIEW_BY_SHOP_SUMMARY_BY_MEMBER
+            Case ViewRedeemProductType.SummaryByMemberByProduct
                 Dim strSQL As String = "Select ot.MemberID, p.ProductCode, p.ProductName, pp.ProductPrice, Sum(od.TotalPoint) as TotalPoint, Sum(od.Amount) as Amount, " & _
                     " m.MemberCode, m.MemberFirstName, m.MemberLastName, mg.MemberGroupCode, mg.MemberGroupName " & _
                     "From RedeemPointOrderTransaction ot INNER JOIN RedeemPointOrderDetail od ON ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
@@ -711,7 +711,7 @@ Friend Class ReportSQL
                     "Group By ot.MemberID, p.ProductCode, p.ProductName, pp.ProductPrice, m.MemberCode, m.MemberFirstName, m.MemberLastName, " & _
                     " mg.MemberGroupCode, mg.MemberGroupName Order By mg.MemberGroupCode, mg.MemberGroupName, m.MemberCode, m.MemberFirstName "
                 Return dbUtil.List(strSQL, objCnn)
-            Case ViewRedeemProductType.VIEW_BY_SHOP_SUMMARY
+            Case ViewRedeemProductType.SummaryByProductPerShop
                 Dim strSQL As String = "Select p.ProductCode, p.ProductName, pp.ProductPrice, Sum(od.TotalPoint) as TotalPoint, Sum(od.Amount) as Amount, " & _
                     " pl.ProductLevelCode, pl.ProductLevelName " & _
                     "From RedeemPointOrderTransaction ot INNER JOIN RedeemPointOrderDetail od ON ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
@@ -724,7 +724,7 @@ Friend Class ReportSQL
                     "Group By p.ProductCode, p.ProductName, pp.ProductPrice, pl.ProductLevelCode, pl.ProductLevelName " & _
                     "Order By pl.ProductLevelCode, pl.ProductLevelName, p.ProductCode, p.ProductName "
                 Return dbUtil.List(strSQL, objCnn)
-            Case ViewRedeemProductType.VIEW_BY_SUMMARY
+            Case ViewRedeemProductType.SummaryByProduct
                 Dim strSQL As String = "Select p.ProductCode, p.ProductName, pp.ProductPrice, Sum(od.TotalPoint) as TotalPoint, Sum(od.Amount) as Amount " & _
                     "From RedeemPointOrderTransaction ot INNER JOIN RedeemPointOrderDetail od ON ot.TransactionID = od.TransactionID AND ot.ComputerID = od.ComputerID " & _
                     " INNER JOIN Members m ON ot.MemberID = m.MemberID " & _
@@ -1101,7 +1101,6 @@ Friend Class ReportSQL
                                                             ByVal startDate As String, ByVal endDate As String, _
                                                             ByVal displayByShop As Boolean, ByVal displayBySaleMode As Boolean, _
                                                             ByVal langID As Integer, ByRef dtFlexibleProduct As DataTable) As DataTable
-        Dim rpt As New GenReports
         Dim strOrderStatusIn As String = "20"
         PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, strOrderStatusIn, groupOfShopID, startDate, endDate)
         Dim storeFields1, storeFields2, productNameField, productNameSelect, productNameCon, strSQL, modeJoinCon, modeFieldCon, saleModeOrderCon As String
@@ -1121,7 +1120,7 @@ Friend Class ReportSQL
             saleModeOrderCon &= ", SaleMode "
             modeJoinCon &= ", SaleMode sm "
         End If
-        productNameField = "p." & rpt.ProductNameForReport(langID, objCnn)
+        productNameField = "p." & ProductNameForReport(dbUtil, objCnn, langID)
         If displayBySaleMode Then
             productNameSelect = "IF(s.SaleMode = 1," & productNameField & ",IF(sm.PositionPrefix = 0 ,CONCAT(sm.PrefixText," & productNameField & "), CONCAT(" & productNameField & ",sm.PrefixText))) "
         Else

@@ -65,6 +65,10 @@ Module ReportUtilModule
         End Try
     End Function
 
+    Public Function GetLanguageText(ByVal dtReportLang As DataTable, ByVal textID As Integer, ByVal langColumnName As String, ByVal defaultText As String) As String
+        Return RetreiveLanguageText(dtReportLang, textID, langColumnName, defaultText)
+    End Function
+
     ''' <summary>
     ''' The setting is a comma-separated list, and only its first entry is read. For example, "1,0"
     ''' turns on the cardholder name column. An empty setting, a non-numeric entry or any value

@@ -1,0 +1,764 @@
+-- The tables that the report SQL reads, in their plainest form. Numbers and codes default to 0
+-- and texts to '', so that the sums and the work tables that copy them never meet a NULL; the
+-- columns that the code reads as possibly NULL stay nullable.
+
+CREATE TABLE CashOutOrderDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  OrderDetailID INT NOT NULL DEFAULT 0,
+  CashOutAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  CashOutPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  CashOutType INT NOT NULL DEFAULT 0,
+  ProductCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE CashOutOrderTransaction (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  CashMovement INT NOT NULL DEFAULT 0,
+  CashOutDate DATE NULL,
+  CashOutDateTime DATETIME NULL,
+  CashOutReference VARCHAR(100) NOT NULL DEFAULT '',
+  CashOutStaffID INT NOT NULL DEFAULT 0,
+  DocType INT NOT NULL DEFAULT 0,
+  ReceiptID INT NOT NULL DEFAULT 0,
+  ReceiptMonth INT NOT NULL DEFAULT 0,
+  ReceiptYear INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalCashOutPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionNote VARCHAR(255) NOT NULL DEFAULT '',
+  TransactionStatusID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE CashOutProductDept (
+  ProductDeptID INT NOT NULL DEFAULT 0,
+  ProductDeptCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductDeptName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE CashOutProducts (
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductDeptID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ComputerName (
+  ComputerID INT NOT NULL DEFAULT 0,
+  ComputerName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE CustomReport_MappingProductDept (
+  NewProductDeptID INT NOT NULL DEFAULT 0,
+  NewProductDeptName VARCHAR(100) NOT NULL DEFAULT '',
+  NewProductGroupID INT NOT NULL DEFAULT 0,
+  Ordering INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE CustomReport_MappingProductDeptDetail (
+  NewProductDeptID INT NULL,
+  ProductDeptID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE CustomReport_MappingProductGroup (
+  NewProductGroupID INT NOT NULL DEFAULT 0,
+  ColumnType INT NOT NULL DEFAULT 0,
+  DisplayProductDeptDetail TINYINT NOT NULL DEFAULT 0,
+  NewProductGroupName VARCHAR(100) NOT NULL DEFAULT '',
+  Ordering INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE CustomReport_MappingProductGroupDetail (
+  NewProductGroupID INT NOT NULL DEFAULT 0,
+  ProductDeptID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE CustomReport_OCEntGroup (
+  GroupID INT NOT NULL DEFAULT 0,
+  GroupName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE CustomReport_OCEntGroupLink (
+  GroupID INT NOT NULL DEFAULT 0,
+  LinkID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE CustomReport_PasteCompareSaleGroupColumn (
+  CompareWithMappingProductGroupID INT NOT NULL DEFAULT 0,
+  DisplayName VARCHAR(100) NULL,
+  MappingProductGroupID INT NOT NULL DEFAULT 0,
+  Ordering INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE DocDetail (
+  DocumentID INT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  UnitSmallAmount DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Document (
+  DocumentID INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  DocumentDate DATE NULL,
+  DocumentStatus INT NOT NULL DEFAULT 0,
+  DocumentTypeID INT NOT NULL DEFAULT 0,
+  FromTemplateID INT NOT NULL DEFAULT 0,
+  FromTemplateShopID INT NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE DocumentTemplate (
+  TemplateID INT NOT NULL DEFAULT 0,
+  TemplateShopID INT NOT NULL DEFAULT 0,
+  TemplateCode VARCHAR(50) NULL
+);
+
+CREATE TABLE DocumentType (
+  DocumentTypeID INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  LangID INT NOT NULL DEFAULT 0,
+  DocumentTypeHeader VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE DocumentTypeProperty (
+  DocumentTypeID INT NOT NULL DEFAULT 0,
+  HasOrderAmountDocumentForPrefinish TINYINT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Export_Sale_OrderDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  DiscountPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  DiscountPriceBeforeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  DiscountPriceVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OrderStatusID INT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SaleMode INT NOT NULL DEFAULT 0,
+  SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  SalePriceBeforeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  SalePriceVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceCharge DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceChargeBeforeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceChargeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPriceBeforeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPriceVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  VATType INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Export_Sale_OrderTransaction (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  ShopID INT NOT NULL DEFAULT 0,
+  TransactionStatusID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE FrontFunctionDescription (
+  FrontFunctionID INT NOT NULL DEFAULT 0,
+  Description VARCHAR(100) NOT NULL DEFAULT '',
+  Description_TH VARCHAR(100) NOT NULL DEFAULT '',
+  DisplayInReport TINYINT NOT NULL DEFAULT 0,
+  FrontFunctionGroupID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE HistoryOfChangeMemberCode (
+  ChangeFromComputerID INT NOT NULL DEFAULT 0,
+  ChangeFromMemberCode VARCHAR(50) NOT NULL DEFAULT '',
+  ChangeNote VARCHAR(255) NOT NULL DEFAULT '',
+  ChangePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ChangeStaffID INT NOT NULL DEFAULT 0,
+  ChangeToMemberCode VARCHAR(50) NOT NULL DEFAULT '',
+  FrontFunctionID INT NOT NULL DEFAULT 0,
+  HistoryDateTime DATETIME NULL,
+  MemberExpireDate DATE NULL,
+  MemberID INT NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE HistoryOfFeatureOnComputer (
+  ComputerID INT NOT NULL DEFAULT 0,
+  FrontFunctionID INT NOT NULL DEFAULT 0,
+  HistoryDateTime DATETIME NULL,
+  HistoryNote VARCHAR(255) NOT NULL DEFAULT '',
+  ProductLevelID INT NOT NULL DEFAULT 0,
+  StaffID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE HourlyReport_GroupDetail (
+  GroupID INT NOT NULL DEFAULT 0,
+  Hourly INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE HourlyReport_GroupSetting (
+  GroupID INT NOT NULL DEFAULT 0,
+  GroupName VARCHAR(100) NOT NULL DEFAULT '',
+  Ordering INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE MaterialDept (
+  MaterialDeptID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  MaterialDeptCode VARCHAR(50) NOT NULL DEFAULT '',
+  MaterialDeptName VARCHAR(100) NOT NULL DEFAULT '',
+  MaterialGroupID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE MaterialDocumentTypeUnitSetting (
+  DocumentTypeID INT NOT NULL DEFAULT 0,
+  IsDefault TINYINT NOT NULL DEFAULT 0,
+  MaterialID INT NOT NULL DEFAULT 0,
+  SelectUnitLargeID INT NOT NULL DEFAULT 0,
+  SettingGroupID INT NOT NULL DEFAULT 0,
+  UnitSmallID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE MaterialGroup (
+  MaterialGroupID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  MaterialGroupCode VARCHAR(50) NOT NULL DEFAULT '',
+  MaterialGroupName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE Materials (
+  MaterialID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  MaterialCode VARCHAR(50) NOT NULL DEFAULT '',
+  MaterialDeptID INT NOT NULL DEFAULT 0,
+  MaterialName VARCHAR(100) NOT NULL DEFAULT '',
+  MaterialTypeID INT NOT NULL DEFAULT 0,
+  UnitSmallID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE MemberGroup (
+  MemberGroupID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  MemberGroupCode VARCHAR(50) NOT NULL DEFAULT '',
+  MemberGroupName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE Members (
+  MemberID INT NOT NULL DEFAULT 0,
+  MemberAddress1 VARCHAR(255) NOT NULL DEFAULT '',
+  MemberAddress2 VARCHAR(255) NOT NULL DEFAULT '',
+  MemberBirthday DATE NULL,
+  MemberCity VARCHAR(100) NOT NULL DEFAULT '',
+  MemberCode VARCHAR(50) NOT NULL DEFAULT '',
+  MemberEmail VARCHAR(100) NOT NULL DEFAULT '',
+  MemberExpiration DATE NULL,
+  MemberFirstName VARCHAR(100) NOT NULL DEFAULT '',
+  MemberGender INT NOT NULL DEFAULT 0,
+  MemberGroupID INT NOT NULL DEFAULT 0,
+  MemberLastName VARCHAR(100) NOT NULL DEFAULT '',
+  MemberMobile VARCHAR(50) NOT NULL DEFAULT '',
+  MemberProvince INT NOT NULL DEFAULT 0,
+  MemberTelephone VARCHAR(50) NOT NULL DEFAULT '',
+  MemberZipCode VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE OrderDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  OrderDetailID INT NOT NULL DEFAULT 0,
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OrderStatusID INT NOT NULL DEFAULT 0,
+  OtherFoodName VARCHAR(100) NOT NULL DEFAULT '',
+  OtherProductGroupID INT NOT NULL DEFAULT 0,
+  Price DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductSetType INT NOT NULL DEFAULT 0,
+  RetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE OrderDiscountDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  OrderDetailID INT NOT NULL DEFAULT 0,
+  SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE OrderPromotionDiscountDetail (
+  ComputerID INT NOT NULL DEFAULT 0,
+  DiscountPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  LinkID INT NOT NULL DEFAULT 0,
+  OrderDetailID INT NOT NULL DEFAULT 0,
+  PriceGroupID INT NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0,
+  TypeID INT NOT NULL DEFAULT 0,
+  VoucherID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE OrderTransaction (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  CloseComputerID INT NOT NULL DEFAULT 0,
+  DocType INT NOT NULL DEFAULT 0,
+  MemberDiscountID INT NOT NULL DEFAULT 0,
+  MemberPriceGroupID INT NOT NULL DEFAULT 0,
+  NoCustomer INT NOT NULL DEFAULT 0,
+  OpenTime DATETIME NULL,
+  OtherIncome DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherIncomeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  PaidStaffID INT NOT NULL DEFAULT 0,
+  PaidTime DATETIME NULL,
+  ReceiptDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptID INT NOT NULL DEFAULT 0,
+  ReceiptMonth INT NOT NULL DEFAULT 0,
+  ReceiptPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptSalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptTotalAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptYear INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SaleMode INT NOT NULL DEFAULT 0,
+  ServiceCharge DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceChargeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  StaffDiscountID INT NOT NULL DEFAULT 0,
+  StaffPriceGroupID INT NOT NULL DEFAULT 0,
+  TableID INT NOT NULL DEFAULT 0,
+  TransactionExcludeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionStatusID INT NOT NULL DEFAULT 0,
+  TransactionVAT DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE OrderTransactionOtherIncomeDetail (
+  ComputerID INT NOT NULL DEFAULT 0,
+  Income DECIMAL(18,4) NOT NULL DEFAULT 0,
+  IncomeStatus TINYINT NOT NULL DEFAULT 0,
+  IncomeTypeID INT NOT NULL DEFAULT 0,
+  IncomeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE OrderTransactionTimeDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  FirstFinishOrderTime DATETIME NULL,
+  FirstOrderTime DATETIME NULL,
+  FirstSendToKDSTime DATETIME NULL,
+  LastFinishOrderTime DATETIME NULL,
+  OpenTime DATETIME NULL,
+  PaidTime DATETIME NULL
+);
+
+CREATE TABLE OtherIncomeType (
+  IncomeTypeID INT NOT NULL DEFAULT 0,
+  IncomeCode VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE PayByVoucher (
+  ComputerID INT NOT NULL DEFAULT 0,
+  PriceGroupID INT NOT NULL DEFAULT 0,
+  ReferenceNo VARCHAR(50) NOT NULL DEFAULT '',
+  TransactionID INT NOT NULL DEFAULT 0,
+  VoucherID INT NOT NULL DEFAULT 0,
+  VoucherTypeID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PayDetail (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  CardHolderName VARCHAR(100) NOT NULL DEFAULT '',
+  ComputerID INT NOT NULL DEFAULT 0,
+  IsFromEDC INT NOT NULL DEFAULT 0,
+  PaidByName VARCHAR(100) NOT NULL DEFAULT '',
+  PayTypeID INT NOT NULL DEFAULT 0,
+  SmartCardType INT NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PayType (
+  TypeID INT NOT NULL DEFAULT 0,
+  DisplayName VARCHAR(100) NOT NULL DEFAULT '',
+  IsOtherReceipt TINYINT NOT NULL DEFAULT 0,
+  PayTypeOrdering INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PMS_MappingMealCode (
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  MealCode VARCHAR(50) NOT NULL DEFAULT '',
+  MealName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductLevelID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PrepaidCardHistory (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  CardID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  HistoryDateTime DATETIME NULL,
+  InsertAtHQDateTime DATETIME NULL,
+  InsertProductLevelID INT NOT NULL DEFAULT 0,
+  PrepaidComment VARCHAR(255) NULL,
+  PrepaidDate DATE NULL,
+  PrepaidType INT NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0,
+  ReceiptNumber VARCHAR(50) NULL,
+  StaffID INT NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PrepaidCardInfo (
+  CardID INT NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0,
+  CardNo VARCHAR(50) NOT NULL DEFAULT '',
+  CreateDate DATETIME NULL,
+  CurrentAmountMoney DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ExpireDate DATE NULL,
+  MemberID INT NOT NULL DEFAULT 0,
+  MemberOrStaff INT NOT NULL DEFAULT 0,
+  UpdateDate DATETIME NULL
+);
+
+CREATE TABLE PrepaidCardRefundDetail (
+  CardID INT NOT NULL DEFAULT 0,
+  CardProductLevelID INT NOT NULL DEFAULT 0,
+  DocType INT NOT NULL DEFAULT 0,
+  MemberID INT NOT NULL DEFAULT 0,
+  ReceiptID INT NOT NULL DEFAULT 0,
+  ReceiptMonth INT NOT NULL DEFAULT 0,
+  ReceiptYear INT NOT NULL DEFAULT 0,
+  RefundAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  RefundDate DATE NULL,
+  RefundFromComputerID INT NOT NULL DEFAULT 0,
+  RefundFromTransactionID INT NOT NULL DEFAULT 0,
+  RefundNote VARCHAR(255) NULL,
+  RefundStaffID INT NOT NULL DEFAULT 0,
+  RefundStatus INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PrepaidCardTopupDetail (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  CardID INT NOT NULL DEFAULT 0,
+  CardProductLevelID INT NOT NULL DEFAULT 0,
+  MemberID INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TopupDate DATE NULL,
+  TotalTopupAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionStatusID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PrepaidType (
+  PrepaidType INT NOT NULL DEFAULT 0,
+  Description VARCHAR(100) NULL
+);
+
+CREATE TABLE ProductDept (
+  ProductDeptID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  ProductDeptCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductDeptName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductDeptOrdering INT NOT NULL DEFAULT 0,
+  ProductGroupID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ProductGroup (
+  ProductGroupID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  ProductGroupCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductGroupName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductGroupOrdering INT NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ProductLevel (
+  ProductLevelID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  IsShop TINYINT NOT NULL DEFAULT 0,
+  MasterShop INT NOT NULL DEFAULT 0,
+  MasterShopLink INT NOT NULL DEFAULT 0,
+  ProductLevelCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductLevelName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductLevelOrder INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ProductPrice (
+  FromDate DATE NULL,
+  MainPrice TINYINT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  SaleMode INT NOT NULL DEFAULT 0,
+  ToDate DATE NULL
+);
+
+CREATE TABLE Products (
+  ProductID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  ProductCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductDeptID INT NOT NULL DEFAULT 0,
+  ProductName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductName1 VARCHAR(100) NOT NULL DEFAULT '',
+  ProductOrdering INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ProgramProperty (
+  KeyID INT NOT NULL DEFAULT 0,
+  ProgramTypeID INT NOT NULL DEFAULT 0,
+  PropertyID INT NOT NULL DEFAULT 0,
+  PropertyValue INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ProgramPropertyValue (
+  ProgramTypeID INT NOT NULL DEFAULT 0,
+  PropertyDateValue DATE NULL,
+  PropertyID INT NOT NULL DEFAULT 0,
+  PropertyTextValue VARCHAR(255) NULL,
+  PropertyValue INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PromotionLink (
+  LinkID INT NOT NULL DEFAULT 0,
+  PriceGroupID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE PromotionPriceGroup (
+  PriceGroupID INT NOT NULL DEFAULT 0,
+  Activated TINYINT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  PriceToDate DATETIME NULL,
+  PromotionPriceName VARCHAR(100) NOT NULL DEFAULT '',
+  TypeID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Provinces (
+  ProvinceID INT NOT NULL DEFAULT 0,
+  LangID INT NOT NULL DEFAULT 0,
+  ProvinceName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE RedeemPointOrderDetail (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  IsCreateVoucherCoupon TINYINT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  TotalPoint DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE RedeemPointOrderTransaction (
+  TransactionID INT NOT NULL DEFAULT 0,
+  ComputerID INT NOT NULL DEFAULT 0,
+  IsForPayment TINYINT NOT NULL DEFAULT 0,
+  MemberID INT NOT NULL DEFAULT 0,
+  RedeemDate DATE NULL,
+  ShopID INT NOT NULL DEFAULT 0,
+  TransactionStatusID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE RewardPointSetting (
+  Deleted TINYINT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE RewardPointSummary (
+  MemberID INT NOT NULL DEFAULT 0,
+  TotalPoint DECIMAL(18,4) NOT NULL DEFAULT 0,
+  UpdateDate DATETIME NULL
+);
+
+CREATE TABLE SaleMode (
+  SaleModeID INT NOT NULL DEFAULT 0,
+  PositionPrefix INT NOT NULL DEFAULT 0,
+  PrefixQueue VARCHAR(50) NOT NULL DEFAULT '',
+  PrefixText VARCHAR(50) NOT NULL DEFAULT '',
+  SaleModeName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE StaffRole (
+  StaffRoleID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  StaffRoleName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE Staffs (
+  StaffID INT NOT NULL DEFAULT 0,
+  StaffCode VARCHAR(50) NOT NULL DEFAULT '',
+  StaffFirstName VARCHAR(100) NOT NULL DEFAULT '',
+  StaffLastName VARCHAR(100) NOT NULL DEFAULT '',
+  StaffRoleID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE StaffWorkingSession (
+  EndTime DATETIME NULL,
+  ProductLevelID INT NOT NULL DEFAULT 0,
+  SessionDate DATE NULL,
+  StaffID INT NOT NULL DEFAULT 0,
+  StartTime DATETIME NULL
+);
+
+CREATE TABLE Summary_FlexibleProductDetail (
+  FlexibleAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  FlexibleOrderStatusID INT NOT NULL DEFAULT 0,
+  FlexibleProductID INT NOT NULL DEFAULT 0,
+  FlexibleSalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  FlexibleTotalPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  FlexibleTotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  FlexibleTransactionStatusID INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SaleMode INT NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Summary_HourlyReport (
+  DocType INT NOT NULL DEFAULT 0,
+  Hourly INT NOT NULL DEFAULT 0,
+  OtherIncome DECIMAL(18,4) NOT NULL DEFAULT 0,
+  OtherIncomeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptPayPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ReceiptTotalAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceCharge DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ServiceChargeVAT DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalBill INT NOT NULL DEFAULT 0,
+  TotalCustomer INT NOT NULL DEFAULT 0,
+  TotalDiscount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionExcludeVAT DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Summary_PaymentReport (
+  IsFromEDC INT NOT NULL DEFAULT 0,
+  OriginalPayTypeID INT NOT NULL DEFAULT 0,
+  PayTypeID INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalPay DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Summary_ProductInFlexible (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  FlexibleOrderStatusID INT NOT NULL DEFAULT 0,
+  FlexibleProductID INT NOT NULL DEFAULT 0,
+  FlexibleTransactionStatusID INT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SaleMode INT NOT NULL DEFAULT 0,
+  SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Summary_ProductReport (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  DocType INT NOT NULL DEFAULT 0,
+  OrderStatusID INT NOT NULL DEFAULT 0,
+  ProductID INT NOT NULL DEFAULT 0,
+  ProductSetType INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TransactionStatusID INT NOT NULL DEFAULT 0,
+  VATPercent DECIMAL(18,4) NOT NULL DEFAULT 0,
+  VATType INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE Summary_SaleHourlyProduct (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  DeptOrdering INT NOT NULL DEFAULT 0,
+  DocType INT NOT NULL DEFAULT 0,
+  GroupOrdering INT NOT NULL DEFAULT 0,
+  Hourly INT NOT NULL DEFAULT 0,
+  OrderStatusID INT NOT NULL DEFAULT 0,
+  OtherFoodName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductDeptCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductDeptName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductGroupCode VARCHAR(50) NOT NULL DEFAULT '',
+  ProductGroupName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductName VARCHAR(100) NOT NULL DEFAULT '',
+  ProductSetType INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  SalePrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  ShopID INT NOT NULL DEFAULT 0,
+  TotalPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  TotalRetailPrice DECIMAL(18,4) NOT NULL DEFAULT 0,
+  VATType INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE TableNo (
+  TableID INT NOT NULL DEFAULT 0,
+  TableName VARCHAR(100) NOT NULL DEFAULT '',
+  TableNumber INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE UnitLarge (
+  UnitLargeID INT NOT NULL DEFAULT 0,
+  UnitLargeName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE UnitRatio (
+  UnitSmallID INT NOT NULL DEFAULT 0,
+  UnitLargeID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  UnitLargeRatio DECIMAL(18,4) NOT NULL DEFAULT 0,
+  UnitSmallRatio DECIMAL(18,4) NOT NULL DEFAULT 0
+);
+
+CREATE TABLE UnitSmall (
+  UnitSmallID INT NOT NULL DEFAULT 0,
+  UnitSmallName VARCHAR(100) NOT NULL DEFAULT ''
+);
+
+CREATE TABLE ValueDesign_FunctionType (
+  FunctionType INT NOT NULL DEFAULT 0,
+  Description VARCHAR(100) NOT NULL DEFAULT '',
+  DisplayInReport TINYINT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE ValueDesign_LogInfo (
+  Amount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  BonusAmount DECIMAL(18,4) NOT NULL DEFAULT 0,
+  CardID VARCHAR(50) NOT NULL DEFAULT '',
+  ComputerID INT NOT NULL DEFAULT 0,
+  FunctionType INT NOT NULL DEFAULT 0,
+  SaleDate DATE NULL,
+  ShopID INT NOT NULL DEFAULT 0,
+  TransactionID INT NOT NULL DEFAULT 0,
+  UpdateDate DATETIME NULL
+);
+
+CREATE TABLE VoucherDetail (
+  VoucherTypeID INT NOT NULL DEFAULT 0,
+  Deleted TINYINT NOT NULL DEFAULT 0,
+  RequireReferenceNo INT NOT NULL DEFAULT 0,
+  VoucherTypeName VARCHAR(100) NOT NULL DEFAULT ''
+);
+-- The tables of the project's own library code.
+
+-- The display formats and the .NET culture of each language (LangID as in the lang<N> columns).
+CREATE TABLE Languages (
+  LangID INT NOT NULL PRIMARY KEY,
+  LangName VARCHAR(100) NOT NULL DEFAULT '',
+  CultureString VARCHAR(20) NOT NULL DEFAULT '',
+  CurrencyFormat VARCHAR(50) NOT NULL DEFAULT '',
+  QtyFormat VARCHAR(50) NOT NULL DEFAULT '',
+  PercentFormat VARCHAR(50) NOT NULL DEFAULT '',
+  MaterialQtyFormat VARCHAR(50) NOT NULL DEFAULT '',
+  DateFormat VARCHAR(50) NOT NULL DEFAULT '',
+  FullDateFormat VARCHAR(50) NOT NULL DEFAULT '',
+  TimeFormat VARCHAR(50) NOT NULL DEFAULT '',
+  ShortDateTime VARCHAR(50) NOT NULL DEFAULT '',
+  FullDateTimeFormat VARCHAR(50) NOT NULL DEFAULT ''
+);
+
+-- The errors that the reports log.
+CREATE TABLE ErrorDetail (
+  ErrorID INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  ErrorDateTime DATETIME NULL,
+  ErrorText TEXT NULL
+);
+
+-- The shops that each staff role may see.
+CREATE TABLE StaffRoleAccess (
+  StaffRoleID INT NOT NULL DEFAULT 0,
+  ProductLevelID INT NOT NULL DEFAULT 0
+);

@@ -1,0 +1,16 @@
+Public Class DateRangeTests
+    Inherits DatabaseTest
+
+    Public Sub New(ByVal fixture As DatabaseFixture)
+        MyBase.New(fixture)
+    End Sub
+
+    <Fact>
+    Public Sub GetDateFromStartEndMySQLDateString_ReadsBothDates()
+        Dim report As New BackOfficeReport()
+        Dim startDate, endDate As Date
+        report.GetDateFromStartEndMySQLDateString(Cnn, pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(New Date(2024, 1, 31)), "'2024-02-05'", startDate, endDate)
+        Assert.Equal(New Date(2024, 1, 31), startDate)
+        Assert.Equal(New Date(2024, 2, 5), endDate)
+    End Sub
+End Class
