@@ -103,6 +103,8 @@ Namespace Global.pRoMiSeUtil
 
     ''' <summary>
     ''' The PrepaidCardHistory.PrepaidType codes, the same as the rows of the PrepaidType table.
+    ''' The top-up and refund reports also filter PrepaidCardTopupDetail.TransactionStatusID and
+    ''' PrepaidCardRefundDetail.RefundStatus on Topup: a counted top-up or refund row holds 1.
     ''' </summary>
     Public Enum PrepaidType As Integer
         Topup = 1
