@@ -37,9 +37,9 @@ Public Class PreGenSummaryTests
     End Sub
 
     ''' <summary>
-    ''' Two receipts of 2024-03-05 in shop 1 and one of the next day, which the range leaves out:
-    ''' Coffee 2 + 1 for 150 retail, 140 sold; Tea 1 for 40; one Lunch Set (150 retail, sold 120)
-    ''' holding 2 Soups; payments: cash 130 + 70 and 100 in Stars.
+    ''' Two receipts of 2024-03-05 in shop 1, and a refunded one of that day and one of the next
+    ''' day, which the reports leave out. The two: Coffee 2 + 1 for 150 retail, 140 sold; Tea 1
+    ''' for 40; one Lunch Set (150 retail, sold 120) holding 2 Soups; cash 130 + 70 and 100 in Stars.
     ''' </summary>
     Private Sub SaveSales()
         Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One", "IsShop", 1)
@@ -51,8 +51,6 @@ Public Class PreGenSummaryTests
         Next
         Db.Insert("PayType", "TypeID", 1, "DisplayName", "Cash")
         Db.Insert("PayType", "TypeID", 5, "DisplayName", "Stars")
-        Db.Insert("SaleMode", "SaleModeID", 1, "SaleModeName", "Dine In")
-        Db.Insert("SaleMode", "SaleModeID", 2, "SaleModeName", "Take Away", "PrefixText", "TA-")
 
         SaveReceipt(1, New Date(2024, 3, 5), 2)
         SaveLine(1, 1, 11, 2, 100, 90)
@@ -67,6 +65,10 @@ Public Class PreGenSummaryTests
         SaveReceipt(3, New Date(2024, 3, 6), 2)
         SaveLine(3, 1, 11, 7, 350, 350)
         SavePay(3, 5, 350, 5)
+        SaveReceipt(4, New Date(2024, 3, 5), 5)
+        SaveLine(4, 1, 20, 1, 150, 150, 7)
+        SaveLine(4, 2, 21, 9, 270, 0, -7, 1)
+        SavePay(4, 5, 150, 5)
     End Sub
 
     ''' <summary>The report's cells as text, each cell after a "|": "|P11 : Coffee|50.00|3".</summary>
@@ -84,5 +86,61 @@ Public Class PreGenSummaryTests
         Assert.Contains("|SET20 : Lunch Set|150.00|1|150.00|30.00|120.00|", text)
         Assert.Contains("|**P21 : Soup|0.00|2|0.00|0.00|0.00|", text)
         Assert.Contains("|Grand Summary :|7|340.00|40.00|300.00", text)
+    End Sub
+
+    <Fact>
+    Public Sub IxlaZoSaleReport_ShowsTheStarsPaymentsOfTheRange()
+        SaveSales()
+        Dim html As String = New BackOfficeReport().IxlaZo_SaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", False, False, True, False, Db.LangPath, "1")
+        Assert.Contains("|05/03/2024|-|100.00|100.00|", Cells(html))
+    End Sub
+
+    <Fact>
+    Public Sub ProductDetailInFlexibleSet_ShowsTheSetAndItsProducts()
+        SaveSales()
+        Dim text As String = Cells(New BackOfficeReport().ProductDetailInFlexibleSetReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", False, False, Db.LangPath, "1"))
+        Assert.Contains("||SET20|Lunch Set|150.00|1|150.00|30.00|120.00|", text)
+        Assert.Contains("||P21|Soup||2||||", text)
+        Assert.DoesNotContain("P11", text)
+    End Sub
+
+    <Fact>
+    Public Sub RensavioCyteren_ShowsTheOrderLinesBySaleMode()
+        SaveSales()
+        Dim text As String = Cells(New BackOfficeReport().RensavioCyterenSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", Db.LangPath, "1"))
+        ' Sale mode 2 (the set and its soups): 120.00; the other lines: 4 items, 180.00 of which 11.78 VAT.
+        Assert.Contains("|05/03/2024|3|112.15|112.15|7.85|120.00|", text)
+        Assert.Contains("|4|168.22|168.22|0.00|11.78|180.00|2|84.11|0|-|300.00|", text)
+    End Sub
+
+    <Fact>
+    Public Sub RensavioPaste_ShowsTheProductSummaryByMappedGroup()
+        SaveSales()
+        Db.Insert("CustomReport_MappingProductGroup", "NewProductGroupID", 1, "NewProductGroupName", "Food", "ColumnType", 1, "Ordering", 1)
+        Db.Insert("CustomReport_MappingProductGroupDetail", "NewProductGroupID", 1, "ProductDeptID", 1)
+        Dim text As String = Cells(New BackOfficeReport().RensavioPasteSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", Db.LangPath, "1"))
+        ' 300.00 sold with 7 % VAT included is 280.37 before VAT.
+        Assert.Contains("|Food|", text)
+        Assert.Contains("|05/03/2024|280.37|280.37|", text)
+    End Sub
+
+    <Fact>
+    Public Sub Prepare_ReplacesOnlyTheRowsOfTheShopsAndDates()
+        SaveSales()
+        Db.Insert("Summary_ProductReport", "ShopID", 1, "SaleDate", New Date(2024, 3, 5), "ProductID", 12, "Amount", 99)
+        Db.Insert("Summary_ProductReport", "ShopID", 2, "SaleDate", New Date(2024, 3, 5), "ProductID", 12, "Amount", 5)
+        Db.Insert("Summary_PaymentReport", "ShopID", 1, "SaleDate", New Date(2024, 3, 6), "PayTypeID", 5, "TotalPay", 8)
+        For i As Integer = 1 To 2
+            PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(DbUtil, Cnn, 1, "1, 3, 19, 20", "1", StartLiteral, EndLiteral)
+        Next
+        ' The stale shop-1 row goes; the shop-2 row and the row of the next day stay; the refund
+        ' is kept with its status, except in the payments (17 + 5 items, 300 + 8 paid).
+        Dim total = Function(sql As String) CDec(Db.Scalar(sql))
+        Assert.Equal(22D, total("Select Sum(Amount) From Summary_ProductReport"))
+        Assert.Equal(308D, total("Select Sum(TotalPay) From Summary_PaymentReport"))
+        Assert.Equal(3D, total("Select Count(*) From Export_Sale_OrderTransaction"))
+        Assert.Equal(820D, total("Select Sum(TotalRetailPrice) From Export_Sale_OrderDetail"))
+        Assert.Equal(2D, total("Select Sum(FlexibleAmount) From Summary_FlexibleProductDetail"))
+        Assert.Equal(11D, total("Select Sum(Amount) From Summary_ProductInFlexible"))
     End Sub
 End Class
