@@ -1172,7 +1172,7 @@ Friend Class ReportSQL
         Dim strSQL As String = "Select vl.CardID, vl.SaleDate, vl.UpdateDate, pl.ProductLevelCode, pl.ProductLevelName, " & _
             "vl.Amount, vl.BonusAmount, dt.DocumentTypeHeader, " & _
             " ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID, ot.TransactionStatusID, ot.ReceiptPayPrice, ot.ReceiptSalePrice, " & _
-            " ot.TransactionID, ot.ComputerID, ot.ShopID, vl.FunctionType, vf.Description " & _
+            " vl.TransactionID, vl.ComputerID, ot.ShopID, vl.FunctionType, vf.Description " & _
             "From ValueDesign_LogInfo vl INNER JOIN ValueDesign_FunctionType vf ON vl.FunctionType = vf.FunctionType " & _
             " INNER JOIN ProductLevel pl ON pl.ProductLevelID = vl.ShopID " & _
             " LEFT OUTER JOIN OrderTransaction ot ON vl.TransactionID = ot.TransactionID AND vl.ComputerID = ot.ComputerID " & _
