@@ -80,4 +80,36 @@ Public Class IxlaZoValueDesignTests
         Assert.Contains("|C003|", Cells(LogReport("")))
     End Sub
 
+    Private Function SaleReport(ByVal shops As String, ByVal isDaily As Boolean) As String
+        SaveShopAndReceipt(1, 12, 0D)
+        SaveShopAndReceipt(2, 13, 0D)
+        SaveShopAndReceipt(3, 14, 0D)
+        Db.Execute("UPDATE OrderTransaction SET SaleDate = '2024-03-06' WHERE TransactionID = 3")
+        Db.Insert("DocumentType", "DocumentTypeID", 1, "ComputerID", 1, "LangID", 2, "DocumentTypeHeader", "RC")
+        Db.Insert("PayType", "TypeID", 8, "DisplayName", "Ixla Pay")
+        Db.Insert("PayType", "TypeID", 9, "DisplayName", "Ixla Point")
+        Db.Insert("PayType", "TypeID", 1, "DisplayName", "Cash")
+        Db.Insert("PayDetail", "TransactionID", 1, "ComputerID", 1, "PayTypeID", 8, "IsFromEDC", 5, "Amount", 100D, "CardHolderName", "BZ1")
+        Db.Insert("PayDetail", "TransactionID", 1, "ComputerID", 1, "PayTypeID", 1, "Amount", 50D)
+        Db.Insert("PayDetail", "TransactionID", 2, "ComputerID", 1, "PayTypeID", 9, "IsFromEDC", 5, "Amount", 30D, "CardHolderName", "BZ2")
+        Db.Insert("PayDetail", "TransactionID", 3, "ComputerID", 1, "PayTypeID", 8, "IsFromEDC", 5, "Amount", 20D, "CardHolderName", "BZ3")
+        Return New BackOfficeReport().IxlaZo_SaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 1), New Date(2024, 4, 1), shops, _
+                                                        isDaily, Not isDaily, False, False, Db.LangPath, "1")
+    End Function
+
+    <Fact>
+    Public Sub SaleReport_Daily_ListsIxlaZoPaymentsByReceipt()
+        Dim html As String = SaleReport("1", True)
+        Assert.Contains("|SaleDate|ReceiptNo|Ixlazos TransactionID|Ixla Pay|Ixla Point|Total Payment|", Cells(html))
+        Assert.Contains("|05/03/2024|RC2403/00012|BZ1|100.00|-|100.00|05/03/2024|RC2403/00013|BZ2|-|30.00|30.00|", Cells(html))
+        Assert.Contains("|06/03/2024|RC2403/00014|BZ3|20.00|-|20.00|Summary |120.00|30.00|150.00|", Cells(html))
+    End Sub
+
+    <Theory>
+    <InlineData("1", "|SaleDate|Ixla Pay|Ixla Point|Total Payment|05/03/2024|100.00|30.00|130.00|06/03/2024|20.00|-|20.00|Summary |120.00|30.00|150.00|")>
+    <InlineData("1, 2", "|ShopName|Ixla Pay|Ixla Point|Total Payment|Shop One|120.00|30.00|150.00|Summary |120.00|30.00|150.00|")>
+    Public Sub SaleReport_SumsByDateForOneShopAndByShopForMore(ByVal shops As String, ByVal expected As String)
+        Assert.Equal(expected, Cells(SaleReport(shops, False)))
+    End Sub
+
 End Class
