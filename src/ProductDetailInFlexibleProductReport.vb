@@ -144,12 +144,13 @@ Module ProductDetailInFlexibleProductReport
 
             strReport.Append("</tr>")
 
-            ' Filter for DataTable.Select. Values are appended unquoted, so FlexibleProductID and
-            ' SaleMode are expected to be numeric.
+            ' Filter for DataTable.Select. FlexibleProductID and SaleMode are appended unquoted, so
+            ' they are expected to be numeric; the shop code is quoted.
             strInsertReportInfo = "FlexibleProductID = " & tblProductData.Rows(i)("FlexibleProductID")
             ' Without sale mode, components of a set are matched across all sale modes. With it,
             ' only components from that set row's sale mode are shown.
             If isDisplayBySaleMode = True Then strInsertReportInfo &= " AND SaleMode = " & tblProductData.Rows(i)("SaleMode")
+            If isDisplayByShop = True Then strInsertReportInfo &= " AND ProductLevelCode = '" & ReplaceSuitableStringForSQL(tblProductData.Rows(i)("ProductLevelCode")) & "'"
             '*** Sold Product in SetProduct's information ****
             Dim dtrSellSetProduct() As DataRow = tblSellData.Select(strInsertReportInfo)
 
