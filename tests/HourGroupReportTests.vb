@@ -1,0 +1,111 @@
+Public Class HourGroupReportTests
+    Inherits DatabaseTest
+
+    Public Sub New(ByVal fixture As DatabaseFixture)
+        MyBase.New(fixture)
+    End Sub
+
+    ' Shop 1; hour group 1 "Morning" (hours 8, 9) and 2 "Evening" (hour 18).
+    Private Sub SaveShopAndHourGroups()
+        Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S01", "ProductLevelName", "Main", "IsShop", 1)
+        Db.Insert("ProductLevel", "ProductLevelID", 2, "ProductLevelCode", "S02", "ProductLevelName", "Closed", "IsShop", 1, "Deleted", 1)
+        Db.Insert("HourlyReport_GroupSetting", "GroupID", 1, "GroupName", "Morning", "Ordering", 1)
+        Db.Insert("HourlyReport_GroupSetting", "GroupID", 2, "GroupName", "Evening", "Ordering", 2)
+        Db.Insert("HourlyReport_GroupDetail", "GroupID", 1, "Hourly", 8)
+        Db.Insert("HourlyReport_GroupDetail", "GroupID", 1, "Hourly", 9)
+        Db.Insert("HourlyReport_GroupDetail", "GroupID", 2, "Hourly", 18)
+    End Sub
+
+    Private Sub SaveHour(ByVal day As Integer, ByVal hour As Integer, ByVal bills As Integer, ByVal customers As Integer, ByVal pay As Decimal, Optional ByVal docType As Integer = 1)
+        Db.Insert("Summary_HourlyReport", "ShopID", 1, "DocType", docType, "SaleDate", New Date(2024, 3, day), "Hourly", hour, _
+                  "TotalBill", bills, "TotalCustomer", customers, "ReceiptPayPrice", pay)
+    End Sub
+
+    Private Sub SaveBillRows()
+        SaveShopAndHourGroups()
+        SaveHour(5, 8, 2, 5, 300D)      ' Tuesday
+        SaveHour(5, 9, 1, 1, 100D)
+        SaveHour(5, 18, 4, 8, 1000D)
+        SaveHour(6, 8, 1, 2, 50D)       ' Wednesday
+        SaveHour(5, 8, 9, 9, 9999D, 2)  ' not a daily transaction
+        SaveHour(10, 18, 1, 1, 70D)     ' Sunday, outside the range but in its week
+    End Sub
+
+    Private Function Run(ByVal byBill As Boolean, ByVal byProduct As Boolean, ByVal weekly As Boolean, ByVal hourGroupID As Integer, _
+                         ByVal endDay As Integer, ByVal viewOption As Integer, ByVal shops As String) As String
+        Return New BackOfficeReport().SaleReportByHourGroupReport(Cnn, "gray", "admin", 1, byBill, byProduct, weekly, hourGroupID, _
+                                                                 5, 3, 2024, endDay, 3, 2024, viewOption, shops, Db.LangPath, 1)
+    End Function
+
+    Private Shared Function Cell(ByVal text As String) As String
+        Return "class=""smallText"">" & text & "</td>"
+    End Function
+
+    <Fact>
+    Public Sub ByBill_SumsEachHourGroupByDayAndOverTheRange()
+        SaveBillRows()
+
+        Dim html As String = Run(True, False, True, 0, 7, 0, "")
+
+        Assert.Contains(Cell("05/03/2024"), html)
+        Assert.DoesNotContain("Closed", html)
+        ' Day cells (Morning, Evening of the 5th and 6th), then the two summaries and All.
+        Assert.Contains(Cell("400.00") & "<td align=""center""  " & Cell("1,000.00") & "<td align=""center""  " & Cell("50.00") & _
+                        "<td align=""center""  " & Cell("0.00") & "<td align=""center""  " & Cell("450.00") & _
+                        "<td align=""center""  " & Cell("1,000.00") & "<td align=""center""  " & Cell("1,450.00") & "</tr>", html)
+        Assert.Contains(Cell("8") & "</tr>", html)
+        Assert.Contains(Cell("16") & "</tr>", html)
+        Assert.Contains(Cell("2") & "</tr>", html)
+        Assert.Contains(Cell("181.25") & "</tr>", html)
+        Assert.Contains(Cell("90.63") & "</tr>", html)
+        Assert.DoesNotContain("9,999", html)
+    End Sub
+
+    <Fact>
+    Public Sub ByWeek_AveragesWholeWeeksAndSummarisesTheRange()
+        SaveBillRows()
+
+        Dim html As String = Run(False, False, True, 0, 7, 0, "1")
+
+        Assert.Contains(Cell("Monday  04/03/2024"), html)
+        Assert.Contains("bgColor = ""gray"" " & Cell("70.00"), html)
+        Assert.Contains(Cell("217.14") & "<td align=""center""  " & Cell("290.00") & "<td align=""center""  " & Cell("35.00") & "</tr>", html)
+        Assert.Contains(Cell("Summary 05/03/2024 - 06/03/2024"), html)
+        Assert.Contains("<td align=""right""  " & Cell("1,450.00") & "<td align=""right""  " & Cell("1,520.00") & "</tr>", html)
+    End Sub
+
+    <Fact>
+    Public Sub ByBill_WithNoShopOrNoSales_ShowsEmptyOrZeroCells()
+        SaveShopAndHourGroups()
+
+        Assert.Equal("</table>", Run(True, False, False, 0, 6, 0, "7"))
+        Dim html As String = Run(True, False, False, 2, 6, 0, "1")
+        Assert.DoesNotContain("Morning", html)
+        Assert.Contains(Cell("Evening") & "<td align=""center""  colspan=""2"" " & Cell("All"), html)
+        Assert.Contains(Cell("0.00") & "<td align=""center""  " & Cell("0.00") & "<td align=""center""  " & Cell("0.00") & "</tr>", html)
+    End Sub
+
+    <Theory>
+    <InlineData(1, "05/03/2024")>
+    <InlineData(2, "March 2024")>
+    <InlineData(3, "05/03/2024 - 06/03/2024")>
+    <InlineData(0, "")>
+    Public Sub ByProduct_SumsQuantityAndPriceOfEachProductByHourGroup(ByVal viewOption As Integer, ByVal period As String)
+        SaveShopAndHourGroups()
+        For Each row In {New Object() {8, "P1", "Tea", 2D, 90D, 100D}, New Object() {9, "P1", "Tea", 1D, 45D, 50D}, New Object() {18, "P2", "Cake", 3D, 300D, 300D}}
+            Db.Insert("Summary_SaleHourlyProduct", "ShopID", 1, "DocType", 1, "SaleDate", New Date(2024, 3, 5), "Hourly", row(0), _
+                      "ProductGroupName", "Drinks", "ProductDeptName", "Hot", "ProductCode", row(1), "ProductName", row(2), _
+                      "OrderStatusID", 1, "Amount", row(3), "SalePrice", row(4), "TotalRetailPrice", row(5))
+        Next
+
+        Dim html As String = Run(False, True, False, 0, 6, viewOption, "1")
+
+        Assert.Contains("colspan = ""2"">" & period & "</td>", html)
+        Assert.Contains(Cell("P1") & "<td align=""left"" " & Cell("Tea") & "<td align=""center"" " & Cell("50.00") & _
+                        "<td align=""right"" " & Cell("3") & "<td align=""right"" " & Cell("135.00") & _
+                        "<td align=""right"" " & Cell("-") & "<td align=""right"" " & Cell("-") & "</tr>", html)
+        Assert.Contains(Cell("Cake") & "<td align=""center"" " & Cell("100.00"), html)
+        Assert.Contains(Cell("Summary : ") & "<td align=""left"" class=""smallText""></td><td align=""right"" " & Cell("3") & _
+                        "<td align=""right"" " & Cell("135.00") & "<td align=""right"" " & Cell("3") & "<td align=""right"" " & Cell("300.00"), html)
+    End Sub
+End Class
