@@ -45,20 +45,14 @@ Public Class HourGroupReportTests
     Public Sub ByBill_SumsEachHourGroupByDayAndOverTheRange()
         SaveBillRows()
 
-        Dim html As String = Run(True, False, True, 0, 7, 0, "")
+        Dim text As String = Cells(Run(True, False, True, 0, 7, 0, ""))
 
-        Assert.Contains(Cell("05/03/2024"), html)
-        Assert.DoesNotContain("Closed", html)
-        ' Day cells (Morning, Evening of the 5th and 6th), then the two summaries and All.
-        Assert.Contains(Cell("400.00") & "<td align=""center""  " & Cell("1,000.00") & "<td align=""center""  " & Cell("50.00") & _
-                        "<td align=""center""  " & Cell("0.00") & "<td align=""center""  " & Cell("450.00") & _
-                        "<td align=""center""  " & Cell("1,000.00") & "<td align=""center""  " & Cell("1,450.00") & "</tr>", html)
-        Assert.Contains(Cell("8") & "</tr>", html)
-        Assert.Contains(Cell("16") & "</tr>", html)
-        Assert.Contains(Cell("2") & "</tr>", html)
-        Assert.Contains(Cell("181.25") & "</tr>", html)
-        Assert.Contains(Cell("90.63") & "</tr>", html)
-        Assert.DoesNotContain("9,999", html)
+        ' Morning and Evening of the 5th and the 6th, the two summaries, then All.
+        Assert.StartsWith("|S01|วันที่|05/03/2024|06/03/2024|Summary|Main|เวลา|Morning|Evening|Morning|Evening|Morning|Evening|All" & _
+                          "||จำนวนเงิน|400.00|1,000.00|50.00|0.00|450.00|1,000.00|1,450.00||จำนวนบิล(TC)|3|4|1|0|4|4|8" & _
+                          "||จำนวนลูกค้า|6|8|2|0|8|8|16||Avg. Spending/Bills|2|2|2||2|2|2||Avg. Check|133.33|250.00|50.00||112.50|250.00|181.25" & _
+                          "||Avg. Spending/Head|66.67|125.00|25.00||56.25|125.00|90.63", text)
+        Assert.DoesNotContain("Closed", text)
     End Sub
 
     <Fact>
@@ -79,10 +73,8 @@ Public Class HourGroupReportTests
         SaveShopAndHourGroups()
 
         Assert.Equal("</table>", Run(True, False, False, 0, 6, 0, "7"))
-        Dim html As String = Run(True, False, False, 2, 6, 0, "1")
-        Assert.DoesNotContain("Morning", html)
-        Assert.Contains(Cell("Evening") & "<td align=""center""  colspan=""2"" " & Cell("All"), html)
-        Assert.Contains(Cell("0.00") & "<td align=""center""  " & Cell("0.00") & "<td align=""center""  " & Cell("0.00") & "</tr>", html)
+        Assert.Equal("|S01|วันที่|05/03/2024|Summary|Main|เวลา|Evening|Evening|All||จำนวนเงิน|0.00|0.00|0.00||จำนวนบิล(TC)|0|0|0" & _
+                     "||จำนวนลูกค้า|0|0|0||Avg. Spending/Bills|||||Avg. Check|||||Avg. Spending/Head|||", Cells(Run(True, False, False, 2, 6, 0, "1")))
     End Sub
 
     <Theory>
@@ -98,14 +90,9 @@ Public Class HourGroupReportTests
                       "OrderStatusID", 1, "Amount", row(3), "SalePrice", row(4), "TotalRetailPrice", row(5))
         Next
 
-        Dim html As String = Run(False, True, False, 0, 6, viewOption, "1")
+        Dim text As String = Cells(Run(False, True, False, 0, 6, viewOption, "1"))
 
-        Assert.Contains("colspan = ""2"">" & period & "</td>", html)
-        Assert.Contains(Cell("P1") & "<td align=""left"" " & Cell("Tea") & "<td align=""center"" " & Cell("50.00") & _
-                        "<td align=""right"" " & Cell("3") & "<td align=""right"" " & Cell("135.00") & _
-                        "<td align=""right"" " & Cell("-") & "<td align=""right"" " & Cell("-") & "</tr>", html)
-        Assert.Contains(Cell("Cake") & "<td align=""center"" " & Cell("100.00"), html)
-        Assert.Contains(Cell("Summary : ") & "<td align=""left"" class=""smallText""></td><td align=""right"" " & Cell("3") & _
-                        "<td align=""right"" " & Cell("135.00") & "<td align=""right"" " & Cell("3") & "<td align=""right"" " & Cell("300.00"), html)
+        Assert.Equal("|S01|Main|" & period & "|05/03/2024||Morning|Evening|กลุ่ม|หมวด|รหัสสินค้า|ชื่อสินค้า|ราคา|Qty.|SalePrice|Qty.|SalePrice" & _
+                     "|Drinks|Hot|P1|Tea|50.00|3|135.00|-|-|Drinks|Hot|P2|Cake|100.00|-|-|3|300.00||Summary :||3|135.00|3|300.00", text)
     End Sub
 End Class

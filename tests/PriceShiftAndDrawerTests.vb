@@ -32,16 +32,10 @@ Public Class PriceShiftAndDrawerTests
                   "StartTime", New DateTime(2024, 3, 5, 8, 0, 0), "EndTime", New DateTime(2024, 3, 5, 12, 0, 0))
         Dim report As New BackOfficeReport()
 
-        Dim html As String = report.PriceShiftReport_CreateReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "1", "50", "", "", "", Db.LangPath, 1)
+        Dim text As String = Cells(report.PriceShiftReport_CreateReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "1", "50", "", "", "", Db.LangPath, 1))
 
-        Assert.Contains(">A07</td><td align=""left"" class=""smallText"">Ann Lee</td><td align=""left"" class=""smallText"">S01 Main</td>" & _
-                        "<td align=""right"" class=""smallText"">1</td><td align=""right"" class=""smallText"">2</td>" & _
-                        "<td align=""right"" class=""smallText"">66.67 %</td><td align=""right"" class=""smallText"">500.00</td>" & _
-                        "<td align=""right"" class=""smallText"">50.00 %</td>", html)
-        Assert.Contains(">B08</td>", html)
-        Assert.Contains(">1</td><td align=""right"" class=""smallText"">3</td><td align=""right"" class=""smallText"">100.00 %</td>" & _
-                        "<td align=""right"" class=""smallText"">1,000.00</td>", html)
-        Assert.DoesNotContain("900.00", html)
+        Assert.StartsWith("|1)|A07|Ann Lee|S01 Main|1|2|66.67 %|500.00|50.00 %|2)|B08|Bob Kim|S01 Main|0|1|33.33 %|500.00|50.00 %|", text)
+        Assert.EndsWith(" :|1|3|100.00 %|1,000.00|100.00 %", text)
     End Sub
 
     <Theory>
@@ -97,18 +91,15 @@ Public Class PriceShiftAndDrawerTests
         Db.Insert("HistoryOfFeatureOnComputer", "ComputerID", 3, "FrontFunctionID", 2, "ProductLevelID", 1, "StaffID", 7, _
                   "HistoryDateTime", New DateTime(2024, 3, 5, 11, 0, 0), "HistoryNote", "Other function")
         Db.Insert("HistoryOfFeatureOnComputer", "ComputerID", 9, "FrontFunctionID", 1, "ProductLevelID", 2, "StaffID", 99, _
-                  "HistoryDateTime", New DateTime(2024, 3, 6, 9, 0, 0), "HistoryNote", "Mall drawer")
+                  "HistoryDateTime", New DateTime(2024, 3, 9, 9, 0, 0), "HistoryNote", "Mall drawer")
         Dim report As New BackOfficeReport()
 
         Dim html As String = report.ManualOpenCashDrawerReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "1", Db.LangPath)
         Dim all As String = report.ManualOpenCashDrawerReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "", Db.LangPath)
         Dim none As String = report.ManualOpenCashDrawerReport(Cnn, "", "", 1, "'2024-04-01'", "'2024-05-01'", "", Db.LangPath)
 
-        Assert.Equal("<td align=""left"" class=""smallText"">1</td><td align=""left"" class=""smallText"">S01 - Main</td>" & _
-                     "<td align=""left"" class=""smallText"">POS-3</td><td align=""left"" class=""smallText"">A07 - Ann  Lee</td>" & _
-                     "<td align=""center"" class=""smallText"">5 March 2024 10:15:00</td><td align=""left"" class=""text"">Change &lt;coins&gt;</td></tr>", html)
-        Assert.Contains("<td align=""left"" class=""smallText"">2</td><td align=""left"" class=""smallText"">S02 - Mall</td><td align=""left"" class=""smallText""></td>" & _
-                        "<td align=""left"" class=""smallText""> -   </td>", all)
+        Assert.Equal("|1|S01 - Main|POS-3|A07 - Ann  Lee|5 March 2024 10:15:00|Change &lt;coins&gt;", Cells(html))
+        Assert.EndsWith("|2|S02 - Mall||-|9 March 2024 09:00:00|Mall drawer", Cells(all))
         Assert.Equal("", none)
     End Sub
 End Class

@@ -5,11 +5,13 @@ Public Class ProductFilterTests
         MyBase.New(fixture)
     End Sub
 
-    ' Shop 1 is the master shop (MasterShop 5); shop 2 links to it; shop 3 stands alone.
+    ' Shop 1 is the master shop (MasterShop 5); shop 2 links to it; shop 3 stands alone; shop 4 links to no shop.
     Private Sub SaveProducts()
         Db.Insert("ProductLevel", "ProductLevelID", 1, "MasterShop", 5)
         Db.Insert("ProductLevel", "ProductLevelID", 2, "MasterShopLink", 5)
         Db.Insert("ProductLevel", "ProductLevelID", 3)
+        Db.Insert("ProductLevel", "ProductLevelID", 4, "MasterShopLink", 9)
+        Db.Insert("ProductGroup", "ProductGroupID", 40, "ProductGroupCode", "G40", "ProductLevelID", 4)
         Db.Insert("ProductGroup", "ProductGroupID", 10, "ProductGroupCode", "G10", "ProductLevelID", 1, "ProductGroupOrdering", 2)
         Db.Insert("ProductGroup", "ProductGroupID", 11, "ProductGroupCode", "G11", "ProductLevelID", 1, "ProductGroupOrdering", 1)
         Db.Insert("ProductGroup", "ProductGroupID", 12, "ProductGroupCode", "G12", "ProductLevelID", 1, "Deleted", 1)
@@ -32,7 +34,8 @@ Public Class ProductFilterTests
     <InlineData("2", False, "G11,G10")>
     <InlineData("2, 3", True, "G12,G11,G10,G30")>
     <InlineData("3;drop", False, "G30")>
-    <InlineData("", False, "G11,G10,G30")>
+    <InlineData("4", False, "G40")>
+    <InlineData("", False, "G11,G10,G30,G40")>
     Public Sub ListProductGroupByGroupOfShop_ListsTheGroupsOfTheMasterShops(ByVal shops As String, ByVal deleted As Boolean, ByVal expected As String)
         SaveProducts()
         Assert.Equal(expected, Codes(ReportShareSQL.ListProductGroupByGroupOfShop(DbUtil, Cnn, shops, deleted), "ProductGroupCode"))
@@ -42,7 +45,7 @@ Public Class ProductFilterTests
     Public Sub ListProductGroupByShop_ListsOneShopOrEveryShop()
         SaveProducts()
         Assert.Equal("G11,G10", Codes(ReportShareSQL.ListProductGroupByShop(DbUtil, Cnn, 2, False), "ProductGroupCode"))
-        Assert.Equal("G11,G10,G30", Codes(ReportShareSQL.ListProductGroupByShop(DbUtil, Cnn, 0, False), "ProductGroupCode"))
+        Assert.Equal("G11,G10,G30,G40", Codes(ReportShareSQL.ListProductGroupByShop(DbUtil, Cnn, 0, False), "ProductGroupCode"))
     End Sub
 
     <Fact>
