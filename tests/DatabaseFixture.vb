@@ -116,3 +116,18 @@ Public MustInherit Class DatabaseTest
         End Get
     End Property
 End Class
+
+Public Module ReportCells
+    ''' <summary>The texts of a report's cells, each closed by "|" (empty cells give "||").</summary>
+    Public Function Cells(ByVal html As String) As String
+        Dim text As String = System.Text.RegularExpressions.Regex.Replace(html, "</t[dh]>", "|")
+        text = System.Text.RegularExpressions.Regex.Replace(text, "<[^>]*>", "")
+        Return "|" & System.Net.WebUtility.HtmlDecode(text).Replace("  ", " ")
+    End Function
+
+    ''' <summary>The texts of a report's cells, trimmed, each after a "|": "|P11 : Coffee|50.00|3".</summary>
+    Public Function CellTexts(ByVal html As String) As String
+        Dim rx = Function(input As String, pattern As String, replacement As String) System.Text.RegularExpressions.Regex.Replace(input, pattern, replacement)
+        Return rx(rx(rx(html, "<t[dh][^>]*>", "|"), "<[^>]*>", ""), "\s*\|\s*", "|")
+    End Function
+End Module

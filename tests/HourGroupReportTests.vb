@@ -45,7 +45,7 @@ Public Class HourGroupReportTests
     Public Sub ByBill_SumsEachHourGroupByDayAndOverTheRange()
         SaveBillRows()
 
-        Dim text As String = Cells(Run(True, False, True, 0, 7, 0, ""))
+        Dim text As String = CellTexts(Run(True, False, True, 0, 7, 0, ""))
 
         ' Morning and Evening of the 5th and the 6th, the two summaries, then All.
         Assert.StartsWith("|S01|วันที่|05/03/2024|06/03/2024|Summary|Main|เวลา|Morning|Evening|Morning|Evening|Morning|Evening|All" & _
@@ -74,7 +74,7 @@ Public Class HourGroupReportTests
 
         Assert.Equal("</table>", Run(True, False, False, 0, 6, 0, "7"))
         Assert.Equal("|S01|วันที่|05/03/2024|Summary|Main|เวลา|Evening|Evening|All||จำนวนเงิน|0.00|0.00|0.00||จำนวนบิล(TC)|0|0|0" & _
-                     "||จำนวนลูกค้า|0|0|0||Avg. Spending/Bills|||||Avg. Check|||||Avg. Spending/Head|||", Cells(Run(True, False, False, 2, 6, 0, "1")))
+                     "||จำนวนลูกค้า|0|0|0||Avg. Spending/Bills|||||Avg. Check|||||Avg. Spending/Head|||", CellTexts(Run(True, False, False, 2, 6, 0, "1")))
     End Sub
 
     <Theory>
@@ -90,7 +90,7 @@ Public Class HourGroupReportTests
                       "OrderStatusID", 1, "Amount", row(3), "SalePrice", row(4), "TotalRetailPrice", row(5))
         Next
 
-        Dim text As String = Cells(Run(False, True, False, 0, 6, viewOption, "1"))
+        Dim text As String = CellTexts(Run(False, True, False, 0, 6, viewOption, "1"))
 
         Assert.Equal("|S01|Main|" & period & "|05/03/2024||Morning|Evening|กลุ่ม|หมวด|รหัสสินค้า|ชื่อสินค้า|ราคา|Qty.|SalePrice|Qty.|SalePrice" & _
                      "|Drinks|Hot|P1|Tea|50.00|3|135.00|-|-|Drinks|Hot|P2|Cake|100.00|-|-|3|300.00||Summary :||3|135.00|3|300.00", text)

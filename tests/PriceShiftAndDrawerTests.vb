@@ -32,7 +32,7 @@ Public Class PriceShiftAndDrawerTests
                   "StartTime", New DateTime(2024, 3, 5, 8, 0, 0), "EndTime", New DateTime(2024, 3, 5, 12, 0, 0))
         Dim report As New BackOfficeReport()
 
-        Dim text As String = Cells(report.PriceShiftReport_CreateReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "1", "50", "", "", "", Db.LangPath, 1))
+        Dim text As String = CellTexts(report.PriceShiftReport_CreateReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "1", "50", "", "", "", Db.LangPath, 1))
 
         Assert.StartsWith("|1)|A07|Ann Lee|S01 Main|1|2|66.67 %|500.00|50.00 %|2)|B08|Bob Kim|S01 Main|0|1|33.33 %|500.00|50.00 %|", text)
         Assert.EndsWith(" :|1|3|100.00 %|1,000.00|100.00 %", text)
@@ -98,8 +98,8 @@ Public Class PriceShiftAndDrawerTests
         Dim all As String = report.ManualOpenCashDrawerReport(Cnn, "", "", 1, "'2024-03-01'", "'2024-04-01'", "", Db.LangPath)
         Dim none As String = report.ManualOpenCashDrawerReport(Cnn, "", "", 1, "'2024-04-01'", "'2024-05-01'", "", Db.LangPath)
 
-        Assert.Equal("|1|S01 - Main|POS-3|A07 - Ann  Lee|5 March 2024 10:15:00|Change &lt;coins&gt;", Cells(html))
-        Assert.EndsWith("|2|S02 - Mall||-|9 March 2024 09:00:00|Mall drawer", Cells(all))
+        Assert.Equal("|1|S01 - Main|POS-3|A07 - Ann  Lee|5 March 2024 10:15:00|Change &lt;coins&gt;", CellTexts(html))
+        Assert.EndsWith("|2|S02 - Mall||-|9 March 2024 09:00:00|Mall drawer", CellTexts(all))
         Assert.Equal("", none)
     End Sub
 End Class

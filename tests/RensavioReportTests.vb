@@ -131,12 +131,3 @@ Public Class RensavioReportTests
     End Sub
 
 End Class
-
-''' <summary>The texts of the cells of a report, each closed by "|" (empty cells give "||").</summary>
-Public Module ReportCells
-    Public Function Cells(ByVal html As String) As String
-        Dim text As String = System.Text.RegularExpressions.Regex.Replace(html, "</t[dh]>", "|")
-        text = System.Text.RegularExpressions.Regex.Replace(text, "<[^>]*>", "")
-        Return "|" & System.Net.WebUtility.HtmlDecode(text).Replace("  ", " ")
-    End Function
-End Module

@@ -39,7 +39,7 @@ Public Class SaleByProductTests
     <Fact>
     Public Sub SaleByProduct_GroupedBySaleDate_ShowsEachDayAndTheSummaries()
         SaveSales()
-        Dim text As String = Cells(New BackOfficeReport().SaleByProduct_New(Cnn, "gray", "admin", 1, StartDate, EndDate, 1, "", "", "", Db.LangPath))
+        Dim text As String = CellTexts(New BackOfficeReport().SaleByProduct_New(Cnn, "gray", "admin", 1, StartDate, EndDate, 1, "", "", "", Db.LangPath))
 
         Assert.Contains("|G1 : Drinks|D1 : Hot|P11 : Coffee|05/03/2024|50.00|2|100.00|10.00|90.00|06/03/2024|50.00|1|50.00|0.00|50.00" & _
                         "|Summary|3|150.00|10.00|140.00|P12 : Tea|05/03/2024|40.00|1|40.00|0.00|40.00|Summary|1|40.00|0.00|40.00" & _
@@ -50,7 +50,7 @@ Public Class SaleByProductTests
     <Fact>
     Public Sub SaleByProduct_WithPercentageColumns_ShowsMenuAndSaleMixInTheGroup()
         SaveSales()
-        Dim text As String = Cells(New BackOfficeReport().SaleByProduct_New(Cnn, "gray", "admin", 1, StartDate, EndDate, 1, "1", "", "", False, 1, Db.LangPath))
+        Dim text As String = CellTexts(New BackOfficeReport().SaleByProduct_New(Cnn, "gray", "admin", 1, StartDate, EndDate, 1, "1", "", "", False, 1, Db.LangPath))
 
         Assert.Contains("|P11 : Coffee|50.00|3|150.00|10.00|140.00|0.75|0.78|P12 : Tea|40.00|1|40.00|0.00|40.00|0.25|0.22" & _
                         "|Summary Dept : D1 : Hot|4|190.00|10.00|180.00|1.00|1.00|Summary Group : G1 : Drinks|4|190.00|10.00|180.00|1.00|1.00" & _
@@ -71,7 +71,7 @@ Public Class SaleByProductTests
     Public Sub SaleByProductGroupDept_SumsEachDeptByDayOverTheShops()
         SaveSales()
         SaveLine(7, 1, 5, 12, 2, 60, 0, 5)
-        Dim text As String = Cells(New BackOfficeReport().SaleByProductGroupDept_New(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", Db.LangPath))
+        Dim text As String = CellTexts(New BackOfficeReport().SaleByProductGroupDept_New(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", Db.LangPath))
 
         Assert.Equal("|G1 : Drinks|D1 : Hot|05/03/2024|7|340.00|30.00|310.00|06/03/2024|1|50.00|0.00|50.00|Summary Dept : D1 : Hot|8|390.00|30.00|360.00" & _
                      "|* D1 : Hot|05/03/2024|2|60.00|60.00|0.00|Summary Dept : * D1 : Hot|2|60.00|60.00|0.00" & _
@@ -81,7 +81,7 @@ Public Class SaleByProductTests
     <Fact>
     Public Sub SaleByProductNoodle_RepeatsTheNamesOnEachRow()
         SaveSales()
-        Dim text As String = Cells(New BackOfficeReport().SaleByProduct_New_Noodle(Cnn, "gray", "admin", 1, StartDate, EndDate, 1, "", "", "11, 21", Db.LangPath))
+        Dim text As String = CellTexts(New BackOfficeReport().SaleByProduct_New_Noodle(Cnn, "gray", "admin", 1, StartDate, EndDate, 1, "", "", "11, 21", Db.LangPath))
 
         Assert.Equal("|G1 : Drinks|G1 : Drinks|D1 : Hot|P11 : Coffee|05/03/2024|50.00|3|150.00|10.00|140.00|Summary Group : G1 : Drinks|3|150.00|10.00|140.00" & _
                      "|G2 : Food|G2 : Food|D2 : Rice|P21 : Rice|05/03/2024|50.00|3|150.00|0.00|150.00|Summary Group : G2 : Food|3|150.00|0.00|150.00" & _
@@ -93,22 +93,14 @@ Public Class SaleByProductTests
         SaveSales()
         Dim report As New BackOfficeReport()
 
-        Dim text As String = Cells(report.SaleByProduct_NewForAllShop(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", "", Db.LangPath))
+        Dim text As String = CellTexts(report.SaleByProduct_NewForAllShop(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", "", Db.LangPath))
         Assert.Contains("|||Main|Mall|All Shop|Product|Avg. Price/Unit|Qty.|Net Price|Qty.|Net Price|Qty.|Net Price|G1 : Drinks|D1 : Hot" & _
                         "|P11 : Coffee|50|3|140.00|4|180.00|7|320.00|P12 : Tea|40|1|40.00|0|0.00|1|40.00" & _
                         "|Summary Dept : D1 : Hot|4|180.00|4|180.00|8|360.00|Summary Group : G1 : Drinks|4|180.00|4|180.00|8|360.00" & _
                         "|Grand Summary :|4|180.00|4|180.00|8|360.00", text)
 
-        text = Cells(report.SaleByProduct_NewForAllShop(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", "", 1, Db.LangPath))
+        text = CellTexts(report.SaleByProduct_NewForAllShop(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", "", 1, Db.LangPath))
         Assert.Contains("|P11 : Coffee|50|3|140.00|0.75|0.78|4|180.00|1.00|1.00|7|320.00|0.88|0.89" & _
                         "|P12 : Tea|40|1|40.00|0.25|0.22|0|0.00|0.00|0.00|1|40.00|0.13|0.11", text)
     End Sub
 End Class
-
-Friend Module HtmlCellText
-    ''' <summary>The report's cells as text, each after a "|": "|P11 : Coffee|50.00|3".</summary>
-    Friend Function Cells(ByVal html As String) As String
-        Dim rx = Function(input As String, pattern As String, replacement As String) System.Text.RegularExpressions.Regex.Replace(input, pattern, replacement)
-        Return rx(rx(rx(html, "<t[dh][^>]*>", "|"), "<[^>]*>", ""), "\s*\|\s*", "|")
-    End Function
-End Module
