@@ -44,15 +44,7 @@ Namespace Global.BackOfficeClass
                     "From StaffRoleAccess sa INNER JOIN ProductLevel pl ON sa.ProductLevelID = pl.ProductLevelID " & _
                     "Where sa.StaffRoleID = @StaffRoleID AND pl.Deleted = 0 AND (@ProductLevelID = -999 OR pl.ProductLevelID = @ProductLevelID) " & _
                     "Order By pl.ProductLevelCode"
-                Dim dt As New DataTable
-                Using cmd As New MySqlCommand(sql, objCnn)
-                    cmd.Parameters.AddWithValue("@StaffRoleID", staffRoleID)
-                    cmd.Parameters.AddWithValue("@ProductLevelID", productLevelID)
-                    Using da As New MySqlDataAdapter(cmd)
-                        da.Fill(dt)
-                    End Using
-                End Using
-                Return dt
+                Return New POSMySQL.POSControl.CDBUtil().List(sql, objCnn, "@StaffRoleID", staffRoleID, "@ProductLevelID", productLevelID)
             End Function
 
         End Class

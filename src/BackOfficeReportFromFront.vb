@@ -63,7 +63,7 @@ Module BackOfficeReportFromFront
                 " AND se.SessionDate < " & endSessionDate
 
             AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.TextSingleColumn, "End Day Session Report", "", True)
-            dtData = ListForShop("Select ProductLevelCode, ProductLevelName From ProductLevel Where ProductLevelID = @ShopID", shopID, objCnn)
+            dtData = dbUtil.List("Select ProductLevelCode, ProductLevelName From ProductLevel Where ProductLevelID = @ShopID", objCnn, "@ShopID", shopID)
             If dtData.Rows.Count > 0 Then
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.TextSingleColumn, "Shop: " & dtData.Rows(0)("ProductLevelCode") & " " & dtData.Rows(0)("ProductLevelName"), "", True)
             End If
@@ -79,7 +79,7 @@ Module BackOfficeReportFromFront
                     "IFNULL(Sum(ot.ReceiptPayPrice), 0) as ReceiptPayPrice " & _
                     "From SessionEnquiry se INNER JOIN OrderTransaction ot ON ot.SessionID = se.SessionID AND ot.ComputerID = se.ComputerID AND ot.ShopID = se.ShopID " & _
                     strSessionWhere & " AND ot.TransactionStatusID = " & POSDBSQLFront.TransactionStatus.SALE
-                dtData = ListForShop(strSQL, shopID, objCnn)
+                dtData = dbUtil.List(strSQL, objCnn, "@ShopID", shopID)
 
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.EmptyRow, "", "", False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.TextSingleColumn, "Sale", "", True)
@@ -95,7 +95,7 @@ Module BackOfficeReportFromFront
                     "INNER JOIN PayType pt ON pd.PayTypeID = pt.TypeID " & _
                     strSessionWhere & " AND ot.TransactionStatusID = " & POSDBSQLFront.TransactionStatus.SALE & _
                     " Group By pt.TypeID, pt.DisplayName, pt.PayTypeOrdering Order By pt.PayTypeOrdering, pt.TypeID "
-                dtData = ListForShop(strSQL, shopID, objCnn)
+                dtData = dbUtil.List(strSQL, objCnn, "@ShopID", shopID)
 
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.EmptyRow, "", "", False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.TextSingleColumn, "Payment", "", True)
@@ -105,7 +105,7 @@ Module BackOfficeReportFromFront
             End If
 
             If withNonSale = True Then
-                dtData = ListForShop("Select IFNULL(Sum(se.OpenSessionAmount), 0) as OpenSessionAmount From SessionEnquiry se " & strSessionWhere, shopID, objCnn)
+                dtData = dbUtil.List("Select IFNULL(Sum(se.OpenSessionAmount), 0) as OpenSessionAmount From SessionEnquiry se " & strSessionWhere, objCnn, "@ShopID", shopID)
 
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.EmptyRow, "", "", False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.TextSingleColumn, "Non Sale", "", True)
@@ -116,7 +116,7 @@ Module BackOfficeReportFromFront
                     "IFNULL(Sum(CASE WHEN co.CashMovement = 1 THEN co.TotalCashOutPrice END), 0) as CashOut " & _
                     "From SessionEnquiry se INNER JOIN CashOutOrderTransaction co ON co.SessionID = se.SessionID AND co.ComputerID = se.ComputerID AND co.ShopID = se.ShopID " & _
                     strSessionWhere & " AND co.TransactionStatusID = " & BackOfficeClass.ReportTransactionStatus.Valid
-                dtData = ListForShop(strSQL, shopID, objCnn)
+                dtData = dbUtil.List(strSQL, objCnn, "@ShopID", shopID)
 
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "Cash In", MoneyText(dtData.Rows(0)("CashIn"), objCultureInfo), False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "Cash Out", MoneyText(dtData.Rows(0)("CashOut"), objCultureInfo), False)
@@ -127,17 +127,6 @@ Module BackOfficeReportFromFront
             errMsg = ex.Message
             Return False
         End Try
-    End Function
-
-    Private Function ListForShop(ByVal strSQL As String, ByVal shopID As Integer, ByVal objCnn As MySqlConnection) As DataTable
-        Dim dt As New DataTable
-        Using cmd As New MySqlCommand(strSQL, objCnn)
-            cmd.Parameters.AddWithValue("@ShopID", shopID)
-            Using da As New MySqlDataAdapter(cmd)
-                da.Fill(dt)
-            End Using
-        End Using
-        Return dt
     End Function
 
     Private Function MoneyText(ByVal value As Object, ByVal objCultureInfo As Globalization.CultureInfo) As String

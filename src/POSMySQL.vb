@@ -12,8 +12,19 @@ Namespace Global.POSMySQL.POSControl
         ''' error is thrown to the caller.
         ''' </summary>
         Public Function List(ByVal sql As String, ByVal objCnn As MySqlConnection) As DataTable
+            Return List(sql, objCnn, New Object() {})
+        End Function
+
+        ''' <summary>
+        ''' The same for a query whose values come as parameters, given as name and value pairs:
+        ''' List("... Where ShopID = @ShopID", objCnn, "@ShopID", 2).
+        ''' </summary>
+        Friend Function List(ByVal sql As String, ByVal objCnn As MySqlConnection, ByVal ParamArray namesAndValues() As Object) As DataTable
             Dim dt As New DataTable
             Using cmd As New MySqlCommand(sql, objCnn)
+                For i As Integer = 0 To namesAndValues.Length - 1 Step 2
+                    cmd.Parameters.AddWithValue(CStr(namesAndValues(i)), namesAndValues(i + 1))
+                Next
                 Using da As New MySqlDataAdapter(cmd)
                     da.Fill(dt)
                 End Using

@@ -402,14 +402,7 @@ Public Class ReportShareSQL
     Public Shared Function ListInventory(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal staffID As Integer) As DataTable
         Dim sql As String = "Select pl.* From Staffs s INNER JOIN StaffRoleAccess sa ON sa.StaffRoleID = s.StaffRoleID INNER JOIN ProductLevel pl ON pl.ProductLevelID = sa.ProductLevelID " & _
             "Where s.StaffID = @StaffID AND pl.Deleted = 0 Order By pl.ProductLevelCode "
-        Dim result As New DataTable
-        Using cmd As New MySqlCommand(sql, objCnn)
-            cmd.Parameters.AddWithValue("@StaffID", staffID)
-            Using da As New MySqlDataAdapter(cmd)
-                da.Fill(result)
-            End Using
-        End Using
-        Return result
+        Return dbUtil.List(sql, objCnn, "@StaffID", staffID)
     End Function
 
     'Purpose: List Prefinish Material Group

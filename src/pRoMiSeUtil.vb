@@ -71,13 +71,7 @@ Namespace Global.pRoMiSeUtil
         ''' read. A language with no row, or a format left empty, keeps what fmt holds.
         ''' </summary>
         Public Function FormatParam(ByVal fmt As FormatClass, ByVal langID As Integer, ByVal objCnn As MySqlConnection) As DataTable
-            Dim dt As New DataTable
-            Using cmd As New MySqlCommand("Select * From Languages Where LangID = @LangID", objCnn)
-                cmd.Parameters.AddWithValue("@LangID", langID)
-                Using da As New MySqlDataAdapter(cmd)
-                    da.Fill(dt)
-                End Using
-            End Using
+            Dim dt As DataTable = New POSMySQL.POSControl.CDBUtil().List("Select * From Languages Where LangID = @LangID", objCnn, "@LangID", langID)
             If dt.Rows.Count = 0 Then Return dt
 
             Dim row As DataRow = dt.Rows(0)
