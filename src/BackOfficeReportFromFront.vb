@@ -74,7 +74,7 @@ Module BackOfficeReportFromFront
                 CDate(dtData.Rows(0)("EndDate")).AddDays(-1).ToString(FormatObject.DateFormat, objCultureInfo), "", True)
 
             If withSale = True Then
-                strSQL = "Select IFNULL(Sum(ot.ReceiptTotalAmount), 0) as ReceiptTotalAmount, IFNULL(Sum(ot.ReceiptDiscount), 0) as ReceiptDiscount, " & _
+                strSQL = "Select IFNULL(Sum(ot.ReceiptSalePrice), 0) as ReceiptSalePrice, IFNULL(Sum(ot.ReceiptDiscount), 0) as ReceiptDiscount, " & _
                     "IFNULL(Sum(ot.ServiceCharge), 0) as ServiceCharge, IFNULL(Sum(ot.TransactionVAT), 0) as TransactionVAT, " & _
                     "IFNULL(Sum(ot.ReceiptPayPrice), 0) as ReceiptPayPrice " & _
                     "From SessionEnquiry se INNER JOIN OrderTransaction ot ON ot.SessionID = se.SessionID AND ot.ComputerID = se.ComputerID AND ot.ShopID = se.ShopID " & _
@@ -83,7 +83,7 @@ Module BackOfficeReportFromFront
 
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.EmptyRow, "", "", False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.TextSingleColumn, "Sale", "", True)
-                AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "Total Sale", MoneyText(dtData.Rows(0)("ReceiptTotalAmount"), objCultureInfo), False)
+                AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "Total Sale", MoneyText(dtData.Rows(0)("ReceiptSalePrice"), objCultureInfo), False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "Discount", MoneyText(dtData.Rows(0)("ReceiptDiscount"), objCultureInfo), False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "Service Charge", MoneyText(dtData.Rows(0)("ServiceCharge"), objCultureInfo), False)
                 AddLine(lines, FrontReportForBackOffice_Data.ReportLineType.LeftRemarkText, "VAT", MoneyText(dtData.Rows(0)("TransactionVAT"), objCultureInfo), False)

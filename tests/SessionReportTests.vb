@@ -5,10 +5,10 @@ Public Class SessionReportTests
         MyBase.New(fixture)
     End Sub
 
-    Private Sub SaveReceipt(ByVal sessionID As Integer, ByVal transactionID As Integer, ByVal statusID As Integer, ByVal total As Decimal, ByVal discount As Decimal, _
+    Private Sub SaveReceipt(ByVal sessionID As Integer, ByVal transactionID As Integer, ByVal statusID As Integer, ByVal salePrice As Decimal, ByVal discount As Decimal, _
         ByVal serviceCharge As Decimal, ByVal vat As Decimal, ByVal payPrice As Decimal, ByVal payTypeID As Integer)
         Db.Insert("OrderTransaction", "TransactionID", transactionID, "ComputerID", 1, "ShopID", 11, "SessionID", sessionID, "TransactionStatusID", statusID, _
-            "ReceiptTotalAmount", total, "ReceiptDiscount", discount, "ServiceCharge", serviceCharge, "TransactionVAT", vat, "ReceiptPayPrice", payPrice)
+            "ReceiptSalePrice", salePrice, "ReceiptTotalAmount", transactionID + 2, "ReceiptDiscount", discount, "ServiceCharge", serviceCharge, "TransactionVAT", vat, "ReceiptPayPrice", payPrice)
         Db.Insert("PayDetail", "TransactionID", transactionID, "ComputerID", 1, "PayTypeID", payTypeID, "Amount", payPrice)
     End Sub
 
