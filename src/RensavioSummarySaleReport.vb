@@ -153,9 +153,9 @@ Module RensavioSummarySaleReport
 
                 ' The -1 entry is added last and must stay last. In the date loop, dept
                 ' entries before it build newDeptQty and newDeptPrice, and reaching -1 writes
-                ' those sums as the group total. It is added only when the group has more than
-                ' one dept entry.
-                If groupSummary.ProductDeptList.Count > 1 Then
+                ' those sums as the group total. It is added whenever the group has a dept
+                ' entry, so that a group with one dept counts in the totals too.
+                If groupSummary.ProductDeptList.Count > 0 Then
                     strSelect = RetreiveLanguageText(dtLanguage, 6, LangField, "Total") & " " & groupSummary.ProductGroupName
                     groupSummary.ProductDeptList.Add(RensavioSaleDeptSummary_Data.NewSaleDeptSummary(-1, strSelect))
                 End If

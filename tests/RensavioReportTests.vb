@@ -106,6 +106,23 @@ Public Class RensavioReportTests
     End Sub
 
     <Fact>
+    Public Sub PasteReport_CountsAGroupWithOneMappedDeptInTheTotals()
+        Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One")
+        SaveMapping(1, "Food", 1, {10})
+        SaveMapping(2, "Beverage", 1, {20}, 1)
+        Db.Insert("CustomReport_MappingProductDept", "NewProductDeptID", 5, "NewProductDeptName", "Wine", "NewProductGroupID", 2)
+        Db.Insert("CustomReport_MappingProductDeptDetail", "NewProductDeptID", 5, "ProductDeptID", 20)
+        Db.Insert("CustomReport_PasteCompareSaleGroupColumn", "MappingProductGroupID", 2, "CompareWithMappingProductGroupID", 1, "DisplayName", "Bev/Food")
+        SaveSale(1, 1, 2, 10D, 1.3D)
+        SaveLine(1, 1, 100, 1D, "SalePrice", 50D)
+        SaveLine(1, 2, 200, 1D, "SalePrice", 70D)
+
+        Dim html As String = Cells(New BackOfficeReport().RensavioPasteSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 7), "1", Db.LangPath, "1"))
+        Assert.StartsWith("|Date|Food|Beverage|Total Revenue|Service Charge|VAT|Total Sale|Bev/Food|Sale Analysis||||Wine|Total Beverage|", html)
+        Assert.Contains("|05/03/2024|50.00|70.00|70.00|120.00|10.00|1.30|131.30|1.40|", html)
+    End Sub
+
+    <Fact>
     Public Sub CyterenReport_SplitsDineInAndWineBarSales()
         Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One")
         SaveMapping(11, "Retail Food", 11, {10})
