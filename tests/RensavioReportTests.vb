@@ -81,16 +81,21 @@ Public Class RensavioReportTests
         Db.Insert("OrderDetail", values.ToArray())
     End Sub
 
-    <Fact>
-    Public Sub PasteReport_SumsGroupsDeptsServiceChargeVATAndOCEntByDate()
+    ''' <summary>Shop 1, the Food group (dept 10) and the Beverage group split by dept, with dept 20 mapped to Wine, compared as Bev/Food.</summary>
+    Private Sub SavePasteGroups(ByVal beverageDeptIDs() As Integer)
         Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One")
         SaveMapping(1, "Food", 1, {10})
-        SaveMapping(2, "Beverage", 1, {20, 21}, 1)
-        SaveMapping(3, "OC", 2, {30})
-        SaveMapping(4, "Ent", 3, {40})
+        SaveMapping(2, "Beverage", 1, beverageDeptIDs, 1)
         Db.Insert("CustomReport_MappingProductDept", "NewProductDeptID", 5, "NewProductDeptName", "Wine", "NewProductGroupID", 2)
         Db.Insert("CustomReport_MappingProductDeptDetail", "NewProductDeptID", 5, "ProductDeptID", 20)
         Db.Insert("CustomReport_PasteCompareSaleGroupColumn", "MappingProductGroupID", 2, "CompareWithMappingProductGroupID", 1, "DisplayName", "Bev/Food")
+    End Sub
+
+    <Fact>
+    Public Sub PasteReport_SumsGroupsDeptsServiceChargeVATAndOCEntByDate()
+        SavePasteGroups({20, 21})
+        SaveMapping(3, "OC", 2, {30})
+        SaveMapping(4, "Ent", 3, {40})
         SaveSale(1, 1, 2, 10D, 14D)
         SaveLine(1, 1, 100, 1D, "SalePrice", 107D, "VATType", 1, "VATPercent", 7D)
         SaveLine(1, 2, 200, 2D, "SalePrice", 50D, "VATType", 2, "VATPercent", 7D)
@@ -107,12 +112,7 @@ Public Class RensavioReportTests
 
     <Fact>
     Public Sub PasteReport_CountsAGroupWithOneMappedDeptInTheTotals()
-        Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One")
-        SaveMapping(1, "Food", 1, {10})
-        SaveMapping(2, "Beverage", 1, {20}, 1)
-        Db.Insert("CustomReport_MappingProductDept", "NewProductDeptID", 5, "NewProductDeptName", "Wine", "NewProductGroupID", 2)
-        Db.Insert("CustomReport_MappingProductDeptDetail", "NewProductDeptID", 5, "ProductDeptID", 20)
-        Db.Insert("CustomReport_PasteCompareSaleGroupColumn", "MappingProductGroupID", 2, "CompareWithMappingProductGroupID", 1, "DisplayName", "Bev/Food")
+        SavePasteGroups({20})
         SaveSale(1, 1, 2, 10D, 1.3D)
         SaveLine(1, 1, 100, 1D, "SalePrice", 50D)
         SaveLine(1, 2, 200, 1D, "SalePrice", 70D)
