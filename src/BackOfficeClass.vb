@@ -4,7 +4,7 @@ Namespace Global.BackOfficeClass
 
     ''' <summary>
     ''' The viewOption of the cash in/out report: a line a receipt (all, by month, by year, by
-    ''' date), or monthly sums.
+    ''' date), monthly sums, or, for any other value, daily sums.
     ''' </summary>
     Public Enum ViewCashInOutByType As Integer
         ByAll = 0

@@ -145,11 +145,12 @@ Public Class BackOfficeReport
 
                         strTransactionStatusSQL = " AND ot.TransactionStatusID = " & ReportTransactionStatus.Valid & " "
 
-                        strSQL = "Select pl.ProductLevelCode, pl.ProductLevelName, ot.CashOutDate, ot.CashMovement, " _
+                        strSQL = "Select ot.ShopID, pl.ProductLevelCode, pl.ProductLevelName, ot.CashOutDate, ot.CashMovement, " _
+                        & "Month(ot.CashOutDate) as CashOutMonth, Year(ot.CashOutDate) as CashOutYear, " _
                         & "Sum(ot.TotalCashOutPrice) as TotalCashOutPrice From CashOutOrderTransaction ot " _
                         & "INNER JOIN ProductLevel pl ON ot.ShopID = pl.ProductLevelID Where ot.CashOutDate >= " & StartDate _
                         & " AND ot.CashOutDate < " & EndDate & strGroupOfShopID & strTransactionStatusSQL _
-                        & " Group By pl.ProductLevelCode, pl.ProductLevelName, ot.CashOutDate, ot.CashMovement " _
+                        & " Group By ot.ShopID, pl.ProductLevelCode, pl.ProductLevelName, ot.CashOutDate, ot.CashMovement " _
                         & " Order By pl.ProductLevelCode, pl.ProductLevelName, ot.CashOutDate "
 
                 End Select
@@ -231,7 +232,7 @@ Public Class BackOfficeReport
         strReport = New StringBuilder
 
         Select Case viewOption
-            Case ViewCashInOutByType.ByMonthSummary
+            Case Is < ViewCashInOutByType.ByAll, Is > ViewCashInOutByType.ByDate
                 Dim subMonthTotal As Decimal
                 Dim subYearTotal As Decimal
                 Dim subMonthTotalOut As Decimal
@@ -261,7 +262,8 @@ Public Class BackOfficeReport
                         subTotalLine = True
                         subTotalShopLine = True
                     ElseIf savedCashOutMonth <> dtCashInOut.Rows(y)("CashOutMonth") _
-                      Or savedCashOutYear <> dtCashInOut.Rows(y)("CashOutYear") Then
+                      Or savedCashOutYear <> dtCashInOut.Rows(y)("CashOutYear") _
+                      Or (viewOption <> ViewCashInOutByType.ByMonthSummary AndAlso dateCashOut <> dtCashInOut.Rows(y)("CashOutDate")) Then
                         subTotalLine = True
                         subTotalShopLine = False
                     Else
@@ -273,6 +275,7 @@ Public Class BackOfficeReport
                         dtmSearchDateShow = New DateTime(savedCashOutYear, savedCashOutMonth, 1)
 
                         strSearchDateShow = Format(dtmSearchDateShow, "MMMM yyyy")
+                        If viewOption <> ViewCashInOutByType.ByMonthSummary Then strSearchDateShow = dateCashOut.ToString(FormatObject.FullDateFormat, objCultureInfo)
                         strDateCashOut = strSearchDateShow
 
                         strReport.Append("<tr bgColor=""white"">")
@@ -331,6 +334,7 @@ Public Class BackOfficeReport
 
                     savedCashOutMonth = dtCashInOut.Rows(y)("CashOutMonth")
                     savedCashOutYear = dtCashInOut.Rows(y)("CashOutYear")
+                    If viewOption <> ViewCashInOutByType.ByMonthSummary Then dateCashOut = dtCashInOut.Rows(y)("CashOutDate")
                     savedShopID = dtCashInOut.Rows(y)("ShopID")
 
                 Next y

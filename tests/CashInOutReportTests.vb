@@ -89,6 +89,19 @@ Public Class CashInOutReportTests
     End Sub
 
     <Fact>
+    Public Sub ByDaySummary_AnyOtherViewOption_SumsOutAndInOfEachDayAndShop()
+        SaveShopsAndReceipts()
+        SaveReceipt(7, 1, New Date(2024, 1, 6), 1, 2, 10, 20D)
+        Dim html As String = Report(True, 0, 5, 0)
+
+        AssertCells(html, "5 January 2024", "0.00", "100.50")
+        AssertCells(html, "6 January 2024", "-1,234.00", "20.00")
+        AssertCells(html, "Summary Shop One", "-1,234.00", "120.50")
+        AssertCells(html, "7 February 2024", "0.00", "7.00")
+        AssertCells(html, "Summary", "-1,234.00", "127.50")
+    End Sub
+
+    <Fact>
     Public Sub ByCashOutProduct_TotalsEachDeptAndOtherForProductsWithoutDept()
         SaveShopsAndReceipts()
         Dim html As String = Report(False, 0, BackOfficeClass.ViewCashInOutByType.ByAll, 0)
