@@ -271,7 +271,7 @@ Module HourGroupReport
             Next
 
             strDateBuildText = RetreiveLanguageText(dt, 20, langText, "All")
-            strHourGroupBuild.Append("<td align=""center""  colspan=""" & cntHourGroup & """ class=""" & textClass & """>" & strDateBuildText & "</td>")
+            strHourGroupBuild.Append("<td align=""center"" class=""" & textClass & """>" & strDateBuildText & "</td>")
 
             Call HourGroupReportByShop_InsertTotalPriceBillAndAverage(textClass, "", ci, False, _
                                                                        netPriceTotal, QtyTC_Total, QtyCustomer_Total, strTotalPriceBuild, _
@@ -951,7 +951,7 @@ Module HourGroupReport
             While selectedDate < endDate
                 summaryText = selectedDate.ToString(FormatObject.DateFormat, ci)
 
-                strTopBuild.Append("<td align=""center"" colspan=""" & startIndex + endIndex & """ class=""" & textClass & """>" & summaryText & "</td>")
+                strTopBuild.Append("<td align=""center"" colspan=""" & startIndex * endIndex & """ class=""" & textClass & """>" & summaryText & "</td>")
                 For i = 0 To dtHourGroup.Rows.Count - 1
                     strTopBuild_2.Append("<td align=""center"" colspan=""" & startIndex & """ class=""" & textClass & """>" & dtHourGroup.Rows(i)("GroupName") & "</td>")
 

@@ -59,7 +59,7 @@ Friend Class ReportSQL
                 " " & strCon & " " & _
                 "Group by pl.ProductLevelCode, pl.ProductLevelName, sr.ShopID, sr.SaleDate, hs.GroupID, hs.GroupName, hs.Ordering, " & _
                 " sr.ProductGroupCode, sr.ProductGroupName, sr.ProductDeptCode, sr.ProductDeptName, sr.ProductCode, " & _
-                " sr.ProductName, sr.OtherFoodName, sr.VATType " & _
+                " sr.ProductName, sr.OtherFoodName, sr.VATType, sr.ProductSetType, sr.OrderStatusID " & _
                 "Order By SaleDate, ProductLevelCode, ProductLevelName, hs.Ordering, hs.GroupName, sr.GroupOrdering, sr.DeptOrdering, " & _
                 " sr.ProductGroupCode, sr.ProductDeptCode, sr.ProductCode, sr.ProductSetType, sr.OrderStatusID "
         Dim dt As DataTable = dbUtil.List(strSQL, objCnn)

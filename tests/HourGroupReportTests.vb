@@ -45,7 +45,8 @@ Public Class HourGroupReportTests
     Public Sub ByBill_SumsEachHourGroupByDayAndOverTheRange()
         SaveBillRows()
 
-        Dim text As String = CellTexts(Run(True, False, True, 0, 7, 0, ""))
+        Dim html As String = Run(True, False, True, 0, 7, 0, "")
+        Dim text As String = CellTexts(html)
 
         ' Morning and Evening of the 5th and the 6th, the two summaries, then All.
         Assert.StartsWith("|S01|วันที่|05/03/2024|06/03/2024|Summary|Main|เวลา|Morning|Evening|Morning|Evening|Morning|Evening|All" & _
@@ -53,6 +54,7 @@ Public Class HourGroupReportTests
                           "||จำนวนลูกค้า|6|8|2|0|8|8|16||Avg. Spending/Bills|2|2|2||2|2|2||Avg. Check|133.33|250.00|50.00||112.50|250.00|181.25" & _
                           "||Avg. Spending/Head|66.67|125.00|25.00||56.25|125.00|90.63", text)
         Assert.DoesNotContain("Closed", text)
+        Assert.Contains("<td align=""center"" class=""smallText"">All</td>", html)
     End Sub
 
     <Fact>
@@ -75,6 +77,20 @@ Public Class HourGroupReportTests
         Assert.Equal("</table>", Run(True, False, False, 0, 6, 0, "7"))
         Assert.Equal("|S01|วันที่|05/03/2024|Summary|Main|เวลา|Evening|Evening|All||จำนวนเงิน|0.00|0.00|0.00||จำนวนบิล(TC)|0|0|0" & _
                      "||จำนวนลูกค้า|0|0|0||Avg. Spending/Bills|||||Avg. Check|||||Avg. Spending/Head|||", CellTexts(Run(True, False, False, 2, 6, 0, "1")))
+    End Sub
+
+    <Fact>
+    Public Sub ByProduct_OneHourGroup_SpansEachDayOverTwoColumnsAndKeepsEachOrderStatusApart()
+        SaveShopAndHourGroups()
+        For Each row In {New Object() {1, 2D, 90D}, New Object() {5, 1D, 30D}}
+            Db.Insert("Summary_SaleHourlyProduct", "ShopID", 1, "DocType", 1, "SaleDate", New Date(2024, 3, 5), "Hourly", 8, _
+                      "ProductCode", "P1", "ProductName", "Tea", "OrderStatusID", row(0), "Amount", row(1), "SalePrice", row(2), "TotalPrice", row(2))
+        Next
+
+        Dim html As String = Run(False, True, False, 1, 6, 1, "1")
+
+        Assert.Contains("colspan=""2"" class=""smallText"">05/03/2024</td>", html)
+        Assert.Contains("|P1|Tea|0.00|2|90.00|||P1|Tea**|30.00|1|30.00|", CellTexts(html))
     End Sub
 
     <Theory>
