@@ -17,10 +17,11 @@ Namespace Global.PreGenDataSQL
         Public Const SUMMARY_FLEXIBLEPRODUCT As String = "20"
 
         ''' <summary>
-        ''' Refreshes, for the shops of shopIDList (SQL text, e.g. "1, 2") and the sale dates from
-        ''' startDate up to but not including endDate (MySQL date literals), the rows of the tables
-        ''' that summaryTypes names: the rows of that range are deleted, then computed again from
-        ''' OrderTransaction, OrderDetail and PayDetail, so a second run gives the same rows.
+        ''' Refreshes, for the shops of shopIDList (SQL text, e.g. "1, 2"; empty for every shop) and
+        ''' the sale dates from startDate up to but not including endDate (MySQL date literals), the
+        ''' rows of the tables that summaryTypes names: the rows of that range are deleted, then
+        ''' computed again from OrderTransaction, OrderDetail and PayDetail, so a second run gives
+        ''' the same rows.
         ''' </summary>
         Public Shared Sub PrepareSummaryDataForCreateSaleReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal staffRoleID As Integer, _
             ByVal summaryTypes As String, ByVal shopIDList As String, ByVal startDate As String, ByVal endDate As String)
@@ -28,8 +29,8 @@ Namespace Global.PreGenDataSQL
             For Each code As String In summaryTypes.Split(","c)
                 codes.Add(code.Trim())
             Next
-            Dim otCon As String = "ot.ShopID IN (" & shopIDList & ") AND ot.SaleDate >= " & startDate & " AND ot.SaleDate < " & endDate & " "
-            Dim sumCon As String = "ShopID IN (" & shopIDList & ") AND SaleDate >= " & startDate & " AND SaleDate < " & endDate & " "
+            Dim otCon As String = If(shopIDList = "", "", "ot.ShopID IN (" & shopIDList & ") AND ") & "ot.SaleDate >= " & startDate & " AND ot.SaleDate < " & endDate & " "
+            Dim sumCon As String = If(shopIDList = "", "", "ShopID IN (" & shopIDList & ") AND ") & "SaleDate >= " & startDate & " AND SaleDate < " & endDate & " "
             Dim strSQL As String
 
             If codes.Contains(SUMMARY_PRODUCT) Then

@@ -349,8 +349,13 @@ Friend Class ReportSQL
             dt = dbUtil.List(strSQL, objCnn)
         End If
 
-        strSQL = "Select ProductLevelID, ProductLevelCode, ProductLevelName From ProductLevel Where ProductLevelID IN (" & groupOfShopID & ") " & _
-                 "Order By ProductLevelCode, ProductLevelName "
+        strSQL = "Select ProductLevelID, ProductLevelCode, ProductLevelName From ProductLevel "
+        If groupOfShopID <> "" Then
+            strSQL &= "Where ProductLevelID IN (" & groupOfShopID & ") "
+        Else
+            strSQL &= "Where IsShop = 1 AND Deleted = 0 "
+        End If
+        strSQL &= "Order By ProductLevelCode, ProductLevelName "
         dtShopData = dbUtil.List(strSQL, objCnn)
 
         Return dt

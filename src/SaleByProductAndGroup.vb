@@ -865,7 +865,7 @@ Module SaleByProductAndGroup
                 Else
                     avgPricePerUnit = RVPOfOneByProduct / amountOfOneByProduct
                 End If
-                sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(avgPricePerUnit, FormatObject.QtyFormat) & "</td>")
+                sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(avgPricePerUnit, FormatObject.CurrencyFormat) & "</td>")
 
                 sb.Append(strGroupNetPrice.ToString)
                 sb.Append("</tr>")

@@ -72,6 +72,7 @@ Public Class SaleByProductTests
         SaveSales()
         SaveLine(7, 1, 5, 12, 2, 60, 0, 5)
         Dim text As String = CellTexts(New BackOfficeReport().SaleByProductGroupDept_New(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", Db.LangPath))
+        Assert.Equal(text, CellTexts(New BackOfficeReport().SaleByProductGroupDept_New(Cnn, "gray", "admin", 1, StartDate, EndDate, "", "1", "", Db.LangPath)))
 
         Assert.Equal("|G1 : Drinks|D1 : Hot|05/03/2024|7|340.00|30.00|310.00|06/03/2024|1|50.00|0.00|50.00|Summary Dept : D1 : Hot|8|390.00|30.00|360.00" & _
                      "|* D1 : Hot|05/03/2024|2|60.00|60.00|0.00|Summary Dept : * D1 : Hot|2|60.00|60.00|0.00" & _
@@ -95,12 +96,12 @@ Public Class SaleByProductTests
 
         Dim text As String = CellTexts(report.SaleByProduct_NewForAllShop(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", "", Db.LangPath))
         Assert.Contains("|||Main|Mall|All Shop|Product|Avg. Price/Unit|Qty.|Net Price|Qty.|Net Price|Qty.|Net Price|G1 : Drinks|D1 : Hot" & _
-                        "|P11 : Coffee|50|3|140.00|4|180.00|7|320.00|P12 : Tea|40|1|40.00|0|0.00|1|40.00" & _
+                        "|P11 : Coffee|50.00|3|140.00|4|180.00|7|320.00|P12 : Tea|40.00|1|40.00|0|0.00|1|40.00" & _
                         "|Summary Dept : D1 : Hot|4|180.00|4|180.00|8|360.00|Summary Group : G1 : Drinks|4|180.00|4|180.00|8|360.00" & _
                         "|Grand Summary :|4|180.00|4|180.00|8|360.00", text)
 
         text = CellTexts(report.SaleByProduct_NewForAllShop(Cnn, "gray", "admin", 1, StartDate, EndDate, "1, 2", "1", "", "", 1, Db.LangPath))
-        Assert.Contains("|P11 : Coffee|50|3|140.00|0.75|0.78|4|180.00|1.00|1.00|7|320.00|0.88|0.89" & _
-                        "|P12 : Tea|40|1|40.00|0.25|0.22|0|0.00|0.00|0.00|1|40.00|0.13|0.11", text)
+        Assert.Contains("|P11 : Coffee|50.00|3|140.00|0.75|0.78|4|180.00|1.00|1.00|7|320.00|0.88|0.89" & _
+                        "|P12 : Tea|40.00|1|40.00|0.25|0.22|0|0.00|0.00|0.00|1|40.00|0.13|0.11", text)
     End Sub
 End Class
