@@ -83,6 +83,7 @@ Module InventoryReportModule
             End If
 
             If showSumDif Then
+                strBuild.Append("<tr>")
                 strText = ""
                 strBuild.Append("<td align=""center"" class=""" & smallClass & """ bgcolor=""" & bgColor & """>" & strText & "</td>")
 

@@ -282,8 +282,8 @@ Module IxlaZoValueDesignReportModule
 
             End If
 
-            strLineTemplate.Append("</table>")
         End If ' If tblReportData.Rows.Count > 0 Then
+        strLineTemplate.Append("</table>")
 
 
         Return strLineTemplate.ToString

@@ -658,6 +658,7 @@ Module MemberStaffDiscountReportModule
         Catch ex As Exception
             sql = "Member Use In 1 Day Report Error At Step : " & stepString & " : " & ex.ToString
             POSDBSQLFront.POSUtilSQL.InsertErrorDetail(dbUtil, objCnn, sql)
+            dbUtil.sqlExecute("Drop Table If Exists MemberUseIn1Day" & strRunningID & ";", objCnn)
             Throw ex
         End Try
     End Function

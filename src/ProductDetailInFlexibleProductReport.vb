@@ -244,7 +244,7 @@ Module ProductDetailInFlexibleProductReport
 
         strReport.Append("<tr>")
         ' Title row of the summary, spanning the columns beneath it.
-        rowspanVal = 7
+        rowspanVal = 6
         _SetProductName = GetLanguageText(tblLanguage, 9, currentLang, "Product Set Summary")
         strReport.Append("<th align=""center"" colspan=""" & rowspanVal & """ class=""" & headerClass & """ bgcolor=""" & AdminBGColor & """>" & _SetProductName & "</th>") 'Set Poduct
         strReport.Append("</tr>")

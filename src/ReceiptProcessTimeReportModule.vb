@@ -422,7 +422,7 @@ Module ReceiptProcessTimeReportModule
         displayStr = GetLanguageText(dtProcessTimeLangData, 13, langText, "สรุปเวลาเฉลี่ย") & "(" & Format(totalBill, FormatObject.QtyFormat) & " " & GetLanguageText(dtProcessTimeLangData, 14, langText, "บิล") & ") "
         outputString.Append("<td colspan=""" & CStr(colspan) & """ align=""center"" class=""tdHeader"">" & displayStr & "</td>")
 
-        outputString.Append("<tr>")
+        outputString.Append("</tr>")
 
         outputString.Append("<tr bgColor=""white"">")
         displayStr = GetLanguageText(dtProcessTimeLangData, 8, langText, "Total Bill Time")

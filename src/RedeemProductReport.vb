@@ -140,7 +140,7 @@ Module RedeemProductReport
 
                 Select Case viewType
                     ' Only these two views start with the shop column.
-                    ' ListMemberDetailByDateAndProduct also adds the redeem date.
+                    ' ListMemberDetailByProductAndDate also adds the redeem date.
                     Case ViewRedeemProductType.ListMemberDetailByProductAndDate
                         '1. Shop Branch
                         If IsDBNull(dtReport.Rows(countRow).Item("ProductLevelCode")) Then dtReport.Rows(countRow).Item("ProductLevelCode") = "" 'Save

@@ -34,6 +34,7 @@ Module ReportHistoryOfFeatureOnComputer
             str = "Create Open Cash Drawer Report From DataTable"
             stb = New StringBuilder
             For i = 0 To dt.Rows.Count - 1
+                stb = stb.Append("<tr>")
                 stb = stb.Append("<td align=""left"" class=""" & tdClass & """>" & (i + 1).ToString & "</td>")
 
                 ' Nulls are replaced with empty strings in dt itself, so the code columns print

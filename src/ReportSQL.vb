@@ -148,7 +148,7 @@ Friend Class ReportSQL
         strCon2 &= " AND ot.SaleDate >= " & startDate & " AND ot.SaleDate < " & endDate
 
         Dim strSQL As String = "Select pl.ProductLevelCode, pl.ProductLevelName, ot.ShopID, s.StaffID, s.StaffCode, s.StaffFirstName, s.StaffLastName, " & _
-                " Sum(pd.Amount) as PayAmount, Count(*) as NoBill " & _
+                " Sum(pd.Amount) as PayAmount, Count(Distinct ot.TransactionID, ot.ComputerID) as NoBill " & _
                 "From OrderTransaction ot, PayDetail pd, Staffs s, ProductLevel pl " & _
                 "Where ot.TransactionID = pd.TransactionID AND ot.ComputerID = pd.ComputerID AND ot.PaidStaffID = s.StaffID AND " & _
                 " ot.ShopID = pl.ProductLevelID AND ot.ReceiptID <> 0 AND ot.TransactionStatusID = 11 " & _
@@ -1197,7 +1197,7 @@ Friend Class ReportSQL
                                                        ByVal ocEntGroupID_Payment As String, ByVal ocEntGroupID_Discount As String, ByRef dtProductGroupColumn As DataTable) As DataTable
         Dim strSQL As String
         Dim strID As String = "_" & Format(Now, "ddMMyyyHHmmss")
-        strID = "_1"
+        strID &= "_" & objCnn.ServerThread
 
         ' Get Data for OC Ent Transaction
         Dim strTransIn As String = TransactionStatus.SALE & ", " & TransactionStatus.REFUND_VOID
@@ -1297,7 +1297,7 @@ Friend Class ReportSQL
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, od.ShopID, od.SaleDate, " & _
                 " od.TransactionID, od.ComputerID, od.DocumentTypeHeader, od.ReceiptYear, od.ReceiptMonth, od.ReceiptID, od.LinkID, od.LinkName, " & _
                 " od.Remark, od.OCEntGroupID, cg.GroupName, od.ColumnType, od.ProductGroupID " & _
-                "Order By ProductLevelCode, ProductLevelName, OCEntGroupID, LinkID, LinkName, SaleDate, ReceiptYear, ReceiptMonth, ReceiptYear "
+                "Order By ProductLevelCode, ProductLevelName, OCEntGroupID, LinkID, LinkName, SaleDate, ReceiptYear, ReceiptMonth, ReceiptID "
         Else
             strSQL = "Select pl.ProductLevelCode, pl.ProductLevelName, od.ShopID, od.SaleDate, " & _
                 " Year(od.SaleDate) as SaleYear, Month(od.SaleDate) as SaleMonth, Day(od.SaleDate) as SaleDay, od.LinkID, od.LinkName, " & _
@@ -1540,7 +1540,7 @@ Friend Class ReportSQL
                                                         ByVal isDisplayByDate As Boolean) As DataTable
 
         Dim reportID As String = "_" & Format(Now, "ddMMyyHHmmss")
-        reportID = "_1"
+        reportID &= "_" & objCnn.ServerThread
 
         Dim strDocTypeIn As String = DocumentType.PRE_FINISH
         If displayOrderAmountPrefinish Then
