@@ -144,9 +144,10 @@ Module ProductDetailInFlexibleProductReport
 
             strReport.Append("</tr>")
 
-            ' Filter for DataTable.Select. FlexibleProductID and SaleMode are appended unquoted, so
-            ' they are expected to be numeric; the shop code is quoted.
+            ' Filter for DataTable.Select. FlexibleProductID, FlexibleOrderStatusID and SaleMode are
+            ' appended unquoted, so they are expected to be numeric; the shop code is quoted.
             strInsertReportInfo = "FlexibleProductID = " & tblProductData.Rows(i)("FlexibleProductID")
+            strInsertReportInfo &= " AND FlexibleOrderStatusID = " & tblProductData.Rows(i)("FlexibleOrderStatusID")
             ' Without sale mode, components of a set are matched across all sale modes. With it,
             ' only components from that set row's sale mode are shown.
             If isDisplayBySaleMode = True Then strInsertReportInfo &= " AND SaleMode = " & tblProductData.Rows(i)("SaleMode")

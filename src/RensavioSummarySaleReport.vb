@@ -395,17 +395,17 @@ Module RensavioSummarySaleReport
 
             '' Get current Date record
             strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year
-            ' The first row for the date supplies ServiceCharge, TransactionVAT, NoReceipt and
-            ' NoCustomer. currentDateRowArray is read again for VAT and for the receipt and
-            ' customer counts further down, so it must not be reassigned until then. The
-            ' lookups in between use tmpArray. With no row for the date, all four values are
+            ' The rows for the date, one a shop, supply the sums of ServiceCharge, TransactionVAT,
+            ' NoReceipt and NoCustomer. currentDateRowArray is read again for VAT and for the
+            ' receipt and customer counts further down, so it must not be reassigned until then.
+            ' The lookups in between use tmpArray. With no row for the date, all four values are
             ' 0.
             currentDateRowArray = dtServiceCharge.Select(strCriteria)
 
             If currentDateRowArray.Length = 0 Then
                 totalSaleByDate = 0
             Else
-                totalSaleByDate = currentDateRowArray(0)("ServiceCharge")
+                totalSaleByDate = currentDateRowArray.Sum(Function(row) CDec(row("ServiceCharge")))
             End If
 
             totalSaleByDate = CDec(Format(totalSaleByDate, FormatObject.CurrencyFormat))
@@ -436,7 +436,7 @@ Module RensavioSummarySaleReport
             If currentDateRowArray.Length = 0 Then
                 totalVAT = 0
             Else
-                totalVAT = currentDateRowArray(0)("TransactionVAT")
+                totalVAT = currentDateRowArray.Sum(Function(row) CDec(row("TransactionVAT")))
             End If
 
             If ocEntGroupList.ProductGroupID <> 0 Then
@@ -491,7 +491,7 @@ Module RensavioSummarySaleReport
             If currentDateRowArray.Length = 0 Then
                 totalNoReceipt = 0
             Else
-                totalNoReceipt = currentDateRowArray(0)("NoReceipt")
+                totalNoReceipt = currentDateRowArray.Sum(Function(row) CDec(row("NoReceipt")))
             End If
             tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextLGGreenColor & """>" & Format(totalNoReceipt, FormatObject.QtyFormat) & "</td>"
             grandTotalNoReceipt = grandTotalNoReceipt + totalNoReceipt
@@ -499,7 +499,7 @@ Module RensavioSummarySaleReport
             If currentDateRowArray.Length = 0 Then
                 totalNoCustomer = 0
             Else
-                totalNoCustomer = currentDateRowArray(0)("NoCustomer")
+                totalNoCustomer = currentDateRowArray.Sum(Function(row) CDec(row("NoCustomer")))
             End If
             tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextLGGreenColor & """>" & Format(totalNoCustomer, FormatObject.QtyFormat) & "</td>"
             grandTotalNoCustomer = grandTotalNoCustomer + totalNoCustomer

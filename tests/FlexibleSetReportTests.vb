@@ -6,11 +6,11 @@ Public Class FlexibleSetReportTests
     End Sub
 
     ''' <summary>Saves a receipt of one shop and sale mode selling set 500 (two sets) made of products 100 and 200.</summary>
-    Private Sub SaveSetSale(ByVal transactionID As Integer, ByVal shopID As Integer, ByVal saleMode As Integer, ByVal salePrice As Decimal)
+    Private Sub SaveSetSale(ByVal transactionID As Integer, ByVal shopID As Integer, ByVal saleMode As Integer, ByVal salePrice As Decimal, Optional ByVal status As Integer = 1)
         Db.Insert("OrderTransaction", "TransactionID", transactionID, "ComputerID", 1, "ShopID", shopID, "SaleDate", New Date(2024, 3, 5), _
                   "TransactionStatusID", 2, "ReceiptID", transactionID)
         Db.Insert("OrderDetail", "TransactionID", transactionID, "ComputerID", 1, "OrderDetailID", 1, "ProductID", 500, "Amount", 2D, _
-                  "TotalRetailPrice", 300D, "TotalPrice", 300D, "SalePrice", salePrice, "SaleMode", saleMode, "OrderStatusID", 1)
+                  "TotalRetailPrice", 300D, "TotalPrice", 300D, "SalePrice", salePrice, "SaleMode", saleMode, "OrderStatusID", status)
         Db.Insert("OrderDetail", "TransactionID", transactionID, "ComputerID", 1, "OrderDetailID", 2, "ProductID", 100, "Amount", 2D, _
                   "ParentOrderDetailID", 1, "SaleMode", saleMode, "OrderStatusID", 1)
         Db.Insert("OrderDetail", "TransactionID", transactionID, "ComputerID", 1, "OrderDetailID", 3, "ProductID", 200, "Amount", 4D, _
@@ -49,6 +49,15 @@ Public Class FlexibleSetReportTests
         SaveSetSale(1, 1, 1, 250D)
         SaveSetSale(2, If(byShop, 2, 1), If(bySaleMode, 2, 1), 270D)
         Assert.Contains(expected, Cells(Report(shops, byShop, bySaleMode)))
+    End Sub
+
+    <Fact>
+    Public Sub Report_ListsEachOrderStatusOfASetWithItsOwnProducts()
+        SaveSetSale(1, 1, 1, 250D)
+        SaveSetSale(2, 1, 1, 270D, 5)
+        Dim html As String = Cells(Report("1", False, False))
+        Assert.Contains("|SET1|Lunch Set|150.00|2|300.00|50.00|250.00||P100| Rice||2|||||P200| Soup||4|||||Total Product In Lunch Set||6||||", html)
+        Assert.Contains("|SET1|Lunch Set|150.00|2|300.00|30.00|270.00||P100| Rice||2|||||P200| Soup||4|||||Total Product In Lunch Set||6||||", html)
     End Sub
 
     <Fact>

@@ -123,6 +123,20 @@ Public Class RensavioReportTests
     End Sub
 
     <Fact>
+    Public Sub PasteReport_SumsServiceChargeVATAndCountsOfEveryShop()
+        SavePasteGroups({20})
+        Db.Insert("ProductLevel", "ProductLevelID", 2, "ProductLevelCode", "S2", "ProductLevelName", "Shop Two")
+        SaveSale(1, 1, 2, 10D, 1.3D)
+        SaveLine(1, 1, 100, 1D, "SalePrice", 50D)
+        Db.Insert("OrderTransaction", "TransactionID", 2, "ComputerID", 1, "ShopID", 2, "SaleDate", New Date(2024, 3, 5), "TransactionStatusID", 2, _
+                  "ReceiptID", 2, "SaleMode", 1, "NoCustomer", 3, "ServiceCharge", 5D, "TransactionVAT", 0.7D)
+        SaveLine(2, 1, 200, 1D, "SalePrice", 70D)
+
+        Dim html As String = Cells(New BackOfficeReport().RensavioPasteSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1, 2", Db.LangPath, "1"))
+        Assert.Contains("|05/03/2024|50.00|70.00|70.00|120.00|15.00|2.00|137.00|1.40|2|5|67.50|27.00|", html)
+    End Sub
+
+    <Fact>
     Public Sub CyterenReport_SplitsDineInAndWineBarSales()
         Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One")
         SaveMapping(11, "Retail Food", 11, {10})
