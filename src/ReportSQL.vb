@@ -773,9 +773,9 @@ Friend Class ReportSQL
                 strSQL = "Select ot.TransactionID, ot.ComputerID, ot.ReceiptPayPrice, ot.TransactionStatusID, ot.ReceiptTotalAmount, dt.DocumentTypeHeader, " & _
                     " ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID, ot.SaleDate, ot.ShopID, pl.ProductLevelCode, pl.ProductLevelName, ott.OpenTime, ott.PaidTime, " & _
                     " ott.FirstOrderTime, ott.FirstSendToKDSTime, ott.FirstFinishOrderTime, ott.LastFinishOrderTime, " & _
-                    " TIME_TO_SEC(ott.LastFinishOrderTime) - TIME_TO_SEC(ott.FirstOrderTime) as TotalBillTime, " & _
-                    " TIME_TO_SEC(ott.PaidTime) - TIME_TO_SEC(ott.FirstOrderTime) as OrderTime, " & _
-                    " TIME_TO_SEC(ott.LastFinishOrderTime) - TIME_TO_SEC(ott.FirstSendToKDSTime) as ProcessTime " & _
+                    " TIMESTAMPDIFF(SECOND, ott.FirstOrderTime, ott.LastFinishOrderTime) as TotalBillTime, " & _
+                    " TIMESTAMPDIFF(SECOND, ott.FirstOrderTime, ott.PaidTime) as OrderTime, " & _
+                    " TIMESTAMPDIFF(SECOND, ott.FirstSendToKDSTime, ott.LastFinishOrderTime) as ProcessTime " & _
                     "From OrderTransaction ot INNER JOIN OrderTransactionTimeDetail ott ON ot.TransactionID = ott.TransactionID AND ot.ComputerID = ott.ComputerID " & _
                     " INNER JOIN ProductLevel pl ON ot.ShopID = pl.ProductLevelID " & _
                     " LEFT OUTER JOIN DocumentType dt ON dt.DocumentTypeID = ot.DocType AND dt.LangID = " & LanguageType.THAI & " AND dt.ComputerID = ot.CloseComputerID " & _
@@ -784,9 +784,9 @@ Friend Class ReportSQL
 
             Case Else
                 strSQL = "Select ot.ShopID, pl.ProductLevelCode, pl.ProductLevelName, ot.SaleDate, " & _
-                    " SUM(TIME_TO_SEC(ott.LastFinishOrderTime) - TIME_TO_SEC(ott.FirstOrderTime)) as TotalBillTime, " & _
-                    " SUM(TIME_TO_SEC(ott.PaidTime) - TIME_TO_SEC(ott.FirstOrderTime)) as OrderTime, " & _
-                    " SUM(TIME_TO_SEC(ott.LastFinishOrderTime) - TIME_TO_SEC(ott.FirstSendToKDSTime)) as ProcessTime, " & _
+                    " SUM(TIMESTAMPDIFF(SECOND, ott.FirstOrderTime, ott.LastFinishOrderTime)) as TotalBillTime, " & _
+                    " SUM(TIMESTAMPDIFF(SECOND, ott.FirstOrderTime, ott.PaidTime)) as OrderTime, " & _
+                    " SUM(TIMESTAMPDIFF(SECOND, ott.FirstSendToKDSTime, ott.LastFinishOrderTime)) as ProcessTime, " & _
                     " Count(*) as NoReceipt " & _
                     "From OrderTransaction ot INNER JOIN OrderTransactionTimeDetail ott ON ot.TransactionID = ott.TransactionID AND ot.ComputerID = ott.ComputerID " & _
                     " INNER JOIN ProductLevel pl ON ot.ShopID = pl.ProductLevelID " & _

@@ -115,6 +115,21 @@ Public Class ReceiptProcessTimeTests
     <Theory>
     <InlineData(ViewSaleReportBy.ByDay)>
     <InlineData(ViewSaleReportBy.ByDateRange)>
+    Public Sub ReceiptOverMidnight_CountsItsTimesAcrossMidnight(ByVal viewBy As ViewSaleReportBy)
+        Dim d1 As New Date(2024, 3, 1)
+        Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1")
+        SaveReceipt(1, d1, "23:55:00", "1.00:05:00")
+        SaveLine(1, 1, d1, "23:58:00", "23:58:30", "1.00:03:00")
+        Dim html As String = RunReport(viewBy)
+
+        ' Bill 23:58 to 00:03, order 23:58 to 00:05 (paid), process 23:58:30 to 00:03.
+        Assert.Contains(Cell("05:00") & "<td align=""center"" class=""smallText"">07:00</td>" & _
+                        "<td align=""center"" class=""smallText"">04:30</td>", html)
+    End Sub
+
+    <Theory>
+    <InlineData(ViewSaleReportBy.ByDay)>
+    <InlineData(ViewSaleReportBy.ByDateRange)>
     Public Sub NoReceipts_GivesTheHeaderWithoutSummary(ByVal viewBy As ViewSaleReportBy)
         Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1")
         Dim html As String = RunReport(viewBy)
