@@ -244,6 +244,8 @@ Public Class BackOfficeReport
                 Dim dtmSearchDateShow As Date
                 Dim strSearchDateShow As String
                 Dim subTotalShopLine As Boolean
+                ' Any option other than the month summary sums each day.
+                Dim isDaySummary As Boolean = (viewOption <> ViewCashInOutByType.ByMonthSummary)
 
                 totalInShowColspan = 3
                 savedCashOutMonth = 0
@@ -263,7 +265,7 @@ Public Class BackOfficeReport
                         subTotalShopLine = True
                     ElseIf savedCashOutMonth <> dtCashInOut.Rows(y)("CashOutMonth") _
                       Or savedCashOutYear <> dtCashInOut.Rows(y)("CashOutYear") _
-                      Or (viewOption <> ViewCashInOutByType.ByMonthSummary AndAlso dateCashOut <> dtCashInOut.Rows(y)("CashOutDate")) Then
+                      Or (isDaySummary AndAlso dateCashOut <> dtCashInOut.Rows(y)("CashOutDate")) Then
                         subTotalLine = True
                         subTotalShopLine = False
                     Else
@@ -275,7 +277,7 @@ Public Class BackOfficeReport
                         dtmSearchDateShow = New DateTime(savedCashOutYear, savedCashOutMonth, 1)
 
                         strSearchDateShow = Format(dtmSearchDateShow, "MMMM yyyy")
-                        If viewOption <> ViewCashInOutByType.ByMonthSummary Then strSearchDateShow = dateCashOut.ToString(FormatObject.FullDateFormat, objCultureInfo)
+                        If isDaySummary Then strSearchDateShow = dateCashOut.ToString(FormatObject.FullDateFormat, objCultureInfo)
                         strDateCashOut = strSearchDateShow
 
                         strReport.Append("<tr bgColor=""white"">")
@@ -334,7 +336,7 @@ Public Class BackOfficeReport
 
                     savedCashOutMonth = dtCashInOut.Rows(y)("CashOutMonth")
                     savedCashOutYear = dtCashInOut.Rows(y)("CashOutYear")
-                    If viewOption <> ViewCashInOutByType.ByMonthSummary Then dateCashOut = dtCashInOut.Rows(y)("CashOutDate")
+                    If isDaySummary Then dateCashOut = dtCashInOut.Rows(y)("CashOutDate")
                     savedShopID = dtCashInOut.Rows(y)("ShopID")
 
                 Next y
