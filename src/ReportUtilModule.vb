@@ -45,22 +45,20 @@ Module ReportUtilModule
         If dtReportLang.Rows.Count = 0 Then Return defaultText
         ' The ID is quoted, and DataTable.Select converts the literal to the column's type. For
         ' example, textID 6 gives the filter TextID = '6'.
-        Dim SName As String = "TextID = '" & textID & "'"
-        Dim drName As DataRow()
+        Dim textFilter As String = "TextID = '" & textID & "'"
+        Dim foundRows As DataRow()
 
         Try
-            drName = dtReportLang.Select(SName)
-            If drName.Length = 0 Then
+            foundRows = dtReportLang.Select(textFilter)
+            If foundRows.Length = 0 Then
                 Return defaultText
             End If
             Try
-                Return CStr(drName(0).Item(langColumnName))
+                Return CStr(foundRows(0).Item(langColumnName))
             Catch ex As Exception
-                Dim strEx As String = ex.ToString
                 Return defaultText
             End Try
         Catch ex As Exception
-            Dim strEx As String = ex.ToString
             Return defaultText
         End Try
     End Function

@@ -67,8 +67,9 @@ Namespace Global.pRoMiSeUtil
     Public Class UtilityFunction
 
         ''' <summary>
-        ''' Reads the formats of the language from the Languages table into fmt, and returns the row
-        ''' read. A language with no row, or a format left empty, keeps what fmt holds.
+        ''' Reads the formats of the language from the Languages table into fmt, and returns the table
+        ''' read, empty when the language has no row. A language with no row, or a format left empty,
+        ''' keeps what fmt holds.
         ''' </summary>
         Public Function FormatParam(ByVal fmt As FormatClass, ByVal langID As Integer, ByVal objCnn As MySqlConnection) As DataTable
             Dim dt As DataTable = New POSMySQL.POSControl.CDBUtil().List("Select * From Languages Where LangID = @LangID", objCnn, "@LangID", langID)
