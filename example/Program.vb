@@ -14,11 +14,11 @@ Module Program
         Dim endDate As Date = Date.ParseExact(args(1), "yyyy-MM-dd", CultureInfo.InvariantCulture)
         Dim shopID As Integer = If(args.Length > 2, CInt(args(2)), 0)
 
-        Dim connection As String = Environment.GetEnvironmentVariable("POSBO_CONNECTION")
-        If String.IsNullOrEmpty(connection) Then connection = "Server=localhost;Database=pos;User ID=posbo;Password=posbo;SslMode=None"
+        Dim connectionString As String = Environment.GetEnvironmentVariable("POSBO_CONNECTION")
+        If String.IsNullOrEmpty(connectionString) Then connectionString = "Server=localhost;Database=pos;User ID=posbo;Password=posbo;SslMode=None"
         Dim langPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Resources", "Language09.xml")
 
-        Using cnn As New MySqlConnection(connection)
+        Using cnn As New MySqlConnection(connectionString)
             cnn.Open()
             Dim report As New POSBackOfficeReport.BackOfficeReport()
             Console.WriteLine("<table>" & report.CashInOutReport("#cccccc", "#336699", 1, True, False, 0, 0,

@@ -1,7 +1,7 @@
 Public Class CashInOutReportTests
     Inherits DatabaseTest
 
-    Private Const Role As Integer = 3
+    Private Const ShopRole As Integer = 3
 
     Public Sub New(ByVal fixture As DatabaseFixture)
         MyBase.New(fixture)
@@ -21,8 +21,8 @@ Public Class CashInOutReportTests
         Db.Insert("ProductLevel", "ProductLevelID", 1, "ProductLevelCode", "S1", "ProductLevelName", "Shop One")
         Db.Insert("ProductLevel", "ProductLevelID", 2, "ProductLevelCode", "S2", "ProductLevelName", "Shop Two")
         Db.Insert("ProductLevel", "ProductLevelID", 9, "ProductLevelCode", "S9", "ProductLevelName", "Shop Nine")
-        Db.Insert("StaffRoleAccess", "StaffRoleID", Role, "ProductLevelID", 1)
-        Db.Insert("StaffRoleAccess", "StaffRoleID", Role, "ProductLevelID", 2)
+        Db.Insert("StaffRoleAccess", "StaffRoleID", ShopRole, "ProductLevelID", 1)
+        Db.Insert("StaffRoleAccess", "StaffRoleID", ShopRole, "ProductLevelID", 2)
         Db.Insert("Staffs", "StaffID", 5, "StaffFirstName", "Ann", "StaffLastName", "Lee")
         Db.Insert("DocumentType", "DocumentTypeID", 8, "ShopID", 1, "LangID", 1, "DocumentTypeHeader", "CO")
         Db.Insert("DocumentType", "DocumentTypeID", 8, "ShopID", 2, "LangID", 1, "DocumentTypeHeader", "CX")
@@ -36,7 +36,7 @@ Public Class CashInOutReportTests
         SaveReceipt(6, 9, New Date(2024, 1, 5), 1, 2, 10, 999D)
     End Sub
 
-    Private Function Report(ByVal byBill As Boolean, ByVal cashType As Integer, ByVal viewOption As Integer, ByVal shopID As Integer, Optional ByVal role As Integer = Role, Optional ByVal startDate As String = "'2024-01-01'") As String
+    Private Function Report(ByVal byBill As Boolean, ByVal cashType As Integer, ByVal viewOption As Integer, ByVal shopID As Integer, Optional ByVal role As Integer = ShopRole, Optional ByVal startDate As String = "'2024-01-01'") As String
         Return New BackOfficeReport().CashInOutReport("#cccccc", "#336699", 1, byBill, Not byBill, cashType, viewOption, startDate, "'2024-03-01'",
                                                       shopID, 0, 0, False, Db.LangPath, role, Cnn)
     End Function

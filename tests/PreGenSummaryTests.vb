@@ -71,17 +71,11 @@ Public Class PreGenSummaryTests
         SavePay(4, 5, 150, 5)
     End Sub
 
-    ''' <summary>The report's cells as text, each cell after a "|": "|P11 : Coffee|50.00|3".</summary>
-    Private Shared Function Cells(ByVal html As String) As String
-        Dim rx = Function(input As String, pattern As String, replacement As String) System.Text.RegularExpressions.Regex.Replace(input, pattern, replacement)
-        Return rx(rx(rx(html, "<t[dh][^>]*>", "|"), "<[^>]*>", ""), "\s*\|\s*", "|")
-    End Function
-
     <Fact>
     Public Sub SaleByProduct_ShowsTheProductSummaryOfTheRange()
         SaveSales()
         Dim html As String = New BackOfficeReport().SaleByProduct_New(Cnn, "gray", "admin", 1, StartLiteral, EndLiteral, 1, "", "", "", False, Db.LangPath)
-        Dim text As String = Cells(html)
+        Dim text As String = CellTexts(html)
         Assert.Contains("|P11 : Coffee|50.00|3|150.00|10.00|140.00|", text)
         Assert.Contains("|SET20 : Lunch Set|150.00|1|150.00|30.00|120.00|", text)
         Assert.Contains("|**P21 : Soup|0.00|2|0.00|0.00|0.00|", text)
@@ -92,13 +86,13 @@ Public Class PreGenSummaryTests
     Public Sub IxlaZoSaleReport_ShowsTheStarsPaymentsOfTheRange()
         SaveSales()
         Dim html As String = New BackOfficeReport().IxlaZo_SaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", False, False, True, False, Db.LangPath, "1")
-        Assert.Contains("|05/03/2024|-|100.00|100.00|", Cells(html))
+        Assert.Contains("|05/03/2024|-|100.00|100.00|", CellTexts(html))
     End Sub
 
     <Fact>
     Public Sub ProductDetailInFlexibleSet_ShowsTheSetAndItsProducts()
         SaveSales()
-        Dim text As String = Cells(New BackOfficeReport().ProductDetailInFlexibleSetReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", False, False, Db.LangPath, "1"))
+        Dim text As String = CellTexts(New BackOfficeReport().ProductDetailInFlexibleSetReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", False, False, Db.LangPath, "1"))
         Assert.Contains("||SET20|Lunch Set|150.00|1|150.00|30.00|120.00|", text)
         Assert.Contains("||P21|Soup||2||||", text)
         Assert.DoesNotContain("P11", text)
@@ -107,7 +101,7 @@ Public Class PreGenSummaryTests
     <Fact>
     Public Sub RensavioCyteren_ShowsTheOrderLinesBySaleMode()
         SaveSales()
-        Dim text As String = Cells(New BackOfficeReport().RensavioCyterenSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", Db.LangPath, "1"))
+        Dim text As String = CellTexts(New BackOfficeReport().RensavioCyterenSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", Db.LangPath, "1"))
         ' Sale mode 2 (the set and its soups): 120.00; the other lines: 4 items, 180.00 of which 11.78 VAT.
         Assert.Contains("|05/03/2024|3|112.15|112.15|7.85|120.00|", text)
         Assert.Contains("|4|168.22|168.22|0.00|11.78|180.00|2|84.11|0|-|300.00|", text)
@@ -118,7 +112,7 @@ Public Class PreGenSummaryTests
         SaveSales()
         Db.Insert("CustomReport_MappingProductGroup", "NewProductGroupID", 1, "NewProductGroupName", "Food", "ColumnType", 1, "Ordering", 1)
         Db.Insert("CustomReport_MappingProductGroupDetail", "NewProductGroupID", 1, "ProductDeptID", 1)
-        Dim text As String = Cells(New BackOfficeReport().RensavioPasteSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", Db.LangPath, "1"))
+        Dim text As String = CellTexts(New BackOfficeReport().RensavioPasteSummarySaleReport(Cnn, "gray", "admin", 1, New Date(2024, 3, 5), New Date(2024, 3, 6), "1", Db.LangPath, "1"))
         ' 300.00 sold with 7 % VAT included is 280.37 before VAT.
         Assert.Contains("|Food|", text)
         Assert.Contains("|05/03/2024|280.37|280.37|", text)
