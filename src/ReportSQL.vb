@@ -111,17 +111,17 @@ Friend Class ReportSQL
         Dim searchStaffList As String
         If searchStaffCode <> "" Or searchStaffFirstName <> "" Or _
             searchStaffLastName <> "" Then
-            Dim strCon As String = "Select * From Staffs Where 1=1 "
+            Dim strStaffSQL As String = "Select * From Staffs Where 1=1 "
             If Trim(searchStaffCode) <> "" Then
-                strCon &= " AND StaffCode like '%" & ReplaceSuitableStringForSQL(searchStaffCode) & "%' "
+                strStaffSQL &= " AND StaffCode like '%" & ReplaceSuitableStringForSQL(searchStaffCode) & "%' "
             End If
             If Trim(searchStaffFirstName) <> "" Then
-                strCon &= " AND StaffFirstName like '%" & ReplaceSuitableStringForSQL(searchStaffFirstName) & "%' "
+                strStaffSQL &= " AND StaffFirstName like '%" & ReplaceSuitableStringForSQL(searchStaffFirstName) & "%' "
             End If
             If Trim(searchStaffLastName) <> "" Then
-                strCon &= " AND StaffLastName like '%" & ReplaceSuitableStringForSQL(searchStaffLastName) & "%' "
+                strStaffSQL &= " AND StaffLastName like '%" & ReplaceSuitableStringForSQL(searchStaffLastName) & "%' "
             End If
-            dt = dbUtil.List(strCon, objCnn)
+            dt = dbUtil.List(strStaffSQL, objCnn)
             If dt.Rows.Count = 0 Then
                 searchStaffList = "-1"
             Else
@@ -220,12 +220,12 @@ Friend Class ReportSQL
         Return dt
     End Function
 
-    Public Shared Function ProductNameForReport(ByVal dbUitl As CDBUtil, ByVal objCnn As MySqlConnection, ByVal LangID As Integer) As String
+    Public Shared Function ProductNameForReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal LangID As Integer) As String
         Dim sqlStr As String = "Select * From ProgramProperty Where ProgramTypeID = " & ProgramTypeID.FRONT_SALE_REALTIME & " AND PropertyID = 8 AND KeyID = " & ProductNameSaleType.SALE_REALTIME & " "
-        Dim dtProgramNameSalePro As DataTable = dbUitl.List(sqlStr, objCnn)
+        Dim dtProductNameProperty As DataTable = dbUtil.List(sqlStr, objCnn)
         Dim strProductName As String = "ProductName"
-        If dtProgramNameSalePro.Rows.Count > 0 Then
-            Select Case dtProgramNameSalePro.Rows(0).Item("PropertyValue")
+        If dtProductNameProperty.Rows.Count > 0 Then
+            Select Case dtProductNameProperty.Rows(0).Item("PropertyValue")
                 Case 99
                     If LangID = LanguageType.ENGLISH Then
                         strProductName = "ProductName1"
@@ -244,9 +244,9 @@ Friend Class ReportSQL
         Return strProductName
     End Function
 
-    Public Shared Function IsDisplayPayTypeFromOriginalPayment(ByVal dbUitl As CDBUtil, ByVal objCnn As MySqlConnection) As Boolean
+    Public Shared Function IsDisplayPayTypeFromOriginalPayment(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As Boolean
         Dim sqlStr As String = "Select * From ProgramPropertyValue Where ProgramTypeID = " & ProgramTypeID.FRONT_SALE_REALTIME & " AND PropertyID = 16 "
-        Dim dtProgramPropertyForReport As DataTable = dbUitl.List(sqlStr, objCnn)
+        Dim dtProgramPropertyForReport As DataTable = dbUtil.List(sqlStr, objCnn)
         If dtProgramPropertyForReport.Rows.Count > 0 Then
             If dtProgramPropertyForReport.Rows(0).Item("PropertyValue") = 1 Then
                 Return True
@@ -804,10 +804,10 @@ Friend Class ReportSQL
                                      ByRef dtSummaryData As DataTable, _
                                      ByRef dtOtherIncomeType As DataTable, _
                                      ByRef dtOtherIncomeDetail As DataTable, ByRef dtCompareSaleGroupColumn As DataTable, _
-                                     ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As String, ByVal staffRoleID As Integer, ByVal LangID As Integer) As DataTable
+                                     ByVal StartDate As String, ByVal EndDate As String, ByVal groupOfShopID As String, ByVal staffRoleID As Integer, ByVal LangID As Integer) As DataTable
         Dim strSQL As String
         Dim strOrderStatusIn As String = OrderDetailStatus.NO_STATUS & ", " & OrderDetailStatus.SERVICE_CHARGE
-        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, staffRoleID, strOrderStatusIn, ShopID, StartDate, EndDate)
+        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, staffRoleID, strOrderStatusIn, groupOfShopID, StartDate, EndDate)
 
         Dim strProductGroupColumnType As String = "2, 3, 1"
         strSQL = "Select * From CustomReport_MappingProductGroup Where ColumnType IN (" & strProductGroupColumnType & ") " & _
@@ -832,7 +832,7 @@ Friend Class ReportSQL
                 " Sum(OtherIncome) as OtherIncome, Sum(OtherIncomeVAT) as OtherIncomeVAT, Sum(ReceiptSalePrice) as ReceiptSalePrice, Sum(ReceiptPayPrice) as ReceiptPayPrice, " & _
                 " Sum(ReceiptDiscount) as ReceiptDiscount, Sum(ReceiptTotalAmount) as ReceiptTotalAmount, Count(*) as NoReceipt, Sum(NoCustomer) as NoCustomer " & _
                 "From OrderTransaction ot, ProductLevel pl " & _
-                "Where ShopID IN (" & ShopID & ") AND TransactionStatusID IN (" & strTransIn & ") AND ReceiptID <> 0 AND ot.ShopID = pl.ProductLevelID AND " & _
+                "Where ShopID IN (" & groupOfShopID & ") AND TransactionStatusID IN (" & strTransIn & ") AND ReceiptID <> 0 AND ot.ShopID = pl.ProductLevelID AND " & _
                 " ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " " & _
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, ot.ShopID, ot.SaleDate Order By ProductLevelCode, SaleDate "
         dtSummaryData = dbUtil.List(strSQL, objCnn)
@@ -842,7 +842,7 @@ Friend Class ReportSQL
                 "From OrderTransaction ot, OrderTransactionOtherIncomeDetail oic, OtherIncomeType oit " & _
                 "Where ot.TransactionID = oic.TransactionID AND ot.ComputerID = oic.ComputerID AND " & _
                 "oic.IncomeTypeID = oit.IncomeTypeID AND " & _
-                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & ShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
+                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & groupOfShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
                 " ot.ReceiptID <> 0 AND ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " " & _
                 "Group By oit.IncomeTypeID, oit.IncomeCode Order By oit.IncomeTypeID "
         dtOtherIncomeType = dbUtil.List(strSQL, objCnn)
@@ -855,7 +855,7 @@ Friend Class ReportSQL
                 "From OrderTransaction ot, OrderTransactionOtherIncomeDetail oic, OtherIncomeType oit, ProductLevel pl " & _
                 "Where ot.TransactionID = oic.TransactionID AND ot.ComputerID = oic.ComputerID AND " & _
                 "oic.IncomeTypeID = oit.IncomeTypeID AND " & _
-                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & ShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
+                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & groupOfShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
                 " ot.ReceiptID <> 0 AND ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND " & _
                 "ot.ShopID = pl.ProductLevelID " & _
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, ot.ShopID, ot.SaleDate, oit.IncomeTypeID, oit.IncomeCode Order By ProductLevelCode, SaleDate, IncomeTypeID  "
@@ -871,7 +871,7 @@ Friend Class ReportSQL
             " INNER JOIN CustomReport_MappingProductGroup mp ON pg.NewProductGroupID = mp.NewProductGroupID AND " & _
             " mp.ColumnType = 1 AND mp.DisplayProductDeptDetail = 1 " & _
             " LEFT OUTER JOIN CustomReport_MappingProductDeptDetail pd ON pd.ProductDeptID = p.ProductDeptID " & _
-            "Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & ShopID & ") AND " & _
+            "Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & groupOfShopID & ") AND " & _
             " ot.TransactionStatusID IN (" & strTransIn & ") AND ot.OrderStatusID IN (" & strOrderStatusIn2 & ") " & _
             "Group By ot.ShopID, ot.SaleDate, mp.NewProductGroupID, pd.NewProductDeptID, ot.VATType, ot.VATPercent Order By ShopID, SaleDate "
         dtSaleDeptData = dbUtil.List(strSQL, objCnn)
@@ -883,7 +883,7 @@ Friend Class ReportSQL
             "From Summary_ProductReport ot LEFT OUTER JOIN Products p ON ot.ProductID = p.ProductID " & _
             " LEFT OUTER JOIN CustomReport_MappingProductGroupDetail pg ON p.ProductDeptID = pg.ProductDeptID " & _
             " LEFT OUTER JOIN CustomReport_MappingProductGroup mp ON pg.NewProductGroupID = mp.NewProductGroupID " & _
-            "Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & ShopID & ") AND " & _
+            "Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & groupOfShopID & ") AND " & _
             " ot.TransactionStatusID IN (" & strTransIn & ") AND ot.OrderStatusID IN (" & strOrderStatusIn2 & ") AND mp.ColumnType IN (" & strProductGroupColumnType & ") " & _
             "Group By ot.ShopID, ot.SaleDate, mp.ColumnType, pg.NewProductGroupID, ot.VATType, ot.VATPercent Order By ShopID, SaleDate "
         Return dbUtil.List(strSQL, objCnn)
@@ -894,10 +894,9 @@ Friend Class ReportSQL
                                      ByRef dtSummaryDataBySaleMode As DataTable, _
                                      ByRef dtOtherIncomeType As DataTable, _
                                      ByRef dtOtherIncomeDetail As DataTable, _
-                                     ByVal StartDate As String, ByVal EndDate As String, ByVal ShopID As String, ByVal staffRoleID As Integer, ByVal LangID As Integer) As DataTable
+                                     ByVal StartDate As String, ByVal EndDate As String, ByVal groupOfShopID As String, ByVal staffRoleID As Integer, ByVal LangID As Integer) As DataTable
         Dim strSQL As String
-        Dim strOrderStatusIn As String = "19"
-        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, staffRoleID, strOrderStatusIn, ShopID, StartDate, EndDate)
+        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, staffRoleID, PreGenSQL.SUMMARY_EXPORTSALE, groupOfShopID, StartDate, EndDate)
 
         Dim strProductGroupColumnType As String = ProductGroupColumnType.FOOD_BY_DINE_IN & ", " & _
                 ProductGroupColumnType.FOOD_BY_TAKE_AWAY
@@ -916,7 +915,7 @@ Friend Class ReportSQL
                 " Sum(OtherIncome) as OtherIncome, Sum(OtherIncomeVAT) as OtherIncomeVAT, Sum(ReceiptSalePrice) as ReceiptSalePrice, Sum(ReceiptPayPrice) as ReceiptPayPrice, " & _
                 " Sum(ReceiptDiscount) as ReceiptDiscount, Sum(ReceiptTotalAmount) as ReceiptTotalAmount, Count(*) as NoReceipt, Sum(NoCustomer) as NoCustomer " & _
                 "From OrderTransaction ot, ProductLevel pl " & _
-                "Where ShopID IN (" & ShopID & ") AND TransactionStatusID IN (" & strTransIn & ") AND ReceiptID <> 0 AND ot.ShopID = pl.ProductLevelID AND " & _
+                "Where ShopID IN (" & groupOfShopID & ") AND TransactionStatusID IN (" & strTransIn & ") AND ReceiptID <> 0 AND ot.ShopID = pl.ProductLevelID AND " & _
                 " ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " " & _
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, ot.ShopID, ot.SaleDate, ot.SaleMode Order By ProductLevelCode, SaleDate, SaleMode "
         dtSummaryDataBySaleMode = dbUtil.List(strSQL, objCnn)
@@ -926,7 +925,7 @@ Friend Class ReportSQL
                 "From OrderTransaction ot, OrderTransactionOtherIncomeDetail oic, OtherIncomeType oit " & _
                 "Where ot.TransactionID = oic.TransactionID AND ot.ComputerID = oic.ComputerID AND " & _
                 "oic.IncomeTypeID = oit.IncomeTypeID AND " & _
-                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & ShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
+                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & groupOfShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
                 " ot.ReceiptID <> 0 AND ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " " & _
                 "Group By oit.IncomeTypeID, oit.IncomeCode Order By oit.IncomeTypeID "
         dtOtherIncomeType = dbUtil.List(strSQL, objCnn)
@@ -939,7 +938,7 @@ Friend Class ReportSQL
                 "From OrderTransaction ot, OrderTransactionOtherIncomeDetail oic, OtherIncomeType oit, ProductLevel pl " & _
                 "Where ot.TransactionID = oic.TransactionID AND ot.ComputerID = oic.ComputerID AND " & _
                 "oic.IncomeTypeID = oit.IncomeTypeID AND " & _
-                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & ShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
+                " oic.IncomeStatus = 1 AND ot.ShopID IN (" & groupOfShopID & ") AND ot.TransactionStatusID IN (" & strTransIn & ") AND " & _
                 " ot.ReceiptID <> 0 AND ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND " & _
                 "ot.ShopID = pl.ProductLevelID " & _
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, ot.ShopID, ot.SaleDate, oit.IncomeTypeID, oit.IncomeCode Order By ProductLevelCode, SaleDate, IncomeTypeID  "
@@ -963,7 +962,7 @@ Friend Class ReportSQL
             "From Export_Sale_OrderDetail od LEFT OUTER JOIN Products p ON od.ProductID = p.ProductID " & _
             " LEFT OUTER JOIN CustomReport_MappingProductGroupDetail pg ON p.ProductDeptID = pg.ProductDeptID " & _
             " LEFT OUTER JOIN CustomReport_MappingProductGroup mp ON pg.NewProductGroupID = mp.NewProductGroupID AND " & _
-            " mp.ColumnType IN (" & strProductGroupColumnType & ") Where od.SaleDate >= " & StartDate & " AND od.SaleDate < " & EndDate & " AND od.ShopID IN (" & ShopID & ") AND " & _
+            " mp.ColumnType IN (" & strProductGroupColumnType & ") Where od.SaleDate >= " & StartDate & " AND od.SaleDate < " & EndDate & " AND od.ShopID IN (" & groupOfShopID & ") AND " & _
             " od.OrderStatusID IN (" & strOrderStatusIn2 & ") " & strCondJoin & _
             "Group By od.ShopID, od.SaleDate, mp.ColumnType, pg.NewProductGroupID, od.VATType, od.SaleMode Order By ShopID, SaleDate "
         strSQL = "Select od.ShopID, od.SaleDate, Year(od.SaleDate) as SaleYear, Month(od.SaleDate) as SaleMonth, Day(od.SaleDate) as SaleDay, " & _
@@ -979,7 +978,7 @@ Friend Class ReportSQL
             " LEFT OUTER JOIN (Select mp.ColumnType, mp.NewProductGroupID, pg.ProductDeptID  " & _
             "      From CustomReport_MappingProductGroupDetail pg, CustomReport_MappingProductGroup mp  " & _
             "      Where pg.NewProductGroupID = mp.NewProductGroupID AND mp.ColumnType IN (" & ProductGroupColumnType.FOOD_BY_DINE_IN & ")) mp  " & _
-            "ON mp.ProductDeptID = p.ProductDeptID Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & ShopID & ") AND " & _
+            "ON mp.ProductDeptID = p.ProductDeptID Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & groupOfShopID & ") AND " & _
             " ot.TransactionStatusID IN (" & strTransIn & ") AND od.OrderStatusID IN (" & strOrderStatusIn2 & ") AND " & _
             " od.SaleMode = 2" & _
             " Group By od.ShopID, od.SaleDate, mp.ColumnType, mp.NewProductGroupID, od.VATType, od.SaleMode " & _
@@ -997,7 +996,7 @@ Friend Class ReportSQL
             "      From CustomReport_MappingProductGroupDetail pg, CustomReport_MappingProductGroup mp  " & _
             "      Where pg.NewProductGroupID = mp.NewProductGroupID AND mp.ColumnType IN (" & ProductGroupColumnType.FOOD_BY_TAKE_AWAY & ")) mp  " & _
             "ON mp.ProductDeptID = p.ProductDeptID " & _
-            "Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & ShopID & ") AND " & _
+            "Where ot.SaleDate >= " & StartDate & " AND ot.SaleDate < " & EndDate & " AND ot.ShopID IN (" & groupOfShopID & ") AND " & _
             " ot.TransactionStatusID IN (" & strTransIn & ") AND od.OrderStatusID IN (" & strOrderStatusIn2 & ") AND " & _
             " od.SaleMode <> 2" & _
             " Group By od.ShopID, od.SaleDate, mp.ColumnType, mp.NewProductGroupID, od.VATType, od.SaleMode Order By ShopID, SaleDate "
@@ -1044,8 +1043,7 @@ Friend Class ReportSQL
                                                              ByVal displayByReceipt As Boolean, ByVal isGroupByShop As Boolean, _
                                                              ByRef dtBZBPayType As DataTable) As DataTable
 
-        Dim strOrderStatusIn As String = "3"
-        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, strOrderStatusIn, groupOfShopID, startDate, endDate)
+        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, PreGenSQL.SUMMARY_PAYMENT, groupOfShopID, startDate, endDate)
 
         Dim strSQL As String
         strSQL = "Select Distinct pt.TypeID as PayTypeID, pt.DisplayName as PayTypeName " & _
@@ -1106,22 +1104,21 @@ Friend Class ReportSQL
                                                             ByVal startDate As String, ByVal endDate As String, _
                                                             ByVal displayByShop As Boolean, ByVal displayBySaleMode As Boolean, _
                                                             ByVal langID As Integer, ByRef dtFlexibleProduct As DataTable) As DataTable
-        Dim strOrderStatusIn As String = "20"
-        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, strOrderStatusIn, groupOfShopID, startDate, endDate)
-        Dim storeFields1, storeFields2, productNameField, productNameSelect, productNameCon, strSQL, modeJoinCon, modeFieldCon, saleModeOrderCon As String
-        storeFields1 = "" : storeFields2 = "" : productNameCon = "" : strSQL = ""
+        PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, PreGenSQL.SUMMARY_FLEXIBLEPRODUCT, groupOfShopID, startDate, endDate)
+        Dim storeFields1, storeFields2, productNameField, productNameSelect, displayJoinCon, strSQL, modeJoinCon, modeFieldCon, saleModeOrderCon As String
+        storeFields1 = "" : storeFields2 = "" : displayJoinCon = "" : strSQL = ""
         modeJoinCon = "" : modeFieldCon = "" : saleModeOrderCon = ""
         If displayByShop Then
             storeFields1 &= ", pl.ProductLevelCode, pl.ProductLevelName "
             storeFields2 &= ", pl.ProductLevelCode, pl.ProductLevelName "
-            productNameCon &= " AND s.ShopID = pl.ProductLevelID "
+            displayJoinCon &= " AND s.ShopID = pl.ProductLevelID "
             modeFieldCon &= " ProductLevelCode, ProductLevelName, "
             modeJoinCon &= ", ProductLevel pl "
         End If
         If displayBySaleMode Then
             storeFields1 &= ", s.SaleMode, sm.SaleModeName, sm.PositionPrefix,sm.PrefixText "
             storeFields2 &= ", s.SaleMode, sm.SaleModeName, sm.PositionPrefix,sm.PrefixText "
-            productNameCon &= " AND s.SaleMode = sm.SaleModeID "
+            displayJoinCon &= " AND s.SaleMode = sm.SaleModeID "
             saleModeOrderCon &= ", SaleMode "
             modeJoinCon &= ", SaleMode sm "
         End If
@@ -1138,18 +1135,17 @@ Friend Class ReportSQL
                 " Sum(s.FlexibleSalePrice) as FlexibleSalePrice, Sum(s.FlexibleTotalRetailPrice) as FlexibleTotalRetailPrice " & storeFields1 & _
                 "From Summary_FlexibleProductDetail s, Products p " & modeJoinCon & _
                 "Where s.SaleDate >= " & startDate & " AND s.SaleDate < " & endDate & " AND s.ShopID IN (" & groupOfShopID & ") AND " & _
-                " p.ProductID = s.FlexibleProductID AND s.FlexibleTransactionStatusID IN (" & strTransIn & ") " & productNameCon & _
+                " p.ProductID = s.FlexibleProductID AND s.FlexibleTransactionStatusID IN (" & strTransIn & ") " & displayJoinCon & _
                 "Group By s.FlexibleProductID, p.ProductCode, " & productNameField & ", s.FlexibleOrderStatusID " & storeFields2 & _
                 "Order By " & modeFieldCon & " FlexibleProductCode, FlexibleProductName " & saleModeOrderCon
         dtFlexibleProduct = dbUtil.List(strSQL, objCnn)
 
-        strTransIn = TransactionStatus.SALE & ", " & TransactionStatus.REFUND_VOID
         strSQL = "Select s.FlexibleProductID, s.ProductID, p.ProductCode, " & productNameSelect & " as ProductName, " & _
                 " s.FlexibleOrderStatusID, Sum(s.Amount) as Amount, Sum(s.TotalPrice) as TotalPrice, Sum(s.TotalRetailPrice) as TotalRetailPrice, " & _
                 " Sum(s.SalePrice) as SalePrice " & storeFields1 & _
                 "From Summary_ProductInFlexible s, Products p " & modeJoinCon & _
                 "Where s.SaleDate >= " & startDate & " AND s.SaleDate < " & endDate & " AND s.ShopID IN (" & groupOfShopID & ") AND " & _
-                " p.ProductID = s.ProductID AND s.FlexibleTransactionStatusID IN (" & strTransIn & ") " & productNameCon & _
+                " p.ProductID = s.ProductID AND s.FlexibleTransactionStatusID IN (" & strTransIn & ") " & displayJoinCon & _
                 "Group By s.FlexibleProductID, s.ProductID, p.ProductCode, " & productNameField & ", s.FlexibleOrderStatusID " & storeFields2 & _
                 "Order By " & modeFieldCon & " FlexibleProductID, ProductCode, ProductName " & saleModeOrderCon
 
@@ -1215,7 +1211,7 @@ Friend Class ReportSQL
             strSQL = "INSERT INTO OCEntSelectTransaction" & strID & "(ShopID, SaleDate, TransactionID, ComputerID, DocumentTypeHeader, " & _
                 "ReceiptYear, ReceiptMonth, ReceiptID, LinkID, LinkName, Remark, OCEntGroupID, ColumnType) " & _
                 "Select ot.ShopID, ot.SaleDate, ot.TransactionID, ot.ComputerID, dt.DocumentTypeHeader, ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID, " & _
-                " pd.PayTypeID, pt.DisplayName, pd.PaidByName, c.GroupID, " & CType(CommonProgramManagement.OCEntGroupTabType.PAYMENT, Integer) & _
+                " pd.PayTypeID, pt.DisplayName, pd.PaidByName, c.GroupID, " & CommonProgramManagement.OCEntGroupTabType.PAYMENT & _
                 " From OrderTransaction ot, DocumentType dt, PayDetail pd, PayType pt, CustomReport_OCEntGroupLink c " & _
                 "Where ot.TransactionID = pd.TransactionID AND ot.ComputerID = pd.ComputerID AND pd.PayTypeID = c.LinkID AND " & _
                 " dt.DocumentTypeID = ot.DocType AND dt.LangID = 1 AND " & _
@@ -1227,7 +1223,7 @@ Friend Class ReportSQL
             strSQL = "INSERT INTO OCEntSelectTransaction" & strID & "(ShopID, SaleDate, TransactionID, ComputerID, DocumentTypeHeader, " & _
                 "ReceiptYear, ReceiptMonth, ReceiptID, LinkID, LinkName, Remark, OCEntGroupID, ColumnType) " & _
                 "Select Distinct ot.ShopID, ot.SaleDate, ot.TransactionID, ot.ComputerID, dt.DocumentTypeHeader, ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID, " & _
-                " c.LinkID, pt.DisplayName, pd.PaidByName, c.GroupID, " & CType(CommonProgramManagement.OCEntGroupTabType.PAYMENT, Integer) & _
+                " c.LinkID, pt.DisplayName, pd.PaidByName, c.GroupID, " & CommonProgramManagement.OCEntGroupTabType.PAYMENT & _
                 " From OrderTransaction ot, DocumentType dt, PayDetail pd, PayType pt, CustomReport_OCEntGroupLink c " & _
                 "Where ot.TransactionID = pd.TransactionID AND ot.ComputerID = pd.ComputerID AND " & _
                 " (pd.PayTypeID = c.LinkID OR pd.SmartCardType = c.LinkID) AND " & _
@@ -1244,7 +1240,7 @@ Friend Class ReportSQL
             strSQL = "INSERT INTO OCEntSelectTransaction" & strID & "(ShopID, SaleDate, TransactionID, ComputerID, DocumentTypeHeader, " & _
                 "ReceiptYear, ReceiptMonth, ReceiptID, LinkID, LinkName, Remark, OCEntGroupID, ColumnType) " & _
                 "Select ot.ShopID, ot.SaleDate, ot.TransactionID, ot.ComputerID, dt.DocumentTypeHeader, ot.ReceiptYear, ot.ReceiptMonth, ot.ReceiptID, " & _
-                " pv.PriceGroupID, pg.PromotionPriceName, pv.ReferenceNo, c.GroupID, " & CType(CommonProgramManagement.OCEntGroupTabType.DISCOUNT, Integer) & _
+                " pv.PriceGroupID, pg.PromotionPriceName, pv.ReferenceNo, c.GroupID, " & CommonProgramManagement.OCEntGroupTabType.DISCOUNT & _
                 " From OrderTransaction ot, DocumentType dt, PayByVoucher pv, PromotionPriceGroup pg, CustomReport_OCEntGroupLink c " & _
                 "Where ot.TransactionID = pv.TransactionID AND ot.ComputerID = pv.ComputerID AND pv.PriceGroupID = c.LinkID AND " & _
                 " dt.DocumentTypeID = ot.DocType AND dt.LangID = 1 AND " & _
@@ -1292,8 +1288,8 @@ Friend Class ReportSQL
                 "From OCEntOrderDetailByProductGroup" & strID & " od, OrderPromotionDiscountDetail op, ProductLevel pl, CustomReport_OCEntGroup cg " & _
                 "Where od.OrderDetailID = op.OrderDetailID AND od.ComputerID = op.ComputerID AND od.TransactionID = op.TransactionID AND " & _
                 " od.ShopID = pl.ProductLevelID AND cg.GroupID = od.OCEntGroupID AND " & _
-                " ((op.PriceGroupID = od.LinkID AND od.ColumnType = " & CType(CommonProgramManagement.OCEntGroupTabType.DISCOUNT, Integer) & ") OR " & _
-                "(od.ColumnType = " & CType(CommonProgramManagement.OCEntGroupTabType.PAYMENT, Integer) & "))" & _
+                " ((op.PriceGroupID = od.LinkID AND od.ColumnType = " & CommonProgramManagement.OCEntGroupTabType.DISCOUNT & ") OR " & _
+                "(od.ColumnType = " & CommonProgramManagement.OCEntGroupTabType.PAYMENT & "))" & _
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, od.ShopID, od.SaleDate, " & _
                 " od.TransactionID, od.ComputerID, od.DocumentTypeHeader, od.ReceiptYear, od.ReceiptMonth, od.ReceiptID, od.LinkID, od.LinkName, " & _
                 " od.Remark, od.OCEntGroupID, cg.GroupName, od.ColumnType, od.ProductGroupID " & _
@@ -1305,8 +1301,8 @@ Friend Class ReportSQL
                 "From OCEntOrderDetailByProductGroup" & strID & " od, OrderPromotionDiscountDetail op, ProductLevel pl, CustomReport_OCEntGroup cg " & _
                 "Where od.OrderDetailID = op.OrderDetailID AND od.ComputerID = op.ComputerID AND od.TransactionID = op.TransactionID AND " & _
                 " od.ShopID = pl.ProductLevelID AND cg.GroupID = od.OCEntGroupID AND " & _
-                " ((op.PriceGroupID = od.LinkID AND od.ColumnType = " & CType(CommonProgramManagement.OCEntGroupTabType.DISCOUNT, Integer) & ") OR " & _
-                "(od.ColumnType = " & CType(CommonProgramManagement.OCEntGroupTabType.PAYMENT, Integer) & "))" & _
+                " ((op.PriceGroupID = od.LinkID AND od.ColumnType = " & CommonProgramManagement.OCEntGroupTabType.DISCOUNT & ") OR " & _
+                "(od.ColumnType = " & CommonProgramManagement.OCEntGroupTabType.PAYMENT & "))" & _
                 "Group By pl.ProductLevelCode, pl.ProductLevelName, od.ShopID, od.SaleDate, Year(od.SaleDate), Month(od.SaleDate), Day(od.SaleDate), " & _
                 " od.LinkID, od.LinkName, od.OCEntGroupID, cg.GroupName, od.ColumnType, od.ProductGroupID " & _
                 "Order By ProductLevelCode, ProductLevelName, OCEntGroupID, LinkID, LinkName, SaleDate "
@@ -1339,7 +1335,7 @@ Friend Class ReportSQL
         End If
 
         Dim strOrderBy As String
-        If orderBy = ReportByGroupOrderType.ORDER_BY_SHOP Then
+        If orderBy = PREPAIDTOPUPREFUND_ORDERBY_DATE Then
             strOrderBy = " RefundDate, ProductLevelName, ReceiptYear, ReceiptMonth, ReceiptID"
         Else
             strOrderBy = " CardNo, RefundDate, ProductLevelName, ReceiptYear, ReceiptMonth, ReceiptID"
@@ -1387,7 +1383,7 @@ Friend Class ReportSQL
         End If
 
         Dim strOrderBy As String
-        If orderBy = ReportByGroupOrderType.ORDER_BY_SHOP Then
+        If orderBy = PREPAIDTOPUPREFUND_ORDERBY_DATE Then
             strOrderBy = " TopupDate, ProductLevelName, ReceiptYear, ReceiptMonth, ReceiptID"
         Else
             strOrderBy = " CardNo, TopupDate, ProductLevelName, ReceiptYear, ReceiptMonth, ReceiptID"
@@ -1446,7 +1442,7 @@ Friend Class ReportSQL
             strCon = strCon & " AND pp.CurrentAmountMoney <= " & currentAmountTo & " "
         End If
 
-        If orderBy = ReportByGroupOrderType.ORDER_BY_SHOP Then
+        If orderBy = PREPAIDSUMMARYHISTORY_ORDERBY_CARDNO Then
             strOrderBy = " CardNo, CardID, CardProductLevelID, PrepaidType "
         Else
             strOrderBy = " CurrentAmountMoney DESC, CardNo, CardID, CardProductLevelID, PrepaidType "
