@@ -24,7 +24,6 @@ Public Class BackOfficeReport
 #Region "Get Language Text"
 
     Public Shared Function GetLanguageDataTable(ByVal backOfficePath As String, ByVal langFileName As String, ByVal pageID As String, ByVal textType As Integer) As DataTable
-        Dim dtLang As New DataTable
         If langFileName = "" Then
             langFileName = "Language09.xml"
         End If
@@ -34,8 +33,7 @@ Public Class BackOfficeReport
             Return New DataTable
         End If
 
-        dtLang = pRoMiSeLanguage.LangInfo(pageID, textType, -1, strLangFilePath)
-        Return dtLang
+        Return pRoMiSeLanguage.LangInfo(pageID, textType, -1, strLangFilePath)
     End Function
 
     Public Shared Function GetLanguageText(ByVal dtReportLang As DataTable, ByVal textID As Integer, ByVal langColumnName As String, ByVal defaultText As String) As String
@@ -54,17 +52,11 @@ Public Class BackOfficeReport
 
 #Region "Function Create Cash In/Out Report"
     Public Function CashInOutReport(ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal ReportByBill As Boolean, ByVal ReportByProduct As Boolean, ByVal viewCashInOutType As Integer, ByVal viewOption As Integer, ByVal StartDate As String, ByVal EndDate As String, ByVal shopID As Integer, ByVal cashOutTransactionID As Integer, ByVal cashOutComputerID As Integer, ByVal ExpandReceipt As Boolean, ByVal LangPath As String, ByVal StaffRoleID As Integer, ByVal objCnn As MySqlConnection) As String
-        Dim strSQL, strTransactionStatusSQL, strSummaryByForStep, savedShopID As String
-        Dim subtotal As Decimal
-        Dim timeGetData As DateTime
-        Dim savedPayTypeId As Integer
+        Dim strSQL, strTransactionStatusSQL, errStep As String
         Dim dtReport As DataTable
         Dim cat As Configuration.CCategory
         Dim dtProductLevel As DataTable
-        Dim oCnn As MySqlConnection
-        Dim intCountRoleList As Integer
         Dim loopRole As Integer
-        Dim i As Integer
         Dim strProductLevelIDList As String
         Dim strSelectCashOutAmount As String
         Dim strGroupOfShopID As String = ""
@@ -99,11 +91,11 @@ Public Class BackOfficeReport
             strGroupOfShopID &= " AND ot.ShopID IN (" & strProductLevelIDList & ") "
         End If
 
-        strSummaryByForStep = ""
+        errStep = ""
 
         Try
             If ReportByBill = True Then
-                strSummaryByForStep = "Get Data From DB"
+                errStep = "Get Data From DB"
 
                 Select Case viewOption
                     Case ViewCashInOutByType.ByAll, ViewCashInOutByType.ByMonth, ViewCashInOutByType.ByYear, ViewCashInOutByType.ByDate
@@ -161,7 +153,7 @@ Public Class BackOfficeReport
 
             Else
 
-                strSummaryByForStep = "Get Data From DB"
+                errStep = "Get Data From DB"
 
                 strSelectCashOutAmount = ""
                 If POSDBSQLFront.POSUtilSQL.IsFieldNameExist(objDB, objCnn, "CashOutOrderDetail", "CashOutAmount") = True Then
@@ -188,7 +180,7 @@ Public Class BackOfficeReport
             End If
         Catch ex As Exception
 
-            strSQL = "Cash In/Out Report Error At Step : " & strSummaryByForStep & " : " & ex.ToString()
+            strSQL = "Cash In/Out Report Error At Step : " & errStep & " : " & ex.ToString()
             InsertErrorDetail(objDB, objCnn, strSQL)
 
             Throw ex
@@ -199,35 +191,28 @@ Public Class BackOfficeReport
     Private Function GenCashInOutReportByTransaction(ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal viewCashInOutType As Integer, ByVal viewOption As Integer, ByVal shopID As Integer, ByVal dtCashInOut As DataTable, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySqlConnection) As String
         Dim strReport As New StringBuilder
         Dim y As Integer
-        Dim lastCashOutMonth As Integer
-        Dim lastCashOutYear As Integer
-        Dim dtmSameDateTime, dtmSameTime As Date
+        Dim dtmSameDateTime As Date
         Dim sameDate As String
         Dim savedShopID As Integer
-        Dim TransactionNo, totalInShowColspan As Integer
-        Dim voidLine, subTotalLine As Boolean
+        Dim totalInShowColspan As Integer
+        Dim subTotalLine As Boolean
         Dim savedComputerID As Integer
         Dim TransactionID As Integer
-        Dim subTotalGrandTotal, subTotalGrandInTotal, subTotalGrandOutTotal, grandTotal As Decimal
+        Dim subTotalGrandTotal, subTotalGrandInTotal, subTotalGrandOutTotal As Decimal
         Dim subTotalInTotal, subTotalOutTotal As Decimal
-        Dim dateCashOut, dateCashOutDateTime As Date
-        Dim strCashOutDate As String
-        Dim dtReportLang As DataTable
+        Dim dateCashOut As Date
 
         Dim objCultureInfo As System.Globalization.CultureInfo
 
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         objCultureInfo = New Globalization.CultureInfo(FormatObject.CultureString)
 
         Dim dtOtherLang As DataTable = pRoMiSeLanguage.LangInfo(PageID.ReportPage, TextType.PageText, -1, LangPath)
 
         Dim langCode As String = "lang" & LangID
-        grandTotal = 0
 
-        Dim NumOfTransaction As Integer = 0
         Dim strShopName, strDateCashOut As String
         Dim secondColumnFontCss As String = "smallText"
-        Dim firstInSubTotalGrandOutTotal As Boolean
 
         strReport = New StringBuilder
 
@@ -344,8 +329,7 @@ Public Class BackOfficeReport
                 strReport.Append("</table>")
 
             Case Else
-                Dim subDateTotal As Decimal
-                Dim strSearchDateShow As String
+                Dim strShopSummaryText As String
 
                 subTotalGrandOutTotal = 0
                 dateCashOut = Nothing
@@ -369,12 +353,12 @@ Public Class BackOfficeReport
                             strReport.Append("<tr>")
 
                             If dtCashInOut.Rows.Count <> 0 Then
-                                strSearchDateShow = GetLanguageText(dtOtherLang, 97, langCode, "Summary") & " " & dtCashInOut.Rows(y - 1)("ProductLevelName")
+                                strShopSummaryText = GetLanguageText(dtOtherLang, 97, langCode, "Summary") & " " & dtCashInOut.Rows(y - 1)("ProductLevelName")
                             Else
-                                strSearchDateShow = ""
+                                strShopSummaryText = ""
                             End If
 
-                            strReport.Append("<td align=""right""  colspan=""3"" class=""" & secondColumnFontCss & """>" & strSearchDateShow & "</td>")
+                            strReport.Append("<td align=""right""  colspan=""3"" class=""" & secondColumnFontCss & """>" & strShopSummaryText & "</td>")
                         Else
                             strReport.Append("<tr bgColor=""#ebebeb"">")
                             strReport.Append("<td align=""right""  colspan=""3"" class=""" & secondColumnFontCss & """>" & GetLanguageText(dtOtherLang, 97, langCode, "Summary") & "</td>")
@@ -447,12 +431,10 @@ Public Class BackOfficeReport
                             dtCashInOut.Rows(y)("DocumentTypeHeader") = ""
                         End If
 
-                        strShopName = GetReceiptHeader(dtCashInOut.Rows(y)("DocumentTypeHeader"), _
+                        strDateCashOut = GetReceiptHeader(dtCashInOut.Rows(y)("DocumentTypeHeader"), _
                                                 dtCashInOut.Rows(y)("ReceiptYear"), _
                                                 dtCashInOut.Rows(y)("ReceiptMonth"), _
                                                 dtCashInOut.Rows(y)("ReceiptID"))
-
-                        strDateCashOut = strShopName
 
                         Select Case dtCashInOut.Rows(y)("TransactionStatusID")
                             Case ReportTransactionStatus.Valid
@@ -557,16 +539,7 @@ Public Class BackOfficeReport
 
         Dim x, totalInShowColspan As Integer 'Number Of Total Line in Show Colspan
 
-        Dim StaffCode As String
-        Dim StaffFirstName As String
-        Dim StaffLastName As String
-        Dim savedShopID As Integer
         Dim savedProductDeptID As Integer
-        Dim subTotalLine, voidLine As Boolean
-        Dim savedComputerID As Integer
-        Dim DeliveryProviderName As String
-        Dim TransactionID As Integer
-        Dim subTotalGrandTotal As Decimal
         Dim textCashOut As String
         Dim subTotalGrandOutAmountTotal As Decimal
         Dim subTotalGrandOutPriceTotal As Decimal
@@ -577,19 +550,16 @@ Public Class BackOfficeReport
         Dim dtReportLang, dtOtherLang As DataTable
         Dim firstColumn As Boolean
 
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         objCultureInfo = New Globalization.CultureInfo(FormatObject.CultureString)
         dtOtherLang = pRoMiSeLanguage.LangInfo(PageID.ReportPage, TextType.PageText, -1, LangPath)
         dtReportLang = pRoMiSeLanguage.LangInfo(PageID.CashInOutReport, TextType.PageText, -1, LangPath)
 
         Dim langCode As String = "lang" & LangID
-        Dim strDateCashOut As String
-        Dim strGroupOfShopID As String = ""
-        Dim savedDate As String
+        Dim strDeptHeader As String
         Dim secondColumnFontCss As String = "smallText"
 
         strReport = New StringBuilder
-        totalInShowColspan = 3
 
         If dtCashInOut.Columns.Contains("CashOutAmount") = True Then
             totalInShowColspan = 4
@@ -667,9 +637,9 @@ Public Class BackOfficeReport
                 Exit For
             ElseIf savedProductDeptID <> dtCashInOut.Rows(x)("ProductDeptID") Then
 
-                strDateCashOut = dtCashInOut.Rows(x)("ProductDeptCode") & ":" & dtCashInOut.Rows(x)("ProductDeptName")
+                strDeptHeader = dtCashInOut.Rows(x)("ProductDeptCode") & ":" & dtCashInOut.Rows(x)("ProductDeptName")
 
-                strReport.Append("<tr><td colspan=""" & totalInShowColspan & """ class=""tdHeader"" bgColor=""" & AdminBGColor & """>" & strDateCashOut & "</td></tr>")
+                strReport.Append("<tr><td colspan=""" & totalInShowColspan & """ class=""tdHeader"" bgColor=""" & AdminBGColor & """>" & strDeptHeader & "</td></tr>")
 
                 savedProductDeptID = dtCashInOut.Rows(x)("ProductDeptID")
             End If
@@ -882,7 +852,7 @@ Public Class BackOfficeReport
                                                                                                   groupOfProductDeptID, _
                                                                                                   "-1", _
                                                                                                   True, False, _
-                                                                                                  False, 0, False, LangPath)
+                                                                                                  False, DISPLAYPERCENTAGECOLUMN_NO, False, LangPath)
     End Function
 
     Function SaleByProduct_New(ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, _
@@ -890,7 +860,7 @@ Public Class BackOfficeReport
                                         ByVal groupOfProductDeptID As String, ByVal groupOfProduct As String, ByVal LangPath As String) As String
 
         Return SaleByProduct_New(objCnn, GrayBGColor, AdminBGColor, LangID, startDate, _
-                            endDate, shopID, groupOfProductGroupID, groupOfProductDeptID, groupOfProduct, True, 0, LangPath)
+                            endDate, shopID, groupOfProductGroupID, groupOfProductDeptID, groupOfProduct, True, DISPLAYPERCENTAGECOLUMN_NO, LangPath)
     End Function
 
     Function SaleByProduct_New(ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, _
@@ -898,7 +868,7 @@ Public Class BackOfficeReport
                                         ByVal groupOfProductDeptID As String, ByVal groupOfProduct As String, ByVal isGroupBySaleDate As Boolean, ByVal LangPath As String) As String
 
         Return SaleByProduct_New(objCnn, GrayBGColor, AdminBGColor, LangID, startDate, _
-                            endDate, shopID, groupOfProductGroupID, groupOfProductDeptID, groupOfProduct, isGroupBySaleDate, 0, LangPath)
+                            endDate, shopID, groupOfProductGroupID, groupOfProductDeptID, groupOfProduct, isGroupBySaleDate, DISPLAYPERCENTAGECOLUMN_NO, LangPath)
     End Function
 
     Function SaleByProduct_New(ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, _
@@ -930,14 +900,14 @@ Public Class BackOfficeReport
                                                                                                   groupOfProductDeptID, _
                                                                                                   groupOfProduct, _
                                                                                                   False, False, _
-                                                                                                  False, 0, True, LangPath)
+                                                                                                  False, DISPLAYPERCENTAGECOLUMN_NO, True, LangPath)
     End Function
 
     Function SaleByProduct_NewForAllShop(ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, ByVal endDate As String, ByVal groupOfAllshopID As String, ByVal groupOfProductGroupID As String, ByVal groupOfProductDeptID As String, ByVal groupOfProduct As String, ByVal LangPath As String) As String
         Return SaleByProduct_NewForAllShop(objCnn, GrayBGColor, AdminBGColor, LangID, startDate, _
                                     endDate, groupOfAllshopID, groupOfProductGroupID, _
                                     groupOfProductDeptID, groupOfProduct, _
-                                    0, LangPath)
+                                    DISPLAYPERCENTAGECOLUMN_NO, LangPath)
     End Function
 
     Function SaleByProduct_NewForAllShop(ByVal objCnn As MySqlConnection, _

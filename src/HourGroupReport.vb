@@ -18,7 +18,7 @@ Module HourGroupReport
                                           ByVal endDay As Integer, _
                                           ByVal endMonth As Integer, _
                                           ByVal endYear As Integer, _
-                                          ByVal viweOption As Integer, _
+                                          ByVal viewOption As Integer, _
                                           ByVal groupOfShopID As String, _
                                           ByVal LangPath As String, _
                                           ByVal StaffRoleID As Integer) As String
@@ -87,7 +87,7 @@ Module HourGroupReport
 
                 errStep = "Generate Report By Shop By Product"
                 Return GenHourGroupReportByProductByShopReport(dbUtil, objCnn, dtReport, dtShopData, dtProduct, dtHourGroup, _
-                                                         startDate, endDate, viweOption, GrayBGColor, AdminBGColor, _
+                                                         startDate, endDate, viewOption, GrayBGColor, AdminBGColor, _
                                                           LangID, LangPath)
 
             End If
@@ -113,9 +113,9 @@ Module HourGroupReport
                                               ByVal langID As Integer,
                                               ByVal langPath As String) As String
         Dim textClass = "smallText"
-        Dim dateFormatCultureInfo = Fm.FormatParam(FormatObject, langID, objCnn)
+        Fm.FormatParam(FormatObject, langID, objCnn)
         Dim ci = New System.Globalization.CultureInfo(FormatObject.CultureString)
-        Dim dt As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(102, 2, -1, langPath)
+        Dim dt As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEREPORTBYHOURGROUP_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, langPath)
 
         ' This is the language column name, for example "lang1" for LangID 1.
         Dim langText As String = "lang" & langID
@@ -150,9 +150,7 @@ Module HourGroupReport
                                                                 strAvgCustBillBuild, strAvgPerBillBuild, strAvgPerCustomerBuild)
 
             Dim strDateBuildText As String
-            Dim strHourGroupBuildText As String
             Dim saleDateSearchText As String
-            Dim searchText As String
             Dim cntHourGroup As String
             Dim netPriceTotal As Decimal
             Dim QtyTC_Total As Integer
@@ -178,12 +176,11 @@ Module HourGroupReport
                                 " AND " & "SaleDay = " & Microsoft.VisualBasic.Day(selectedDate) & _
                                 " AND SaleMonth = " & Microsoft.VisualBasic.Month(selectedDate) & _
                                 " AND SaleYear = " & selectedDate.Year
-                    searchText = saleDateSearchText
 
                     Dim foundRows() As DataRow
                     ' Only the first matching row is read, so at most one row per hour group, shop
                     ' and day is expected.
-                    foundRows = dtReport.Select(searchText)
+                    foundRows = dtReport.Select(saleDateSearchText)
 
                     ' A missing row or a null column counts as zero, so the day still gets its
                     ' cells.
@@ -282,8 +279,7 @@ Module HourGroupReport
             strDateBuildText = "<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strDateBuild.ToString & "</tr>"
             sb.Append(strDateBuildText)
 
-            strHourGroupBuildText = "<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strHourGroupBuild.ToString & "</tr>"
-            sb.Append(strHourGroupBuildText)
+            sb.Append("<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strHourGroupBuild.ToString & "</tr>")
 
 
             'Col Total Price
@@ -338,9 +334,9 @@ Module HourGroupReport
                                               ByVal langPath As String) As String
         Dim bgColor As String
         Dim textClass = "smallText"
-        Dim dateFormatCultureInfo = Fm.FormatParam(FormatObject, langID, objCnn)
+        Fm.FormatParam(FormatObject, langID, objCnn)
         Dim ci = New System.Globalization.CultureInfo(FormatObject.CultureString)
-        Dim dt As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(102, 2, -1, langPath)
+        Dim dt As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEREPORTBYHOURGROUP_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, langPath)
 
         Dim langText As String = "lang" & langID
         Dim sb As New StringBuilder
@@ -371,9 +367,7 @@ Module HourGroupReport
                                                                 strAvgCustBillBuild, strAvgPerBillBuild, strAvgPerCustomerBuild)
 
             Dim strDateBuildText As String
-            Dim strHourGroupBuildText As String
             Dim saleDateSearchText As String
-            Dim searchText As String
             Dim cntHourGroup As String
             Dim netPriceTotal As Decimal
             Dim QtyTC_Total As Integer
@@ -406,10 +400,9 @@ Module HourGroupReport
                                 " AND " & "SaleDay = " & Microsoft.VisualBasic.Day(selectedDate) & _
                                 " AND SaleMonth = " & Microsoft.VisualBasic.Month(selectedDate) & _
                                 " AND SaleYear = " & selectedDate.Year
-                    searchText = saleDateSearchText
 
                     Dim foundRows() As DataRow
-                    foundRows = dtReport.Select(searchText)
+                    foundRows = dtReport.Select(saleDateSearchText)
 
                     If foundRows.Length = 0 Then
                         netPriceTotal = 0
@@ -545,8 +538,7 @@ Module HourGroupReport
                     strDateBuildText = "<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strDateBuild.ToString & "</tr>"
                     sb.Append(strDateBuildText)
 
-                    strHourGroupBuildText = "<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strHourGroupBuild.ToString & "</tr>"
-                    sb.Append(strHourGroupBuildText)
+                    sb.Append("<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strHourGroupBuild.ToString & "</tr>")
 
 
                     'Col Total Price
@@ -594,8 +586,7 @@ Module HourGroupReport
 
             ' This closes the week table. The grand summary follows in its own table, opened
             ' below.
-            strDateBuildText = "</table>"
-            sb.Append(strDateBuildText)
+            sb.Append("</table>")
 
             Call HourGroupReportByShop_InitialAllReportColumn(textClass,
                                                         ci,
@@ -657,8 +648,7 @@ Module HourGroupReport
                                                                            strAvgCustBillBuild, strAvgPerBillBuild, strAvgPerCustomerBuild)
             Next
 
-            strDateBuildText = "<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">"
-            sb.Append(strDateBuildText)
+            sb.Append("<br><table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"">")
 
             strDateBuildText = "<tr bgColor=""" & AdminBGColor & """ class = ""tdHeader"">" & strDateBuild.ToString & "</tr>"
             sb.Append(strDateBuildText)
@@ -697,7 +687,7 @@ Module HourGroupReport
     ''' <summary>
     ''' Appends one cell to each of the six value rows. Customers per bill uses QtyFormat, and the
     ''' two money averages use CurrencyFormat. With 12 bills, 30 customers and a price of 1,200, the
-    ''' cells show 2.5, 100 and 40.
+    ''' cells show 2.5, 100.00 and 40.00 with the default formats.
     ''' </summary>
     Private Sub HourGroupReportByShop_InsertTotalPriceBillAndAverage(ByVal textClass As String, _
                                        ByVal bgColor As String, _
@@ -759,7 +749,7 @@ Module HourGroupReport
     ''' <summary>
     ''' Shows each total divided by the number of days, with the three per-bill and per-customer
     ''' average cells left blank. Bill and customer averages use CurrencyFormat here, not QtyFormat.
-    ''' For example, 43 bills over 5 days shows 8.6.
+    ''' For example, 43 bills over 5 days shows 8.60 with the default CurrencyFormat.
     ''' </summary>
     Private Sub HourGroupReportByShop_InsertAllWeekAveragePriceBill(ByVal textClass As String, _
                                ByVal bgColor As String, _
@@ -775,7 +765,7 @@ Module HourGroupReport
                                ByRef strAvgPerBillBuild As StringBuilder, _
                                ByRef strAvgPerCustomerBuild As StringBuilder)
         Dim str As String
-        Dim avgCustBill As Decimal
+        Dim avgPerDay As Decimal
         Dim align As String
         Dim bgColorStr As String = ""
 
@@ -788,14 +778,14 @@ Module HourGroupReport
         If noDayForAvg = 0 Then
             noDayForAvg = 1
         End If
-        avgCustBill = totalPrice / noDayForAvg
-        strTotalPriceBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & avgCustBill.ToString(FormatObject.CurrencyFormat, ci) & "</td>")
+        avgPerDay = totalPrice / noDayForAvg
+        strTotalPriceBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & avgPerDay.ToString(FormatObject.CurrencyFormat, ci) & "</td>")
 
-        avgCustBill = totalBill / noDayForAvg
-        strTotalBillBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & avgCustBill.ToString(FormatObject.CurrencyFormat, ci) & "</td>")
+        avgPerDay = totalBill / noDayForAvg
+        strTotalBillBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & avgPerDay.ToString(FormatObject.CurrencyFormat, ci) & "</td>")
 
-        avgCustBill = totalCustomer / noDayForAvg
-        strTotalCustomerBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & avgCustBill.ToString(FormatObject.CurrencyFormat, ci) & "</td>")
+        avgPerDay = totalCustomer / noDayForAvg
+        strTotalCustomerBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & avgPerDay.ToString(FormatObject.CurrencyFormat, ci) & "</td>")
 
         str = ""
         strAvgCustBillBuild.Append("<td align=""" & align & """ " & bgColorStr & " class=""" & textClass & """>" & str & "</td>")
@@ -893,9 +883,9 @@ Module HourGroupReport
                                               ByVal langPath As String) As String
         Dim summaryText As String
         Dim textClass = "smallText"
-        Dim dateFormatCultureInfo = Fm.FormatParam(FormatObject, langID, objCnn)
+        Fm.FormatParam(FormatObject, langID, objCnn)
         Dim ci = New System.Globalization.CultureInfo(FormatObject.CultureString)
-        Dim dt As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(102, 2, -1, langPath)
+        Dim dt As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEREPORTBYHOURGROUP_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, langPath)
 
         Dim langText As String = "lang" & langID
         Dim sb As New StringBuilder
@@ -942,8 +932,8 @@ Module HourGroupReport
 
             Dim i As Integer
             ' Each hour group takes two columns, quantity and sale price.
-            Dim startIndex As Integer = 2
-            Dim endIndex As Integer = dtHourGroup.Rows.Count
+            Dim columnsPerHourGroup As Integer = 2
+            Dim hourGroupCount As Integer = dtHourGroup.Rows.Count
 
             Dim grandHourGroupSummary As New List(Of HourGroupSaleSummary_Data)
 
@@ -951,9 +941,9 @@ Module HourGroupReport
             While selectedDate < endDate
                 summaryText = selectedDate.ToString(FormatObject.DateFormat, ci)
 
-                strTopBuild.Append("<td align=""center"" colspan=""" & startIndex * endIndex & """ class=""" & textClass & """>" & summaryText & "</td>")
+                strTopBuild.Append("<td align=""center"" colspan=""" & columnsPerHourGroup * hourGroupCount & """ class=""" & textClass & """>" & summaryText & "</td>")
                 For i = 0 To dtHourGroup.Rows.Count - 1
-                    strTopBuild_2.Append("<td align=""center"" colspan=""" & startIndex & """ class=""" & textClass & """>" & dtHourGroup.Rows(i)("GroupName") & "</td>")
+                    strTopBuild_2.Append("<td align=""center"" colspan=""" & columnsPerHourGroup & """ class=""" & textClass & """>" & dtHourGroup.Rows(i)("GroupName") & "</td>")
 
                     strTopBuild_3.Append("<td align=""center"" class=""" & textClass & """>" & RetreiveLanguageText(dt, 15, langText, "Qty.") & "</td>")
                     strTopBuild_3.Append("<td align=""center"" class=""" & textClass & """>" & RetreiveLanguageText(dt, 16, langText, "SalePrice") & "</td>")
@@ -1030,7 +1020,7 @@ Module HourGroupReport
                 ' only "*".
                 If dtProduct.Rows(n)("ProductSetType") < 0 Then
                     summaryText &= "*"
-                ElseIf dtProduct.Rows(n)("OrderStatusID") = 5 Then
+                ElseIf dtProduct.Rows(n)("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                     summaryText &= "**"
                 End If
 
@@ -1079,7 +1069,7 @@ Module HourGroupReport
                             ' marker and for which price column is used.
                             If dtProduct.Rows(n)("ProductSetType") < 0 Then
                                 SummaryTotalPrice = foundRows(0)("TotalPrice")
-                            ElseIf dtProduct.Rows(n)("OrderStatusID") = 5 Then
+                            ElseIf dtProduct.Rows(n)("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                                 SummaryTotalPrice = foundRows(0)("TotalPrice")
                             Else
                                 SummaryTotalPrice = foundRows(0)("TotalRetailPrice")
@@ -1114,7 +1104,7 @@ Module HourGroupReport
                         index += 1
 
                         qtySum += SummaryAmount
-                        ' priceSum uses TotalPrice or TotalRetailPrice, chosen below, while the
+                        ' priceSum uses TotalPrice or TotalRetailPrice, chosen above, while the
                         ' grand row sums the SalePrice column as displayed.
                         priceSum += SummaryTotalPrice
                     Next
@@ -1152,18 +1142,18 @@ Module HourGroupReport
 
             ' There is one grand cell pair per day and hour group, in the same order as the header
             ' columns.
-            For Each summaryList As HourGroupSaleSummary_Data In grandHourGroupSummary
-                If summaryList.TotalAmount = 0 Then
+            For Each summaryInfo As HourGroupSaleSummary_Data In grandHourGroupSummary
+                If summaryInfo.TotalAmount = 0 Then
                     summaryText = "-"
                 Else
-                    summaryText = Format(summaryList.TotalAmount, FormatObject.QtyFormat)
+                    summaryText = Format(summaryInfo.TotalAmount, FormatObject.QtyFormat)
                 End If
                 bodyStrByDep_4.Append("<td align=""right"" class=""" & textClass & """>" & summaryText & "</td>")
 
-                If summaryList.TotalPrice = 0 Then
+                If summaryInfo.TotalPrice = 0 Then
                     summaryText = "-"
                 Else
-                    summaryText = Format(summaryList.TotalPrice, FormatObject.CurrencyFormat)
+                    summaryText = Format(summaryInfo.TotalPrice, FormatObject.CurrencyFormat)
                 End If
                 bodyStrByDep_4.Append("<td align=""right"" class=""" & textClass & """>" & summaryText & "</td>")
 
@@ -1285,8 +1275,6 @@ Module HourGroupReport
                                              ByVal totalBill As Integer, _
                                              ByVal totalCustomer As Integer, _
                                              ByVal salePrice As Decimal)
-            Dim tempSummary As New HourGroupSaleSummaryByWeek_Data
-
             Dim updated As Boolean = False
 
             ' This is a linear search. Each key is expected to occur at most once, because entries
