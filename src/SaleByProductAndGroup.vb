@@ -39,16 +39,15 @@ Module SaleByProductAndGroup
             ' errPosition is set before each step, so the logged message names the step that
             ' threw.
             errPosition = "Check And Prepare Data From PreGen Data"
-            Dim strCreateLogDate As String = CStr(1)
-            PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, strCreateLogDate, groupOfShopID, startDate, endDate)
+            PreGenDataSQL.PreGenSQL.PrepareSummaryDataForCreateSaleReport(dbUtil, objCnn, 1, PreGenDataSQL.PreGenSQL.SUMMARY_PRODUCT, groupOfShopID, startDate, endDate)
 
             errPosition = "Get Data From DB"
             dtReport = ReportSQL.SaleByProduct_CreateSaleByProductReport(dbUtil, objCnn, groupOfShopID, startDate, endDate, groupOfProductGroupID, _
                                                         groupOfProductDeptID, groupOfProduct, reportForByProductDept, isGroupByDateforReportByProduct, reportForAllShop, dtShopData)
 
             errPosition = "Generate Sale By Product"
-            ' The generators read the shop rows from dtShopData, which is the same object handed
-            ' to the query call above.
+            ' The query call replaces dtShopData (ByRef) with the shop rows that the generators
+            ' read.
             If reportForByProductDept = False Then
                 If reportForAllShop = True Then
                     Return GenSaleReportByProductForAllShop(objCnn, GrayBGColor, AdminBGColor, dtReport, dtShopData, displayPercentageColumnTypeForByProductReport, LangID, LangPath)
@@ -83,12 +82,11 @@ Module SaleByProductAndGroup
                                         ByVal LangID As Integer, _
                                         ByVal LangPath As String _
                                     ) As String
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim newCIForDateFormat As New CultureInfo(FormatObject.CultureString)
 
         ' Get Language Information
-        Dim dtLangGlobal As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(105, 2, -1, LangPath)
+        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEBYPRODUCTGROUPNEW_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim strLanguageCode As String = "lang" & LangID
 
@@ -128,7 +126,7 @@ Module SaleByProductAndGroup
         Dim totalRVPOfGrandTotal As Decimal
         Dim totalCostOfGrandTotal As Decimal
         Dim totalSalePriceOfGrandTotal As Decimal
-        Dim amoutOfTotalSaleProduct As Decimal
+        Dim amountOfTotalSaleProduct As Decimal
         Dim salePriceOfTotalSaleProduct As Decimal
         Dim RVPOfTotalSaleProduct As Decimal
         Dim costOfTotalSaleProduct As Decimal
@@ -136,9 +134,9 @@ Module SaleByProductAndGroup
         Dim aPercentageOfSummaryReportType As Decimal
         Dim aPercentage As Decimal
         Dim avgPricePerUnit As Decimal
-        Dim aValue As Decimal
+        Dim discountValue As Decimal
         Dim retailPrice As Decimal
-        Dim rYDateStr As String
+        Dim saleDateStr As String
         styleName = "smallText"
         ' There are six columns: first column, Avg. Price/Unit, Qty, retail price, discount and
         ' net price. Summary rows span the first two with the label and fill the other four. The
@@ -205,10 +203,10 @@ Module SaleByProductAndGroup
                     sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(salePriceOfOneByProduct, FormatObject.CurrencyFormat) & "</td>")
                     If displayPercentageColumnType <> DISPLAYPERCENTAGECOLUMN_NO Then
                         ' A group total of zero gives 0% rather than a division by zero.
-                        If amoutOfTotalSaleProduct = 0 Then
+                        If amountOfTotalSaleProduct = 0 Then
                             aPercentage = 0
                         Else
-                            aPercentage = amountOfOneByProduct / amoutOfTotalSaleProduct
+                            aPercentage = amountOfOneByProduct / amountOfTotalSaleProduct
                         End If
                         sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(aPercentage, FormatObject.PercentFormat) & "</td>")
 
@@ -246,10 +244,10 @@ Module SaleByProductAndGroup
                 ' Dept percentages are measured against the group totals gathered at the group
                 ' header, not against the dept's own total.
                 If displayPercentageColumnType <> DISPLAYPERCENTAGECOLUMN_NO Then
-                    If amoutOfTotalSaleProduct = 0 Then
+                    If amountOfTotalSaleProduct = 0 Then
                         aPercentage = 0
                     Else
-                        aPercentage = totalAmountOfSummaryGroup / amoutOfTotalSaleProduct
+                        aPercentage = totalAmountOfSummaryGroup / amountOfTotalSaleProduct
                     End If
                     sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(aPercentage, FormatObject.PercentFormat) & "</td>")
 
@@ -335,7 +333,6 @@ Module SaleByProductAndGroup
 
             If cgID <> dtReport.Rows(i).Item("ProductGroupID") Then
                 groupCodeAndName = dtReport.Rows(i).Item("ProductGroupCode") & " : " & dtReport.Rows(i).Item("ProductGroupName")
-                groupName = groupCodeAndName
                 sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                 sb.Append("<td colspan = " & colspanInColumnHeader & " align=""left"" class=""" & styleName & """>" & groupCodeAndName & "</td>")
 
@@ -346,12 +343,12 @@ Module SaleByProductAndGroup
                     Dim filterStr As String = "ProductGroupID = " & dtReport.Rows(i).Item("ProductGroupID")
                     checkRow = dtReport.Select(filterStr)
 
-                    amoutOfTotalSaleProduct = 0
+                    amountOfTotalSaleProduct = 0
                     salePriceOfTotalSaleProduct = 0
                     RVPOfTotalSaleProduct = 0
                     costOfTotalSaleProduct = 0
                     For j = 0 To checkRow.Length - 1
-                        amoutOfTotalSaleProduct = amoutOfTotalSaleProduct + checkRow(j).Item("Amount")
+                        amountOfTotalSaleProduct = amountOfTotalSaleProduct + checkRow(j).Item("Amount")
                         salePriceOfTotalSaleProduct = salePriceOfTotalSaleProduct + checkRow(j).Item("SalePrice")
                     Next
                 End If      'End If displayPercentageColumnType <> DISPLAYPERCENTAGECOLUMN_NO Then
@@ -370,7 +367,7 @@ Module SaleByProductAndGroup
                 If (pID <> dtReport.Rows(i).Item("ProductID")) Or oStatus <> dtReport.Rows(i).Item("OrderStatusID") Or setT <> dtReport.Rows(i).Item("ProductSetType") Then
                     sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                     prodCodeAndName = dtReport.Rows(i).Item("ProductCode") & " : " & dtReport.Rows(i).Item("ProductName")
-                    If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+                    If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                         prodCodeAndName = "* " & prodCodeAndName
                     ElseIf dtReport.Rows(i).Item("ProductSetType") < 0 Then
                         prodCodeAndName = "**" & prodCodeAndName
@@ -385,7 +382,7 @@ Module SaleByProductAndGroup
             ' Status 5 rows and rows with a non-negative set type use TotalRetailPrice. Rows with
             ' a negative set type use TotalPrice. The same rule appears in every generator here,
             ' and the "* " and "**" name prefixes follow the same two tests.
-            If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+            If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                 retailPrice = CDec(dtReport.Rows(i).Item("TotalRetailPrice"))
             Else
                 If dtReport.Rows(i).Item("ProductSetType") >= 0 Then
@@ -403,7 +400,7 @@ Module SaleByProductAndGroup
             End If
             ' This is the retail price minus the net sale price, shown as the discount column.
             ' Example: 120 - 100 = 20.
-            aValue = CDec(retailPrice - dtReport.Rows(i).Item("SalePrice"))
+            discountValue = CDec(retailPrice - dtReport.Rows(i).Item("SalePrice"))
 
             sb.Append("<tr bgColor=""white"">")
 
@@ -411,12 +408,12 @@ Module SaleByProductAndGroup
             ' up to its own header row. Otherwise the product name is the row's first cell.
             If isGroupBySaleDate = True Then
                 Dim saleDate As Date = dtReport.Rows(i).Item("SaleDate")
-                rYDateStr = saleDate.ToString(FormatObject.DateFormat, newCIForDateFormat)
-                sb.Append("<td align=""center"" class=""" & styleName & """>" & rYDateStr & "</td>")
+                saleDateStr = saleDate.ToString(FormatObject.DateFormat, newCIForDateFormat)
+                sb.Append("<td align=""center"" class=""" & styleName & """>" & saleDateStr & "</td>")
             Else
                 prodCodeAndName = dtReport.Rows(i).Item("ProductCode") & " : " & dtReport.Rows(i).Item("ProductName")
                 Select Case dtReport.Rows(i).Item("OrderStatusID")
-                    Case 5
+                    Case POSDBSQLFront.OrderDetailStatus.CANCEL
                         prodCodeAndName = "* " & prodCodeAndName
                     Case Else
                         If dtReport.Rows(i).Item("ProductSetType") < 0 Then
@@ -432,14 +429,14 @@ Module SaleByProductAndGroup
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(dtReport.Rows(i).Item("Amount"), FormatObject.QtyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(retailPrice, FormatObject.CurrencyFormat) & "</td>")
 
-            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(aValue, FormatObject.CurrencyFormat) & "</td>")
+            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(discountValue, FormatObject.CurrencyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(dtReport.Rows(i).Item("SalePrice"), FormatObject.CurrencyFormat) & "</td>")
 
             If displayPercentageColumnType <> DISPLAYPERCENTAGECOLUMN_NO Then
-                If amoutOfTotalSaleProduct = 0 Then
+                If amountOfTotalSaleProduct = 0 Then
                     aPercentage = 0
                 Else
-                    aPercentage = dtReport.Rows(i).Item("Amount") / amoutOfTotalSaleProduct
+                    aPercentage = dtReport.Rows(i).Item("Amount") / amountOfTotalSaleProduct
                 End If
                 ' These running sums of row fractions feed the group summary's percentage cells;
                 ' see the transfer into RVPOfTotalSaleProduct in the dept summary block.
@@ -460,7 +457,7 @@ Module SaleByProductAndGroup
 
             amountOfOneByProduct = amountOfOneByProduct + dtReport.Rows(i).Item("Amount")
             RVPOfOneByProduct = RVPOfOneByProduct + retailPrice
-            costOfOneByProduct = costOfOneByProduct + aValue
+            costOfOneByProduct = costOfOneByProduct + discountValue
             salePriceOfOneByProduct = salePriceOfOneByProduct + dtReport.Rows(i).Item("SalePrice")
 
             ' The IDs are stored only after the row is written, so the next iteration's break
@@ -486,19 +483,17 @@ Module SaleByProductAndGroup
                                             ByVal LangID As Integer, _
                                             ByVal LangPath As String _
                                     ) As String
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim newCIForDateFormat As New CultureInfo(FormatObject.CultureString)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
 
         ' Get Language Information
-        Dim dtLangGlobal As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(105, 2, -1, LangPath)
+        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEBYPRODUCTGROUPNEW_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim strLanguageCode As String = "lang" & LangID
 
         Dim sb As New System.Text.StringBuilder()
         Dim strGroupNetPrice As System.Text.StringBuilder
         Dim styleName As String = "smallText"
-        Dim shopCodeAndName As String
+        Dim cellText As String
         Dim groupCodeAndName As String = ""
         Dim deptName As String = ""
         Dim prodCodeAndName As String = ""
@@ -577,7 +572,7 @@ Module SaleByProductAndGroup
         Dim amountOfOneByProduct As Decimal
         Dim RVPOfOneByProduct As Decimal
         Dim salePriceOfOneByProduct As Decimal
-        Dim amoutOfTotalSaleProduct As Decimal
+        Dim amountOfTotalSaleProduct As Decimal
         Dim salePriceOfTotalSaleProduct As Decimal
         Dim retailPrice As Decimal
         For i = 0 To dtReport.Rows.Count
@@ -608,8 +603,8 @@ Module SaleByProductAndGroup
 
             If addDeptSummaryHeader = True Then
                 sb.Append("<tr bgColor=""" & GrayBGColor & """ >")
-                shopCodeAndName = RetreiveLanguageText(dtLangBO, 15, strLanguageCode, "Summary Dept :") & " " & deptName
-                sb.Append("<td colspan = " & colspanForSummary & " align=""right"" class=""" & styleName & """>" & shopCodeAndName & "</td>")
+                cellText = RetreiveLanguageText(dtLangBO, 15, strLanguageCode, "Summary Dept :") & " " & deptName
+                sb.Append("<td colspan = " & colspanForSummary & " align=""right"" class=""" & styleName & """>" & cellText & "</td>")
 
                 ' The dept row shows each shop's share of the group totals, then adds its figures
                 ' into the group-level list, keyed by ShopID.
@@ -645,8 +640,8 @@ Module SaleByProductAndGroup
 
             If addReportSummaryHeader = True Then
                 sb.Append("<tr bgColor=""" & GrayBGColor & """ >")
-                shopCodeAndName = RetreiveLanguageText(dtLangBO, 14, strLanguageCode, "Summary Group :") & " " & groupCodeAndName
-                sb.Append("<td colspan = " & colspanForSummary & " align=""right"" class=""" & styleName & """>" & shopCodeAndName & "</td>")
+                cellText = RetreiveLanguageText(dtLangBO, 14, strLanguageCode, "Summary Group :") & " " & groupCodeAndName
+                sb.Append("<td colspan = " & colspanForSummary & " align=""right"" class=""" & styleName & """>" & cellText & "</td>")
 
                 For j = 0 To SummaryTotalReportType.Count - 1
                     summaryBranchTotal = SummaryTotalReportType(j)
@@ -680,8 +675,8 @@ Module SaleByProductAndGroup
 
             If addGrandSummaryHeader = True Then
                 sb.Append("<tr bgColor=""" & GrayBGColor & """ >")
-                shopCodeAndName = RetreiveLanguageText(dtLangBO, 27, strLanguageCode, "Grand Summary :")
-                sb.Append("<td colspan = " & colspanForSummary & " align=""right"" class=""" & styleName & """>" & shopCodeAndName & "</td>")
+                cellText = RetreiveLanguageText(dtLangBO, 27, strLanguageCode, "Grand Summary :")
+                sb.Append("<td colspan = " & colspanForSummary & " align=""right"" class=""" & styleName & """>" & cellText & "</td>")
 
                 ' The grand row has one Qty/Net pair per entry, which is one per shop plus All
                 ' Shop.
@@ -704,7 +699,6 @@ Module SaleByProductAndGroup
 
             If cgID <> dtReport.Rows(i).Item("ProductGroupID") Then
                 groupCodeAndName = dtReport.Rows(i).Item("ProductGroupCode") & " : " & dtReport.Rows(i).Item("ProductGroupName")
-                shopCodeAndName = groupCodeAndName
                 sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                 sb.Append("<td colspan = " & colspanForGroupHeader & " align=""left"" class=""" & styleName & """>" & groupCodeAndName & "</td>")
 
@@ -714,31 +708,31 @@ Module SaleByProductAndGroup
                     ' are shown, and only the percentage code reads it.
                     totalAmountBranch = New List(Of ByProductAllShopSummary_Data)
                     For j = 0 To dtShopData.Rows.Count - 1
-                        amoutOfTotalSaleProduct = 0
+                        amountOfTotalSaleProduct = 0
                         salePriceOfTotalSaleProduct = 0
-                        ' This reuses the text variable as the Select filter: the current shop's
-                        ' rows in the current group.
-                        shopCodeAndName = "ProductLevelID = " & dtShopData.Rows(j).Item("ProductLevelID") & " AND " & " ProductGroupID = " & dtReport.Rows(i).Item("ProductGroupID")
-                        checkRow = dtReport.Select(shopCodeAndName)
+                        ' This reuses cellText as the Select filter: the current shop's rows in
+                        ' the current group.
+                        cellText = "ProductLevelID = " & dtShopData.Rows(j).Item("ProductLevelID") & " AND " & " ProductGroupID = " & dtReport.Rows(i).Item("ProductGroupID")
+                        checkRow = dtReport.Select(cellText)
                         For k = 0 To checkRow.Length - 1
-                            amoutOfTotalSaleProduct = amoutOfTotalSaleProduct + checkRow(k).Item("Amount")
+                            amountOfTotalSaleProduct = amountOfTotalSaleProduct + checkRow(k).Item("Amount")
                             salePriceOfTotalSaleProduct = salePriceOfTotalSaleProduct + checkRow(k).Item("SalePrice")
                         Next
                         'Add Data to store the Summary for this group
-                        ByProductAllShopSummary_Data.AddOrUpdateAllShopSummary(totalAmountBranch, dtShopData.Rows(j).Item("ProductLevelID"), dtShopData.Rows(j).Item("ProductLevelName"), amoutOfTotalSaleProduct, salePriceOfTotalSaleProduct)
+                        ByProductAllShopSummary_Data.AddOrUpdateAllShopSummary(totalAmountBranch, dtShopData.Rows(j).Item("ProductLevelID"), dtShopData.Rows(j).Item("ProductLevelName"), amountOfTotalSaleProduct, salePriceOfTotalSaleProduct)
                     Next
                     If dtShopData.Rows.Count > 0 Then
                         'For Grand Total All Shop
-                        amoutOfTotalSaleProduct = 0
+                        amountOfTotalSaleProduct = 0
                         salePriceOfTotalSaleProduct = 0
                         For k = 0 To totalAmountBranch.Count - 1
-                            amoutOfTotalSaleProduct = amoutOfTotalSaleProduct + totalAmountBranch(k).TotalAmount
+                            amountOfTotalSaleProduct = amountOfTotalSaleProduct + totalAmountBranch(k).TotalAmount
                             salePriceOfTotalSaleProduct = salePriceOfTotalSaleProduct + totalAmountBranch(k).TotalSalePrice
                         Next
                         ' The All Shop total is the sum of the per-shop totals just added. ShopID
                         ' 0 keeps it separate only while no shop uses ProductLevelID 0; such a
                         ' shop would be merged into it.
-                        ByProductAllShopSummary_Data.AddOrUpdateAllShopSummary(totalAmountBranch, 0, "All Shop", amoutOfTotalSaleProduct, salePriceOfTotalSaleProduct)
+                        ByProductAllShopSummary_Data.AddOrUpdateAllShopSummary(totalAmountBranch, 0, "All Shop", amountOfTotalSaleProduct, salePriceOfTotalSaleProduct)
                     End If  'End If dtShopData.Rows.Count > 0 Then
                 End If      'End If displayPercentageColumnType <> DISPLAYPERCENTAGECOLUMN_NO Then
 
@@ -747,8 +741,8 @@ Module SaleByProductAndGroup
             If cdID <> dtReport.Rows(i).Item("ProductDeptID") Then
                 sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                 deptName = dtReport.Rows(i).Item("ProductDeptCode") & " : " & dtReport.Rows(i).Item("ProductDeptName")
-                shopCodeAndName = "    " & deptName
-                sb.Append("<td colspan = " & colspanForGroupHeader & " align=""left"" class=""" & styleName & """>" & shopCodeAndName & "</td>")
+                cellText = "    " & deptName
+                sb.Append("<td colspan = " & colspanForGroupHeader & " align=""left"" class=""" & styleName & """>" & cellText & "</td>")
             End If
 
             ' A product row is written once for each product, status and set type combination. It
@@ -758,13 +752,13 @@ Module SaleByProductAndGroup
             If (pID <> dtReport.Rows(i).Item("ProductID")) Or oStatus <> dtReport.Rows(i).Item("OrderStatusID") Or (setT <> dtReport.Rows(i).Item("ProductSetType") And dtReport.Rows(i).Item("AlreadyProcess") = 0) Then
                 sb.Append("<tr bgColor=""white"" >")
                 prodCodeAndName = dtReport.Rows(i).Item("ProductCode") & " : " & dtReport.Rows(i).Item("ProductName")
-                If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+                If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                     prodCodeAndName = "* " & prodCodeAndName
                 ElseIf dtReport.Rows(i).Item("ProductSetType") < 0 Then
                     prodCodeAndName = "**" & prodCodeAndName
                 End If
-                shopCodeAndName = "          " & prodCodeAndName
-                sb.Append("<td align=""left"" class=""" & styleName & """>" & shopCodeAndName & "</td>")
+                cellText = "          " & prodCodeAndName
+                sb.Append("<td align=""left"" class=""" & styleName & """>" & cellText & "</td>")
                 amountOfOneByProduct = 0
                 RVPOfOneByProduct = 0
                 salePriceOfOneByProduct = 0
@@ -772,11 +766,11 @@ Module SaleByProductAndGroup
                 ' but needs the totals across all shops.
                 strGroupNetPrice = New System.Text.StringBuilder()
                 For j = 0 To dtShopData.Rows.Count - 1
-                    shopCodeAndName = "ProductLevelID = " & dtShopData.Rows(j).Item("ProductLevelID") & " AND " & _
+                    cellText = "ProductLevelID = " & dtShopData.Rows(j).Item("ProductLevelID") & " AND " & _
                                  "OrderStatusID = " & dtReport.Rows(i).Item("OrderStatusID") & _
                                  " AND ProductSetType = " & dtReport.Rows(i).Item("ProductSetType") & " AND " & _
                                  " ProductID = " & dtReport.Rows(i).Item("ProductID")
-                    checkRow = dtReport.Select(shopCodeAndName)
+                    checkRow = dtReport.Select(cellText)
                     ' Only the first match is used, so the query is expected to return at most one
                     ' row per shop for each product, status and set type. A shop with no match
                     ' still gets zero cells, which keeps every shop's columns aligned.
@@ -784,7 +778,7 @@ Module SaleByProductAndGroup
                         ' This writes into dtReport itself, so the table comes back from this
                         ' function with AlreadyProcess flags changed.
                         checkRow(0).Item("AlreadyProcess") = 1
-                        If checkRow(0).Item("OrderStatusID") = 5 Then
+                        If checkRow(0).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                             retailPrice = checkRow(0).Item("TotalRetailPrice")
                         Else
                             If checkRow(0).Item("ProductSetType") >= 0 Then
@@ -895,12 +889,11 @@ Module SaleByProductAndGroup
                                         ByVal LangID As Integer, _
                                         ByVal LangPath As String _
                                     ) As String
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim newCIForDateFormat As New CultureInfo(FormatObject.CultureString)
 
         ' Get Language Information
-        Dim dtLangGlobal As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(105, 2, -1, LangPath)
+        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEBYPRODUCTGROUPNEW_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim strLanguageCode As String = "lang" & LangID
 
@@ -925,8 +918,8 @@ Module SaleByProductAndGroup
         Dim totalCostOfSummaryGroup As Decimal
         Dim totalSalePriceOfSummaryGroup As Decimal
         Dim retailPrice As Decimal
-        Dim aValue As Decimal
-        Dim rYDateStr As String
+        Dim discountValue As Decimal
+        Dim saleDateStr As String
         styleName = "smallText"
         ' There are five columns: date, Qty, retail price, discount and net price. The summary
         ' label uses only the date column.
@@ -1001,7 +994,6 @@ Module SaleByProductAndGroup
 
             If cgID <> dtReport.Rows(i).Item("ProductGroupID") Then
                 groupCodeAndName = dtReport.Rows(i).Item("ProductGroupCode") & " : " & dtReport.Rows(i).Item("ProductGroupName")
-                groupName = groupCodeAndName
                 sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                 sb.Append("<td colspan = " & colspanInColumnHeader & " align=""left"" class=""" & styleName & """>" & groupCodeAndName & "</td>")
 
@@ -1011,7 +1003,7 @@ Module SaleByProductAndGroup
                 Or setT <> dtReport.Rows(i).Item("ProductSetType") Then
                 sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                 deptName = dtReport.Rows(i).Item("ProductDeptCode") & " : " & dtReport.Rows(i).Item("ProductDeptName")
-                If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+                If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                     deptName = "* " & deptName
                 ElseIf dtReport.Rows(i).Item("ProductSetType") < 0 Then
                     deptName = "**" & deptName
@@ -1021,7 +1013,7 @@ Module SaleByProductAndGroup
                 sb.Append("<td colspan = " & colspanInColumnHeader & " align=""left"" class=""" & styleName & """>" & groupName & "</td>")
             End If
 
-            If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+            If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                 retailPrice = CDec(dtReport.Rows(i).Item("TotalRetailPrice"))
             Else
                 If dtReport.Rows(i).Item("ProductSetType") >= 0 Then
@@ -1030,23 +1022,23 @@ Module SaleByProductAndGroup
                     retailPrice = CDec(dtReport.Rows(i).Item("TotalPrice"))
                 End If
             End If
-            aValue = CDec(retailPrice - dtReport.Rows(i).Item("SalePrice"))
+            discountValue = CDec(retailPrice - dtReport.Rows(i).Item("SalePrice"))
 
             sb.Append("<tr bgColor=""white"">")
             ' Every row here reads SaleDate, so the by-dept query must supply that column.
             Dim saleDate As Date = dtReport.Rows(i).Item("SaleDate")
-            rYDateStr = saleDate.ToString(FormatObject.DateFormat, newCIForDateFormat)
-            sb.Append("<td align=""center"" class=""" & styleName & """>" & rYDateStr & "</td>")
+            saleDateStr = saleDate.ToString(FormatObject.DateFormat, newCIForDateFormat)
+            sb.Append("<td align=""center"" class=""" & styleName & """>" & saleDateStr & "</td>")
 
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(dtReport.Rows(i).Item("Amount"), FormatObject.QtyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(retailPrice, FormatObject.CurrencyFormat) & "</td>")
-            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(aValue, FormatObject.CurrencyFormat) & "</td>")
+            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(discountValue, FormatObject.CurrencyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(dtReport.Rows(i).Item("SalePrice"), FormatObject.CurrencyFormat) & "</td>")
             sb.Append("</tr>")
 
             amountOfOneByProduct = amountOfOneByProduct + dtReport.Rows(i).Item("Amount")
             RVPOfOneByProduct = RVPOfOneByProduct + retailPrice
-            costOfOneByProduct = costOfOneByProduct + aValue
+            costOfOneByProduct = costOfOneByProduct + discountValue
             salePriceOfOneByProduct = salePriceOfOneByProduct + dtReport.Rows(i).Item("SalePrice")
 
             cgID = dtReport.Rows(i).Item("ProductGroupID")
@@ -1072,12 +1064,11 @@ Module SaleByProductAndGroup
                                                        ByVal LangID As Integer, _
                                                        ByVal LangPath As String _
                                                  ) As String
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim newCIForDateFormat As New CultureInfo(FormatObject.CultureString)
 
         ' Get Language Information
-        Dim dtLangGlobal As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(105, 2, -1, LangPath)
+        Dim dtLangBO As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEBYPRODUCTGROUPNEW_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim strLanguageCode As String = "lang" & LangID
 
@@ -1113,9 +1104,9 @@ Module SaleByProductAndGroup
         Dim costOfOneByReportType As Decimal = 0
         Dim salePriceOfOneByReportType As Decimal = 0
         Dim retailPrice As Decimal
-        Dim aValue As Decimal
-        Dim rYDateStr As String
-        Dim pPercentage As Decimal
+        Dim discountValue As Decimal
+        Dim saleDateStr As String
+        Dim avgPricePerUnit As Decimal
         styleName = "smallText"
         ' There are nine columns: group, dept, product, date, unit price, Qty, retail price,
         ' discount and net price. The summary label spans the first five.
@@ -1205,7 +1196,6 @@ Module SaleByProductAndGroup
 
             If cgID <> dtReport.Rows(i).Item("ProductGroupID") Then
                 groupCodeAndName = dtReport.Rows(i).Item("ProductGroupCode") & " : " & dtReport.Rows(i).Item("ProductGroupName")
-                groupName = groupCodeAndName
                 sb.Append("<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >")
                 sb.Append("<td colspan = " & colspanInColumnHeader & " align=""left"" class=""" & styleName & """>" & groupCodeAndName & "</td>")
             End If
@@ -1217,16 +1207,14 @@ Module SaleByProductAndGroup
             End If
             If (pID <> dtReport.Rows(i).Item("ProductID")) Or oStatus <> dtReport.Rows(i).Item("OrderStatusID") Or (setT <> dtReport.Rows(i).Item("ProductSetType")) Then
                 prodCodeAndName = dtReport.Rows(i).Item("ProductCode") & " : " & dtReport.Rows(i).Item("ProductName")
-                If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+                If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                     prodCodeAndName = "* " & prodCodeAndName
                 ElseIf dtReport.Rows(i).Item("ProductSetType") < 0 Then
                     prodCodeAndName = "**" & prodCodeAndName
                 End If
-
-                groupName = "          " & prodCodeAndName
             End If
 
-            If dtReport.Rows(i).Item("OrderStatusID") = 5 Then
+            If dtReport.Rows(i).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                 retailPrice = CDec(dtReport.Rows(i).Item("TotalRetailPrice"))
             Else
                 If dtReport.Rows(i).Item("ProductSetType") >= 0 Then
@@ -1236,11 +1224,11 @@ Module SaleByProductAndGroup
                 End If
             End If
             If dtReport.Rows(i).Item("Amount") = 0 Then
-                pPercentage = 0
+                avgPricePerUnit = 0
             Else
-                pPercentage = CDec(retailPrice / dtReport.Rows(i).Item("Amount"))
+                avgPricePerUnit = CDec(retailPrice / dtReport.Rows(i).Item("Amount"))
             End If
-            aValue = CDec(retailPrice - dtReport.Rows(i).Item("SalePrice"))
+            discountValue = CDec(retailPrice - dtReport.Rows(i).Item("SalePrice"))
 
             sb.Append("<tr bgColor=""white"">")
 
@@ -1248,19 +1236,19 @@ Module SaleByProductAndGroup
             sb.Append("<td align=""left"" class=""" & styleName & """>" & deptName & "</td>")
             sb.Append("<td align=""left"" class=""" & styleName & """>" & prodCodeAndName & "</td>")
             Dim saleDate As Date = dtReport.Rows(i).Item("SaleDate")
-            rYDateStr = saleDate.ToString(FormatObject.DateFormat, newCIForDateFormat)
-            sb.Append("<td align=""center"" class=""" & styleName & """>" & rYDateStr & "</td>")
+            saleDateStr = saleDate.ToString(FormatObject.DateFormat, newCIForDateFormat)
+            sb.Append("<td align=""center"" class=""" & styleName & """>" & saleDateStr & "</td>")
             'Avg. Price/Unit as in Report By Product: the value is the Unit Price
-            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(pPercentage, FormatObject.CurrencyFormat) & "</td>")
+            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(avgPricePerUnit, FormatObject.CurrencyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(dtReport.Rows(i).Item("Amount"), FormatObject.QtyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(retailPrice, FormatObject.CurrencyFormat) & "</td>")
-            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(aValue, FormatObject.CurrencyFormat) & "</td>")
+            sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(discountValue, FormatObject.CurrencyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & styleName & """>" & Format$(dtReport.Rows(i).Item("SalePrice"), FormatObject.CurrencyFormat) & "</td>")
             sb.Append("</tr>")
 
             amountOfOneByGroup = amountOfOneByGroup + dtReport.Rows(i).Item("Amount")
             RVPOfOneByGroup = RVPOfOneByGroup + retailPrice
-            costOfOneByGroup = costOfOneByGroup + aValue
+            costOfOneByGroup = costOfOneByGroup + discountValue
             salePriceOfOneByGroup = salePriceOfOneByGroup + dtReport.Rows(i).Item("SalePrice")
 
             cgID = dtReport.Rows(i).Item("ProductGroupID")
@@ -1296,7 +1284,7 @@ Module SaleByProductAndGroup
         'Add new total data if the data of the Shop does not exist in the class list. Otherwise update this record
         Public Shared Sub AddOrUpdateAllShopSummary(ByRef summaryList As List(Of ByProductAllShopSummary_Data), ByVal shopID As Integer, ByVal shopName As String _
                                                , ByVal totalAmount As Decimal, ByVal salePrice As Decimal)
-            Dim bContinue As Boolean
+            Dim isFound As Boolean
             ' This is a linear search by ShopID. The first match is increased in place, so each
             ' shop keeps the position where it was first added. Example: an entry for shop 3
             ' holding 5 units becomes 7 after adding 2.
@@ -1309,13 +1297,13 @@ Module SaleByProductAndGroup
                     With totalData
                         .TotalSalePrice += salePrice
                     End With
-                    bContinue = True
+                    isFound = True
                     Exit For
                 End If
             Next
             ' An unknown shop is appended at the end, which is why the All Shop entry, added after
             ' the shops, stays last.
-            If bContinue = False Then
+            If isFound = False Then
                 'The total data of this shop does not exist, add a new total data
                 summaryList.Add(NewAllShopSummary(shopID, shopName, totalAmount, salePrice))
             End If

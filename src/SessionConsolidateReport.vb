@@ -43,7 +43,6 @@ Module SessionConsolidateReport
         If Result = False Then Return strErr
 
 
-        Dim fontSize As Integer = 3
         Dim sb As New Text.StringBuilder
 
         sb.Append("<table>")

@@ -12,22 +12,18 @@ Module TelralixPriceShift
     ''' </summary>
     Friend Function CreateTelralixPriceShiftReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, ByVal endDate As String, ByVal groupOfShopID As String, ByVal groupOfPaymentID As String, ByVal searchStaffCode As String, ByVal searchStaffFirstName As String, ByVal searchStaffLastName As String, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
         Dim dtReportData As DataTable
-        ' This empty table goes to the query call and is then read as the working-session source
-        ' for the session counts.
-        Dim dtTotalNoInStartDate As New DataTable
+        ' Filled by the query call (ByRef) with the staff working sessions that the session counts read.
+        Dim dtWorkingSession As New DataTable
         ' Names the step that was running, so the logged error shows where it failed.
         Dim Step_ As String = ""
-        Dim ret As String
         Try
             Step_ = "Get Data From DB"
 
-            dtReportData = ReportSQL.TelralixPriceShift_GetReportData(dbUtil, objCnn, groupOfShopID, groupOfPaymentID, startDate, endDate, searchStaffCode, searchStaffFirstName, searchStaffLastName, dtTotalNoInStartDate)
+            dtReportData = ReportSQL.TelralixPriceShift_GetReportData(dbUtil, objCnn, groupOfShopID, groupOfPaymentID, startDate, endDate, searchStaffCode, searchStaffFirstName, searchStaffLastName, dtWorkingSession)
 
             Step_ = "Generate Price Shift Report"
 
-            ret = GenPriceShiftReportByTransaction(objCnn, GrayBGColor, AdminBGColor, dtReportData, dtTotalNoInStartDate, LangID, LangPath)
-
-            Return ret
+            Return GenPriceShiftReportByTransaction(objCnn, GrayBGColor, AdminBGColor, dtReportData, dtWorkingSession, LangID, LangPath)
 
         Catch ex As Exception
             Dim ex_str As String
@@ -44,42 +40,37 @@ Module TelralixPriceShift
     ''' </summary>
     Private Function GenPriceShiftReportByTransaction(ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal dtReport As DataTable, ByVal dtWorkingSession As DataTable, ByVal LangID As Integer, ByVal LangPath As String) As String
 
-        Dim FormatObject As System.Globalization.CultureInfo
         Dim ColSpan As Integer
         Dim PctTotalBill, SumPctTotalBill As Decimal
         Dim PctTotalAmount, SumPctTotalAmount As Decimal
         Dim TotalTran As Integer
-        Dim SumTotalTran As Decimal
+        Dim TotalPayAmount As Decimal
         Dim StaffWorkingMinute As Integer
         Dim WorkingSessionRows() As DataRow
         Dim countHour4UpSession As Integer
         ' Not assigned before the loop, so it starts at the Integer default of 0.
         Dim TotalCountTrans4UpSession As Integer
-        Dim dtFormat As DataTable = ReportUtilModule.Fm.FormatParam(ReportUtilModule.FormatObject, LangID, objCnn)
-        FormatObject = New System.Globalization.CultureInfo(ReportUtilModule.FormatObject.CultureString)
+        ReportUtilModule.Fm.FormatParam(ReportUtilModule.FormatObject, LangID, objCnn)
 
-        Dim dtAdminLangu, dtTmpLangu As DataTable
-        Dim SelLangRow() As DataRow
+        Dim dtTmpLangu As DataTable
         Dim SelLangID As String = "lang" & LangID
 
         Dim i, j As Integer
         Dim PayAmt As Decimal
-        Dim PctBill As Integer
+        Dim BillCount As Integer
         Dim bgColorStyle, CellText As String
         ' A session is counted when its TotalWorkingMinute is at least this value; the comparison
         ' is inclusive.
-        Dim LimitSecond As Integer = 540
+        Dim LimitMinute As Integer = 540
 
 
-        dtAdminLangu = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-        dtTmpLangu = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(103, 2, -1, LangPath)
+        dtTmpLangu = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(PRICESHIFT_LANGID, TextType.PageText, -1, LangPath)
 
 
         Dim sb As New System.Text.StringBuilder
         bgColorStyle = "smallText"
-        ColSpan = 4
         TotalTran = 0
-        SumTotalTran = 0
+        TotalPayAmount = 0
 
         'dtReport จะต้องเอา StaffID group
         For i = 0 To dtReport.Rows.Count - 1
@@ -89,7 +80,7 @@ Module TelralixPriceShift
             If IsDBNull(dtReport.Rows(i)("NoBill")) Then dtReport.Rows(i)("NoBill") = 0
 
             TotalTran += dtReport.Rows(i)("NoBill")
-            SumTotalTran += dtReport.Rows(i)("PayAmount")
+            TotalPayAmount += dtReport.Rows(i)("PayAmount")
 
         Next
 
@@ -118,7 +109,7 @@ Module TelralixPriceShift
             CellText = CStr(dtReport.Rows(i)("StaffFirstName") & " " & dtReport.Rows(i)("StaffLastName"))
             sb.Append("<td align=""left"" class=""" & bgColorStyle & """>" & System.Net.WebUtility.HtmlEncode(Trim(CellText)) & "</td>")
 
-            'StaffLevel
+            'Shop
             CellText = CStr(dtReport.Rows(i)("ProductLevelCode") & " " & dtReport.Rows(i)("ProductLevelName"))
             sb.Append("<td align=""left"" class=""" & bgColorStyle & """>" & System.Net.WebUtility.HtmlEncode(Trim(CellText)) & "</td>")
 
@@ -132,20 +123,20 @@ Module TelralixPriceShift
                 ' A session with a null duration is treated as 0 minutes, so it is never counted.
                 If IsDBNull(WorkingSessionRows(j)("TotalWorkingMinute")) Then WorkingSessionRows(j)("TotalWorkingMinute") = 0
                 StaffWorkingMinute = WorkingSessionRows(j)("TotalWorkingMinute")
-                If StaffWorkingMinute >= LimitSecond Then countHour4UpSession += 1
+                If StaffWorkingMinute >= LimitMinute Then countHour4UpSession += 1
             Next
 
             sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(countHour4UpSession, ReportUtilModule.FormatObject.QtyFormat) & "</td>")
             TotalCountTrans4UpSession += countHour4UpSession
 
             'TotalBill
-            PctBill = dtReport.Rows(i)("NoBill")
-            sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(PctBill, ReportUtilModule.FormatObject.QtyFormat) & "</td>")
+            BillCount = dtReport.Rows(i)("NoBill")
+            sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(BillCount, ReportUtilModule.FormatObject.QtyFormat) & "</td>")
 
             ' With no bills at all, every share is 0 and the totals row shows 0 %.
             If TotalTran <> 0 Then
                 ' Example: 3 of 8 bills gives 3 * 100 / 8 = 37.5.
-                PctTotalBill = PctBill * 100 / TotalTran
+                PctTotalBill = BillCount * 100 / TotalTran
 
             Else
                 PctTotalBill = 0
@@ -163,9 +154,9 @@ Module TelralixPriceShift
 
             ' Example: an amount of 250 out of 1000 gives 25. The shares add up to about 100 only
             ' when the total is nonzero.
-            If SumTotalTran <> 0 Then
+            If TotalPayAmount <> 0 Then
 
-                PctTotalAmount = (PayAmt * 100) / SumTotalTran
+                PctTotalAmount = (PayAmt * 100) / TotalPayAmount
 
             Else
                 PctTotalAmount = 0
@@ -199,7 +190,7 @@ Module TelralixPriceShift
 
             sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(SumPctTotalBill, ReportUtilModule.FormatObject.CurrencyFormat) & " %</td>")
 
-            sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(SumTotalTran, ReportUtilModule.FormatObject.CurrencyFormat) & "</td>")
+            sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(TotalPayAmount, ReportUtilModule.FormatObject.CurrencyFormat) & "</td>")
             sb.Append("<td align=""right"" class=""" & bgColorStyle & """>" & Format(SumPctTotalAmount, ReportUtilModule.FormatObject.CurrencyFormat) & " %</td>")
 
             sb.Append("</tr>")
