@@ -72,8 +72,7 @@ Module RensavioSummarySaleReport
                                                         ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
 
 #Region "Prepare SQL Paramenter"
-        Dim FormObj As DataTable
-        FormObj = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
 
         Dim provider As New System.Globalization.CultureInfo(FormatObject.CultureString)
 
@@ -88,9 +87,9 @@ Module RensavioSummarySaleReport
         Dim dtDept As New DataTable
         Dim dtDeptSale As New DataTable
         Dim dtServiceCharge As New DataTable
-        Dim dtVAT As New DataTable
-        Dim dtPaymentType As New DataTable
-        Dim dtTransactionInfo As New DataTable
+        Dim dtOtherIncomeType As New DataTable
+        Dim dtOtherIncomeDetail As New DataTable
+        Dim dtCompareSaleGroupColumn As New DataTable
 
         Dim dtLanguage As DataTable
 
@@ -100,7 +99,7 @@ Module RensavioSummarySaleReport
         Dim ocEntGroupList As RensavioSaleGroupSummary_Data
         Dim deptColSpan As String
 
-        dtLanguage = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(109, 2, -1, LangPath)
+        dtLanguage = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(RENSAVIOSUMMARYREPORT_LANGID, TextType.PageText, -1, LangPath)
 
         Dim LangField As String = "lang" + CStr(LangID)
 #End Region
@@ -110,7 +109,7 @@ Module RensavioSummarySaleReport
 
             ' The query fills the tables passed in, and all later lookups read from them. dt
             ' holds the summary rows by group and date.
-            dt = ReportSQL.Rensavio_Paste_SummarySaleReportByGroup(dbUtil, objCnn, dtGroup, dtDept, dtDeptSale, dtServiceCharge, dtVAT, dtPaymentType, dtTransactionInfo, _
+            dt = ReportSQL.Rensavio_Paste_SummarySaleReportByGroup(dbUtil, objCnn, dtGroup, dtDept, dtDeptSale, dtServiceCharge, dtOtherIncomeType, dtOtherIncomeDetail, dtCompareSaleGroupColumn, _
                                                                   startDateSQL, endDateSQL, groupOfShopID, StaffRoleID, LangID)
 
         Catch ex As Exception
@@ -121,7 +120,6 @@ Module RensavioSummarySaleReport
             Throw ex
         End Try
 
-        Dim isDisplayDeptDetail As Boolean = False
         Dim newGroupList As New List(Of RensavioSaleGroupSummary_Data)
         Dim tmpArray As DataRow()
         Dim groupSummary As RensavioSaleGroupSummary_Data
@@ -159,10 +157,6 @@ Module RensavioSummarySaleReport
                     strSelect = RetreiveLanguageText(dtLanguage, 6, LangField, "Total") & " " & groupSummary.ProductGroupName
                     groupSummary.ProductDeptList.Add(RensavioSaleDeptSummary_Data.NewSaleDeptSummary(-1, strSelect))
                 End If
-            End If
-
-            If groupSummary.ProductDeptList.Count > 0 Then
-                isDisplayDeptDetail = True
             End If
 
             newGroupList.Add(groupSummary)
@@ -251,17 +245,17 @@ Module RensavioSummarySaleReport
         tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & RetreiveLanguageText(dtLanguage, 5, LangField, "Total Sale") & "</td>"
         trAllDate = trAllDate & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """></td>"
 
-        ' Each row of dtTransactionInfo adds one ratio column, both here and in every data
+        ' Each row of dtCompareSaleGroupColumn adds one ratio column, both here and in every data
         ' row. A DBNull DisplayName is overwritten with "" in the table itself.
-        For i = 0 To dtTransactionInfo.Rows.Count - 1
+        For i = 0 To dtCompareSaleGroupColumn.Rows.Count - 1
 
-            If IsDBNull(dtTransactionInfo.Rows(i)("DisplayName")) Then
+            If IsDBNull(dtCompareSaleGroupColumn.Rows(i)("DisplayName")) Then
 
-                dtTransactionInfo.Rows(i)("DisplayName") = ""
+                dtCompareSaleGroupColumn.Rows(i)("DisplayName") = ""
 
             End If
 
-            tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & System.Net.WebUtility.HtmlEncode(CStr(dtTransactionInfo.Rows(i)("DisplayName"))) & "</td>"
+            tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & System.Net.WebUtility.HtmlEncode(CStr(dtCompareSaleGroupColumn.Rows(i)("DisplayName"))) & "</td>"
             trAllDate = trAllDate & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """></td>"
 
         Next
@@ -282,18 +276,18 @@ Module RensavioSummarySaleReport
         strHTML.Append(tmpHTML)
         strHTML.Append(trAllDate)
 
-        Dim GrandTotalSaleWitoutCS As Decimal = 0
+        Dim grandTotalSaleWithoutCS As Decimal = 0
         Dim GrandTotalCS As Decimal = 0
         Dim GrandTotalVAT As Decimal = 0
-        Dim GrandTotalOCEnt As Decimal = 0
+        Dim grandTotalSale As Decimal = 0
 
         Dim totalVAT As Decimal = 0
 
         Dim totalNetSale As Decimal = 0
 
-        Dim totalOCEnt As Decimal = 0
-        Dim totalGroup As Decimal = 0
-        Dim salePriceVAT As Decimal = 0
+        Dim dayTotalSale As Decimal = 0
+        Dim totalQty As Decimal = 0
+        Dim ocEntAmount As Decimal = 0
         Dim totalSummaryGroupPriceExCS As Decimal = 0
         Dim currentDateRowArray As DataRow()
         Dim totalNoReceipt As Integer
@@ -312,14 +306,14 @@ Module RensavioSummarySaleReport
             tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextBGColor & """>" & saleDate.ToString(FormatObject.DateFormat, provider) & "</td>"
 
             Dim totalSaleByDate As Decimal = 0
-            ' totalOCEnt builds the row's Total Sale. It adds, in order, sales excluding
+            ' dayTotalSale builds the row's Total Sale. It adds, in order, sales excluding
             ' service charge, service charge, the ColumnType 2 column, VAT and the ColumnType
             ' 3 column.
-            totalOCEnt = 0
+            dayTotalSale = 0
             totalVAT = 0
             For Each groupSummary In newGroupList
                 groupSummary.CurrentDatePrice = 0
-                totalGroup = 0
+                totalQty = 0
                 totalSummaryGroupPriceExCS = 0
                 If groupSummary.ProductDeptList.Count = 0 Then
 
@@ -328,10 +322,10 @@ Module RensavioSummarySaleReport
                     strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year & " AND ColumnType IN (" & OCENT_COLUMNTYPE_PAYMENT & ",0)  AND NewProductGroupID = " & groupSummary.ProductGroupID
                     currentDateRowArray = dt.Select(strCriteria)
 
-                    Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(currentDateRowArray, totalSummaryGroupPriceExCS, totalGroup, OCENT_COLUMNTYPE_PAYMENT)
+                    Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(currentDateRowArray, totalSummaryGroupPriceExCS, totalQty, OCENT_COLUMNTYPE_PAYMENT)
                     tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextBGColor & """>" & Format(totalSummaryGroupPriceExCS, FormatObject.CurrencyFormat) & "</td>"
                     groupSummary.CurrentDatePrice = totalSummaryGroupPriceExCS
-                    groupSummary.TotalAmount = groupSummary.TotalAmount + totalGroup
+                    groupSummary.TotalAmount = groupSummary.TotalAmount + totalQty
                     groupSummary.TotalPrice = groupSummary.TotalPrice + totalSummaryGroupPriceExCS
 
                     totalSaleByDate = totalSaleByDate + totalSummaryGroupPriceExCS
@@ -353,13 +347,13 @@ Module RensavioSummarySaleReport
                             strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year & " AND NewProductGroupID = " & groupSummary.ProductGroupID & " AND NewProductDeptID = " & deptSummary.ProductDeptID
                             tmpArray = dtDeptSale.Select(strCriteria)
 
-                            Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(tmpArray, totalSummaryGroupPriceExCS, totalGroup, OCENT_COLUMNTYPE_PAYMENT)
+                            Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(tmpArray, totalSummaryGroupPriceExCS, totalQty, OCENT_COLUMNTYPE_PAYMENT)
 
                             tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextBGColor & """>" & Format(totalSummaryGroupPriceExCS, FormatObject.CurrencyFormat) & "</td>"
-                            deptSummary.TotalAmount = deptSummary.TotalAmount + totalGroup
+                            deptSummary.TotalAmount = deptSummary.TotalAmount + totalQty
                             deptSummary.TotalPrice = deptSummary.TotalPrice + totalSummaryGroupPriceExCS
 
-                            newDeptQty = newDeptQty + totalGroup
+                            newDeptQty = newDeptQty + totalQty
                             newDeptPrice = newDeptPrice + totalSummaryGroupPriceExCS
 
                         Else
@@ -390,8 +384,8 @@ Module RensavioSummarySaleReport
 
             tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(totalSaleByDate, FormatObject.CurrencyFormat) & "</td>"
 
-            GrandTotalSaleWitoutCS = GrandTotalSaleWitoutCS + totalSaleByDate
-            totalOCEnt = totalOCEnt + totalSaleByDate
+            grandTotalSaleWithoutCS = grandTotalSaleWithoutCS + totalSaleByDate
+            dayTotalSale = dayTotalSale + totalSaleByDate
 
             '' Get current Date record
             strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year
@@ -413,23 +407,22 @@ Module RensavioSummarySaleReport
             tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(totalSaleByDate, FormatObject.CurrencyFormat) & "</td>"
 
             GrandTotalCS = GrandTotalCS + totalSaleByDate
-            totalOCEnt = totalOCEnt + totalSaleByDate
+            dayTotalSale = dayTotalSale + totalSaleByDate
 
             '' Find OCEnt Data
             If ocEntGroup.ProductGroupID <> 0 Then
 
                 strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year & " AND ColumnType = " & OCENT_COLUMNTYPE_PROMOTION & " "
                 tmpArray = dt.Select(strCriteria)
-                ' totalSaleByDate and salePriceVAT are reused as scratch here. The price goes
-                ' into totalSaleByDate and the amount into salePriceVAT, whatever the names
-                ' say.
-                Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(tmpArray, totalSaleByDate, salePriceVAT, OCENT_COLUMNTYPE_PROMOTION)
+                ' totalSaleByDate is reused as scratch here for the price, whatever its name
+                ' says. The amount goes into ocEntAmount.
+                Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(tmpArray, totalSaleByDate, ocEntAmount, OCENT_COLUMNTYPE_PROMOTION)
 
                 tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(totalSaleByDate, FormatObject.CurrencyFormat) & "</td>"
 
-                ocEntGroup.TotalAmount = ocEntGroup.TotalAmount + salePriceVAT
+                ocEntGroup.TotalAmount = ocEntGroup.TotalAmount + ocEntAmount
                 ocEntGroup.TotalPrice = ocEntGroup.TotalPrice + totalSaleByDate
-                totalOCEnt = totalOCEnt + totalSaleByDate
+                dayTotalSale = dayTotalSale + totalSaleByDate
             End If
 
 
@@ -455,35 +448,35 @@ Module RensavioSummarySaleReport
             tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(totalVAT, FormatObject.CurrencyFormat) & "</td>"
 
             GrandTotalVAT = GrandTotalVAT + totalVAT
-            totalOCEnt = totalOCEnt + totalVAT
+            dayTotalSale = dayTotalSale + totalVAT
 
             '' Find OCEnt Data
             If ocEntGroupList.ProductGroupID <> 0 Then
 
                 strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year & " AND ColumnType = " & OCENT_COLUMNTYPE_PROMOTION + 1 & "  "
                 tmpArray = dt.Select(strCriteria)
-                Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(tmpArray, totalSaleByDate, salePriceVAT, OCENT_COLUMNTYPE_PROMOTION + 1)
+                Paste_SummaryPriceAndAmountFromSummarySaleGroupDataRow(tmpArray, totalSaleByDate, ocEntAmount, OCENT_COLUMNTYPE_PROMOTION + 1)
 
                 tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(totalSaleByDate, FormatObject.CurrencyFormat) & "</td>"
 
-                ocEntGroupList.TotalAmount = ocEntGroupList.TotalAmount + salePriceVAT
+                ocEntGroupList.TotalAmount = ocEntGroupList.TotalAmount + ocEntAmount
                 ocEntGroupList.TotalPrice = ocEntGroupList.TotalPrice + totalSaleByDate
 
-                totalOCEnt = totalOCEnt + totalSaleByDate
+                dayTotalSale = dayTotalSale + totalSaleByDate
 
             End If
 
-            tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(totalOCEnt, FormatObject.CurrencyFormat) & "</td>"
+            tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGColor & """>" & Format(dayTotalSale, FormatObject.CurrencyFormat) & "</td>"
 
             ' The grand Total Sale is the sum of the rounded daily totals, not a recomputation
             ' from the grand component totals.
-            GrandTotalOCEnt = GrandTotalOCEnt + totalOCEnt
+            grandTotalSale = grandTotalSale + dayTotalSale
 
             ' These ratio cells read each group's CurrentDatePrice. They must come after the
             ' group loop for this date, which sets those values.
-            For Each dept As DataRow In dtTransactionInfo.Rows
+            For Each compareColumn As DataRow In dtCompareSaleGroupColumn.Rows
 
-                tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextBGColor & """>" & GetCompareSaleGroupStringValue(CInt(dept("MappingProductGroupID")), CInt(dept("CompareWithMappingProductGroupID")), newGroupList, True) & "</td>"
+                tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextBGColor & """>" & GetCompareSaleGroupStringValue(CInt(compareColumn("MappingProductGroupID")), CInt(compareColumn("CompareWithMappingProductGroupID")), newGroupList, True) & "</td>"
 
             Next
 
@@ -505,7 +498,7 @@ Module RensavioSummarySaleReport
             grandTotalNoCustomer = grandTotalNoCustomer + totalNoCustomer
 
             'Calculate Check and Cover
-            totalNetSale = totalOCEnt - totalVAT
+            totalNetSale = dayTotalSale - totalVAT
 
             If totalNoReceipt = 0 Then
                 strSelect = "-"
@@ -551,7 +544,7 @@ Module RensavioSummarySaleReport
 
         Next
 
-        tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(GrandTotalSaleWitoutCS, FormatObject.CurrencyFormat) & "</td>"
+        tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(grandTotalSaleWithoutCS, FormatObject.CurrencyFormat) & "</td>"
 
         tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(GrandTotalCS, FormatObject.CurrencyFormat) & "</td>"
 
@@ -565,10 +558,10 @@ Module RensavioSummarySaleReport
             tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(ocEntGroupList.TotalPrice, FormatObject.CurrencyFormat) & "</td>"
         End If
 
-        tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(GrandTotalOCEnt, FormatObject.CurrencyFormat) & "</td>"
+        tmpHTML = tmpHTML & "<td align=""right"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(grandTotalSale, FormatObject.CurrencyFormat) & "</td>"
 
-        For Each dept As DataRow In dtTransactionInfo.Rows
-            tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & GetCompareSaleGroupStringValue(CInt(dept("MappingProductGroupID")), CInt(dept("CompareWithMappingProductGroupID")), newGroupList, False) & "</td>"
+        For Each compareColumn As DataRow In dtCompareSaleGroupColumn.Rows
+            tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & GetCompareSaleGroupStringValue(CInt(compareColumn("MappingProductGroupID")), CInt(compareColumn("CompareWithMappingProductGroupID")), newGroupList, False) & "</td>"
         Next
 
         tmpHTML = tmpHTML & "<td align=""center"" class=""" & smallText & """ bgcolor=""" & smallTextLGGray & """>" & Format(grandTotalNoReceipt, FormatObject.QtyFormat) & "</td>"
@@ -576,7 +569,7 @@ Module RensavioSummarySaleReport
 
         ' The overall averages divide the grand net by the summed counts, not by averaging the
         ' daily averages.
-        totalNetSale = GrandTotalOCEnt - GrandTotalVAT
+        totalNetSale = grandTotalSale - GrandTotalVAT
 
         Dim averageValue As Decimal
         If grandTotalNoReceipt = 0 Then
@@ -690,35 +683,35 @@ Module RensavioSummarySaleReport
     ''' first group gives 0. If an ID occurs twice, the later entry wins.
     ''' </summary>
     Private Function GetCompareSaleGroupStringValue(ByVal saleGroupID As Integer, ByVal compareWithSaleGroupID As Integer, ByVal saleGroupList As List(Of RensavioSaleGroupSummary_Data), ByVal isUseCurrentDate As Boolean) As String
-        Dim currentDateTotal As Decimal = 0
-        Dim totalPriceOfCompareSaleGroup As Decimal = 0
-        Dim avgCoverPerPerson As Decimal
+        Dim saleGroupValue As Decimal = 0
+        Dim compareSaleGroupValue As Decimal = 0
+        Dim ratio As Decimal
         Dim i As Integer
 
         For i = 0 To saleGroupList.Count - 1
             If saleGroupList(i).ProductGroupID = saleGroupID Then
                 If isUseCurrentDate Then
-                    currentDateTotal = saleGroupList(i).CurrentDatePrice
+                    saleGroupValue = saleGroupList(i).CurrentDatePrice
                 Else
-                    currentDateTotal = saleGroupList(i).TotalPrice
+                    saleGroupValue = saleGroupList(i).TotalPrice
                 End If
 
             End If
 
             If saleGroupList(i).ProductGroupID = compareWithSaleGroupID Then
                 If isUseCurrentDate Then
-                    totalPriceOfCompareSaleGroup = saleGroupList(i).CurrentDatePrice
+                    compareSaleGroupValue = saleGroupList(i).CurrentDatePrice
                 Else
-                    totalPriceOfCompareSaleGroup = saleGroupList(i).TotalPrice
+                    compareSaleGroupValue = saleGroupList(i).TotalPrice
                 End If
             End If
         Next
 
-        If totalPriceOfCompareSaleGroup = 0 Then
+        If compareSaleGroupValue = 0 Then
             GetCompareSaleGroupStringValue = "-"
         Else
-            avgCoverPerPerson = currentDateTotal / totalPriceOfCompareSaleGroup
-            GetCompareSaleGroupStringValue = Format(avgCoverPerPerson, FormatObject.CurrencyFormat)
+            ratio = saleGroupValue / compareSaleGroupValue
+            GetCompareSaleGroupStringValue = Format(ratio, FormatObject.CurrencyFormat)
         End If
 
     End Function
@@ -734,8 +727,7 @@ Module RensavioSummarySaleReport
                                                          ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
 
 #Region "Prepare SQL Paramenter"
-        Dim FormObj As DataTable
-        FormObj = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
 
         Dim provider As New System.Globalization.CultureInfo(FormatObject.CultureString)
 
@@ -747,15 +739,15 @@ Module RensavioSummarySaleReport
 
         Dim dt As New DataTable
         Dim dtTmpSummarySale As DataTable
-        Dim dtGroup As New DataTable
-        Dim dtServiceCharge As New DataTable
-        Dim dtVAT As New DataTable
+        Dim dtSummaryBySaleMode As New DataTable
+        Dim dtOtherIncomeType As New DataTable
+        Dim dtOtherIncomeDetail As New DataTable
 
         Dim startDateSQL As String = FormatDateForMySQL(startDate)
         Dim endDateSQL As String = FormatDateForMySQL(endDate)
 
         Dim dtLanguage As DataTable
-        dtLanguage = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(109, 2, -1, LangPath)
+        dtLanguage = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(RENSAVIOSUMMARYREPORT_LANGID, TextType.PageText, -1, LangPath)
         Dim groupSummary As RensavioSaleGroupSummary_Data
         Dim groupInfo As RensavioSaleGroupSummary_Data
         Dim LangField As String = "lang" + CStr(LangID)
@@ -764,7 +756,7 @@ Module RensavioSummarySaleReport
 
         Try
 
-            dtTmpSummarySale = ReportSQL.Rensavio_Cyteren_SummarySaleReportByGroup(dbUtil, objCnn, dt, dtGroup, dtServiceCharge, dtVAT, _
+            dtTmpSummarySale = ReportSQL.Rensavio_Cyteren_SummarySaleReportByGroup(dbUtil, objCnn, dt, dtSummaryBySaleMode, dtOtherIncomeType, dtOtherIncomeDetail, _
                                                                                startDateSQL, endDateSQL, groupOfShopID, StaffRoleID, LangID)
 
         Catch ex As Exception
@@ -776,7 +768,7 @@ Module RensavioSummarySaleReport
         Dim newGroupList As New List(Of RensavioSaleGroupSummary_Data)
         Dim tmpArray As DataRow()
 
-        tmpArray = dt.Select("ColumnType = " & 11)
+        tmpArray = dt.Select("ColumnType = " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_RETAIL_PRODUCTGROUP)
 
         For i As Integer = 0 To tmpArray.Length - 1
 
@@ -786,7 +778,7 @@ Module RensavioSummarySaleReport
 
         ' Any SaleMode 2 sale outside ColumnType 11 with a nonzero price adds a "No Mapping"
         ' group, ID 0, to the first section.
-        tmpArray = dtTmpSummarySale.Select("ColumnType <> " & 11 & " AND (SalePrice <> 0 OR TotalRetailPrice <> 0) AND SaleMode = " & 2)
+        tmpArray = dtTmpSummarySale.Select("ColumnType <> " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_RETAIL_PRODUCTGROUP & " AND (SalePrice <> 0 OR TotalRetailPrice <> 0) AND SaleMode = " & 2)
 
 
         If tmpArray.Length <> 0 Then
@@ -796,7 +788,7 @@ Module RensavioSummarySaleReport
 
         Dim newExclusiveGroupList As New List(Of RensavioSaleGroupSummary_Data)
 
-        tmpArray = dt.Select("ColumnType = " & 12)
+        tmpArray = dt.Select("ColumnType = " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_WINEBAR_PRODUCTGROUP)
 
         For i As Integer = 0 To tmpArray.Length - 1
 
@@ -806,7 +798,7 @@ Module RensavioSummarySaleReport
 
         ' Any sale in another SaleMode that is outside ColumnType 12 and has a nonzero price
         ' adds a "No Mapping" group to the wine-bar section.
-        tmpArray = dtTmpSummarySale.Select("ColumnType <> " & 12 & " AND (SalePrice <> 0 OR TotalRetailPrice <> 0) AND SaleMode <> " & 2)
+        tmpArray = dtTmpSummarySale.Select("ColumnType <> " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_WINEBAR_PRODUCTGROUP & " AND (SalePrice <> 0 OR TotalRetailPrice <> 0) AND SaleMode <> " & 2)
 
 
         If tmpArray.Length <> 0 Then
@@ -817,15 +809,15 @@ Module RensavioSummarySaleReport
         Dim strHTML As New System.Text.StringBuilder()
 
         Dim tmpHTML As String = ""
-        Dim firstRow As String = "<tr>"
+        Dim labelRow As String = "<tr>"
 
         ' In this report tmpHTML is appended first, so it is the top row. It holds blank spans
-        ' for the first section. The labels are in firstRow.
+        ' for the first section. The labels are in labelRow.
         tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """></td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & RetreiveLanguageText(dtLanguage, 1, LangField, "Date") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & RetreiveLanguageText(dtLanguage, 1, LangField, "Date") & "</td>"
 
-        Dim secondRow As String
+        Dim wineBarColSpan As String
         Dim bgColor, bgColorByDate As String
         bgColor = AdminBGColor
 
@@ -834,75 +826,75 @@ Module RensavioSummarySaleReport
 
             tmpHTML = tmpHTML & "<td align=""center"" colspan=""2"" class=""smallTdHeader"" bgcolor=""" & bgColor & """></td>"
 
-            firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 12, LangField, "QTY") & "</td>"
-            firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & System.Net.WebUtility.HtmlEncode(groupInfo.ProductGroupName) & "</td>"
+            labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 12, LangField, "QTY") & "</td>"
+            labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & System.Net.WebUtility.HtmlEncode(groupInfo.ProductGroupName) & "</td>"
 
         Next
 
 
         tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" colspan=""3"" bgcolor=""" & bgColor & """></td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 13, LangField, "Sub Total") & "</td>"
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 14, LangField, "VAT") & "</td>"
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 15, LangField, "Total") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 13, LangField, "Sub Total") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 14, LangField, "VAT") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 15, LangField, "Total") & "</td>"
 
         tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" colspan=""2"" bgcolor=""" & bgColor & """></td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 8, LangField, "Check") & "</td>"
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 10, LangField, "Average Check") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 8, LangField, "Check") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 10, LangField, "Average Check") & "</td>"
 
         tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader"" colspan=""2"" bgcolor=""" & bgColor & """></td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 9, LangField, "Cover") & "</td>"
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 11, LangField, "Average Cover") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 9, LangField, "Cover") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColor & """>" & RetreiveLanguageText(dtLanguage, 11, LangField, "Average Cover") & "</td>"
 
         bgColorByDate = AdminBGColor
-        ' secondRow counts the columns under the wine-bar heading so its colspan covers them
+        ' wineBarColSpan counts the columns under the wine-bar heading so its colspan covers them
         ' all: two per group, then Sub Total, ServiceCharge, VAT and Total, then Check,
         ' Average Check, Cover and Average Cover. That gives 2n + 8, so two groups give 12.
         ' Each increment below is paired with the header cells next to it. Adding or removing
         ' a cell without changing the count shifts every later column.
-        secondRow = CStr(newExclusiveGroupList.Count * 2)
+        wineBarColSpan = CStr(newExclusiveGroupList.Count * 2)
         For Each groupInfo In newExclusiveGroupList
 
-            firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 12, LangField, "QTY") & "</td>"
-            firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & System.Net.WebUtility.HtmlEncode(groupInfo.ProductGroupName) & "</td>"
+            labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 12, LangField, "QTY") & "</td>"
+            labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & System.Net.WebUtility.HtmlEncode(groupInfo.ProductGroupName) & "</td>"
 
         Next
-        secondRow = CStr(CDbl(secondRow) + 1)
+        wineBarColSpan = CStr(CDbl(wineBarColSpan) + 1)
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 13, LangField, "Sub Total") & "</td>"
-        secondRow = CStr(CDbl(secondRow) + 1)
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 13, LangField, "Sub Total") & "</td>"
+        wineBarColSpan = CStr(CDbl(wineBarColSpan) + 1)
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 16, LangField, "ServiceCharge") & "</td>"
-        secondRow = CStr(CDbl(secondRow) + 1)
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 16, LangField, "ServiceCharge") & "</td>"
+        wineBarColSpan = CStr(CDbl(wineBarColSpan) + 1)
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 14, LangField, "VAT") & "</td>"
-        secondRow = CStr(CDbl(secondRow) + 1)
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 14, LangField, "VAT") & "</td>"
+        wineBarColSpan = CStr(CDbl(wineBarColSpan) + 1)
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 15, LangField, "Total") & "</td>"
-        secondRow = CStr(CDbl(secondRow) + 2)
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 15, LangField, "Total") & "</td>"
+        wineBarColSpan = CStr(CDbl(wineBarColSpan) + 2)
 
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 8, LangField, "Check") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 8, LangField, "Check") & "</td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 10, LangField, "Average Check") & "</td>"
-        secondRow = CStr(CDbl(secondRow) + 2)
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 10, LangField, "Average Check") & "</td>"
+        wineBarColSpan = CStr(CDbl(wineBarColSpan) + 2)
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 9, LangField, "Cover") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 9, LangField, "Cover") & "</td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 11, LangField, "Average Cover") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 11, LangField, "Average Cover") & "</td>"
 
-        tmpHTML = tmpHTML & "<td align=""center"" colspan=""" & secondRow & """ class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 17, LangField, "WINE BAR (EXCLUSIVE OF SVC &VAT )") & "</td>"
+        tmpHTML = tmpHTML & "<td align=""center"" colspan=""" & wineBarColSpan & """ class=""smallTdHeader"" bgcolor=""" & bgColorByDate & """>" & RetreiveLanguageText(dtLanguage, 17, LangField, "WINE BAR (EXCLUSIVE OF SVC &VAT )") & "</td>"
 
         tmpHTML = tmpHTML & "<td align=""center"" class=""smallTdHeader""  bgcolor=""" & AdminBGColor & """></td>"
 
-        firstRow = firstRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & RetreiveLanguageText(dtLanguage, 18, LangField, "Grand Total") & "</td>"
+        labelRow = labelRow & "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & RetreiveLanguageText(dtLanguage, 18, LangField, "Grand Total") & "</td>"
 
         tmpHTML = tmpHTML & "</tr>"
 
         strHTML.Append(tmpHTML)
-        strHTML.Append(firstRow)
+        strHTML.Append(labelRow)
 
         Dim grandTotalSale As Decimal = 0
         Dim grandTotalPayment As Decimal = 0
@@ -962,13 +954,13 @@ Module RensavioSummarySaleReport
                 ' the unmapped sales counted for "No Mapping" above.
                 If groupSummary.ProductGroupID <> 0 Then
                     strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month _
-                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType = " & 11 _
+                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType = " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_RETAIL_PRODUCTGROUP _
                                     & " AND NewProductGroupID = " & groupSummary.ProductGroupID & " AND  SaleMode = " & 2
 
                 Else
 
                     strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month _
-                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType <> " & 11 _
+                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType <> " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_RETAIL_PRODUCTGROUP _
                                     & " AND SaleMode = " & 2
                 End If
                 tmpArray = dtTmpSummarySale.Select(strCriteria)
@@ -998,12 +990,11 @@ Module RensavioSummarySaleReport
             grandTotalPaymentAmount = grandTotalPaymentAmount + totalPaymentAmount
             totalSaleByDate = totalSaleByDate + totalPaymentAmount
 
-            ' In this report dtGroup holds receipt and customer counts per date and SaleMode,
-            ' not group definitions. Every matching row is added, because one date may have
-            ' several rows.
+            ' dtSummaryBySaleMode holds receipt and customer counts per date and SaleMode.
+            ' Every matching row is added, because one date may have several rows.
             strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year & " AND SaleMode = " & 2
 
-            tmpArray = dtGroup.Select(strCriteria)
+            tmpArray = dtSummaryBySaleMode.Select(strCriteria)
 
             totalNoReceiptOfNormalGroup = 0
             totalNoCustomerOfNormalGroup = 0
@@ -1060,13 +1051,13 @@ Module RensavioSummarySaleReport
                 ' whose ColumnType is not 12.
                 If groupSummary.ProductGroupID <> 0 Then
                     strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month _
-                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType = " & 12 _
+                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType = " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_WINEBAR_PRODUCTGROUP _
                                     & " AND NewProductGroupID = " & groupSummary.ProductGroupID & " AND  SaleMode <> " & 2
 
                 Else
 
                     strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month _
-                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType <> " & 12 _
+                                    & " AND SaleYear = " & saleDate.Year & " AND ColumnType <> " & POSCustomReportType.RENSAVIO_CYTEREN_COLUMNTYPE_WINEBAR_PRODUCTGROUP _
                                     & " AND SaleMode <> " & 2
                 End If
                 tmpArray = dtTmpSummarySale.Select(strCriteria)
@@ -1101,7 +1092,7 @@ Module RensavioSummarySaleReport
             totalSaleByDate = totalSaleByDate + totalExclusiveAmount
 
             strCriteria = "SaleDay = " & saleDate.Day & " AND SaleMonth = " & saleDate.Month & " AND SaleYear = " & saleDate.Year & " AND SaleMode <> " & 2
-            tmpArray = dtGroup.Select(strCriteria)
+            tmpArray = dtSummaryBySaleMode.Select(strCriteria)
 
             totalNoReceiptOfExclusiveGroup = 0
             totalNoCustomerOfExclusiveGroup = 0
@@ -1292,15 +1283,14 @@ Module RensavioSummarySaleReport
         Dim strHTML As New System.Text.StringBuilder()
 
 #Region "Prepare SQL Paramenter"
-        Dim FormObj As DataTable
-        FormObj = Fm.FormatParam(FormatObject, LangID, objCnn)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
 
         Dim startDateSQL As String = FormatDateForMySQL(startDate)
         Dim endDateSQL As String = FormatDateForMySQL(endDate)
         ' The number of shops is the count of comma-separated entries in groupOfShopID.
         Dim shopID() As String = Split(groupOfShopID, ",")
         Dim isIncludeOCEntDetail As Boolean
-        Dim bIsOneShop As Boolean
+        Dim isDisplayByReceipt As Boolean
 
         Dim ProductGroupList As DataTable
         Dim i, j, k, iCount As Integer
@@ -1310,59 +1300,59 @@ Module RensavioSummarySaleReport
         If shopID.Length = 1 Then
             isIncludeOCEntDetail = False
             If isDailyReport Then
-                bIsOneShop = True
+                isDisplayByReceipt = True
             Else
-                bIsOneShop = False
+                isDisplayByReceipt = False
             End If
 
         Else
             isIncludeOCEntDetail = True
-            bIsOneShop = False
+            isDisplayByReceipt = False
         End If
-        ' From here on bIsOneShop is True whatever the branch above chose. Receipt and Remark
+        ' From here on isDisplayByReceipt is True whatever the branch above chose. Receipt and Remark
         ' columns are always written, and rows are grouped per transaction.
-        bIsOneShop = True
+        isDisplayByReceipt = True
 
 
-        Dim productIDList As String
-        Dim ocEntIDList As String
+        Dim paymentGroupIDList As String
+        Dim discountGroupIDList As String
 
-        productIDList = ""
-        ocEntIDList = ""
+        paymentGroupIDList = ""
+        discountGroupIDList = ""
 
         ' ocEntColumnType and ocEntGroupID are read by the same index and must be the same
-        ' length. Type 1 IDs go to productIDList and all other types to ocEntIDList. IDs 4, 7
+        ' length. Type 1 IDs go to paymentGroupIDList and all other types to discountGroupIDList. IDs 4, 7
         ' and 9 become "4, 7, 9" once the trailing separator is cut below.
         For i = 0 To ocEntColumnType.Length - 1
 
-            If ocEntColumnType(i) = 1 Then
+            If ocEntColumnType(i) = BackOfficeClass.BackOfficeUtil.CommonProgramManagement.OCEntGroupTabType.PAYMENT Then
 
-                productIDList = productIDList & CStr(ocEntGroupID(i)) & ", "
+                paymentGroupIDList = paymentGroupIDList & CStr(ocEntGroupID(i)) & ", "
 
             Else
-                ocEntIDList = ocEntIDList & CStr(ocEntGroupID(i)) & ", "
+                discountGroupIDList = discountGroupIDList & CStr(ocEntGroupID(i)) & ", "
             End If
 
         Next
 
-        If productIDList <> "" Then
+        If paymentGroupIDList <> "" Then
             ' This cuts the trailing ", " left by the loop. An empty list stays "".
-            productIDList = Mid(productIDList, 1, Len(productIDList) - 2)
+            paymentGroupIDList = Mid(paymentGroupIDList, 1, Len(paymentGroupIDList) - 2)
         End If
-        If ocEntIDList <> "" Then
-            ocEntIDList = Mid(ocEntIDList, 1, Len(ocEntIDList) - 2)
+        If discountGroupIDList <> "" Then
+            discountGroupIDList = Mid(discountGroupIDList, 1, Len(discountGroupIDList) - 2)
         End If
 
         ProductGroupList = New DataTable
 
         Dim ocEntDataTable As DataTable
-        ocEntDataTable = ReportSQL.Rensavio_OCEnt_GetReportData(dbUtil, objCnn, groupOfShopID, startDateSQL, endDateSQL, LangID, bIsOneShop, isIncludeOCEntDetail, productIDList, ocEntIDList, ProductGroupList)
+        ocEntDataTable = ReportSQL.Rensavio_OCEnt_GetReportData(dbUtil, objCnn, groupOfShopID, startDateSQL, endDateSQL, LangID, isDisplayByReceipt, isIncludeOCEntDetail, paymentGroupIDList, discountGroupIDList, ProductGroupList)
 
         ' The date culture comes from the language setting, not from FormatObject as in the
         ' other reports.
         Dim provider As New System.Globalization.CultureInfo(GetCultureStringFromLanguage(dbUtil, objCnn, LangID))
         Dim dtLanguage As DataTable
-        dtLanguage = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(205, 1, -1, LangPath)
+        dtLanguage = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(RENSAVIO_OCENTREPORT_LANGID, 1, -1, LangPath)
         Dim LangField As String = "lang" + CStr(LangID)
 
 
@@ -1376,7 +1366,7 @@ Module RensavioSummarySaleReport
         headerText = BackOfficeReport.GetLanguageText(dtLanguage, 4, LangField, "Date")
         strHTML.Append("<th align=""center"" class=""" & smallTextTDClass & """ bgcolor=""" & AdminBGColor & """ >" & headerText & "</th>")
 
-        If bIsOneShop = True Then
+        If isDisplayByReceipt = True Then
 
             headerText = BackOfficeReport.GetLanguageText(dtLanguage, 5, LangField, "Reciept#")
             strHTML.Append("<th align=""center"" class=""" & smallTextTDClass & """ bgcolor=""" & AdminBGColor & """ >" & headerText & "</th>")
@@ -1395,23 +1385,23 @@ Module RensavioSummarySaleReport
         strHTML.Append("<th align=""center"" class=""" & smallTextTDClass & """ bgcolor=""" & AdminBGColor & """ >" & headerText & "</th>")
         strHTML.Append("</tr>")
 
-        Dim dailyTotal() As Decimal
-        Dim currentDateTotal() As Decimal
+        Dim grandTotal() As Decimal
+        Dim sectionTotal() As Decimal
         ' ReDim(n) makes n + 1 elements. Slots 0 to n - 1 match the ProductGroupList columns.
         ' The extra last slot holds the running row total, so the Total column is always at
         ' Length - 1.
-        ReDim dailyTotal(ProductGroupList.Rows.Count)
-        ReDim currentDateTotal(ProductGroupList.Rows.Count)
+        ReDim grandTotal(ProductGroupList.Rows.Count)
+        ReDim sectionTotal(ProductGroupList.Rows.Count)
 
-        For i = 0 To dailyTotal.Length - 1
-            dailyTotal(i) = 0
-            currentDateTotal(i) = 0
+        For i = 0 To grandTotal.Length - 1
+            grandTotal(i) = 0
+            sectionTotal(i) = 0
         Next
 
         'Start Fill Report Data
         Dim totalPerDate As Decimal
         Dim valueText As String
-        Dim getSumDiscount As Decimal
+        Dim sumDiscount As Decimal
         Dim linkID As Integer
         Dim currentOCEntGroupID As Integer
         Dim isLastGroup As Boolean
@@ -1444,7 +1434,7 @@ Module RensavioSummarySaleReport
 
                 If isLastGroup Then
 
-                    If bIsOneShop Then
+                    If isDisplayByReceipt Then
                         iCount = 3
                     Else
                         iCount = 1
@@ -1458,8 +1448,8 @@ Module RensavioSummarySaleReport
 
                         ' A group with zero discount shows "-" in Total rows. The Total column
                         ' is always shown as a number.
-                        If currentDateTotal(j) <> 0 Then
-                            valueText = Format(currentDateTotal(j), FormatObject.CurrencyFormat)
+                        If sectionTotal(j) <> 0 Then
+                            valueText = Format(sectionTotal(j), FormatObject.CurrencyFormat)
                         Else
                             valueText = "-"
                         End If
@@ -1468,15 +1458,15 @@ Module RensavioSummarySaleReport
 
                     Next
 
-                    valueText = Format(currentDateTotal(currentDateTotal.Length - 1), FormatObject.CurrencyFormat)
+                    valueText = Format(sectionTotal(sectionTotal.Length - 1), FormatObject.CurrencyFormat)
                     strHTML.Append("<td align=""right"" class=""" & smallTextTDClass & """ >" & valueText & "</td>")
                     strHTML.Append("</tr>")
 
-                    ' Section totals are added into dailyTotal and cleared, so the Grand
+                    ' Section totals are added into grandTotal and cleared, so the Grand
                     ' Summary row is the sum of all sections.
-                    For j = 0 To currentDateTotal.Length - 1
-                        dailyTotal(j) += currentDateTotal(j)
-                        currentDateTotal(j) = 0
+                    For j = 0 To sectionTotal.Length - 1
+                        grandTotal(j) += sectionTotal(j)
+                        sectionTotal(j) = 0
                     Next
                 End If
 
@@ -1488,7 +1478,7 @@ Module RensavioSummarySaleReport
                     If (ocEntDataTable.Rows(i)("OCEntGroupID") <> currentOCEntGroupID) Or (ocEntDataTable.Rows(i)("LinkID") <> linkID) Then
                         ' start new group
                         strHTML.Append("<tr bgColor= ""white"" >")
-                        If bIsOneShop Then
+                        If isDisplayByReceipt Then
                             iCount = 3
                         Else
                             iCount = 1
@@ -1517,7 +1507,7 @@ Module RensavioSummarySaleReport
                         strHTML.Append("<td align=""left"" class=""" & smallTextTDClass & """ >" & valueText & "</td>")
 
 
-                        If bIsOneShop Then
+                        If isDisplayByReceipt Then
 
                             If IsDBNull(ocEntDataTable.Rows(i)("DocumentTypeHeader")) Then
                                 ocEntDataTable.Rows(i)("DocumentTypeHeader") = ""
@@ -1544,7 +1534,7 @@ Module RensavioSummarySaleReport
 
                         For j = 0 To ProductGroupList.Rows.Count - 1
 
-                            If bIsOneShop Then
+                            If isDisplayByReceipt Then
                                 strShowGroupCriteria = "TransactionID = " & ocEntDataTable.Rows(i)("TransactionID") & " AND ComputerID = " & ocEntDataTable.Rows(i)("ComputerID") & " "
                             Else
                                 ' Outside the one-shop layout, rows are gathered per
@@ -1563,16 +1553,16 @@ Module RensavioSummarySaleReport
 
                             If arrOCEntProductDetail.Length <> 0 Then
 
-                                getSumDiscount = 0
+                                sumDiscount = 0
 
                                 For k = 0 To arrOCEntProductDetail.Length - 1
-                                    getSumDiscount = getSumDiscount + arrOCEntProductDetail(k)("DiscountPrice")
+                                    sumDiscount = sumDiscount + arrOCEntProductDetail(k)("DiscountPrice")
                                     arrOCEntProductDetail(k)("IsAlreadyProcess") = 1
                                 Next
 
-                                valueText = Format(getSumDiscount, FormatObject.CurrencyFormat)
-                                totalPerDate += getSumDiscount
-                                currentDateTotal(j) += getSumDiscount
+                                valueText = Format(sumDiscount, FormatObject.CurrencyFormat)
+                                totalPerDate += sumDiscount
+                                sectionTotal(j) += sumDiscount
                             Else
                                 ' A blank cell means no rows for that group on this line. "-"
                                 ' is used only in Total rows.
@@ -1585,9 +1575,9 @@ Module RensavioSummarySaleReport
 
                         valueText = Format(totalPerDate, FormatObject.CurrencyFormat)
                         strHTML.Append("<td align=""right"" class=""" & smallTextTDClass & """ >" & valueText & "</td>")
-                        ' The last slot of currentDateTotal collects the line totals for the
+                        ' The last slot of sectionTotal collects the line totals for the
                         ' section's Total column.
-                        currentDateTotal(currentDateTotal.Length - 1) += totalPerDate
+                        sectionTotal(sectionTotal.Length - 1) += totalPerDate
 
 
                         strHTML.Append("</tr>")
@@ -1602,7 +1592,7 @@ Module RensavioSummarySaleReport
         ' With no data, only the header row and the closing tag are returned.
         If ocEntDataTable.Rows.Count > 0 Then
 
-            If bIsOneShop Then
+            If isDisplayByReceipt Then
                 iCount = 3
             Else
                 iCount = 1
@@ -1614,8 +1604,8 @@ Module RensavioSummarySaleReport
 
             For j = 0 To ProductGroupList.Rows.Count - 1
 
-                If dailyTotal(j) <> 0 Then
-                    valueText = Format(dailyTotal(j), FormatObject.CurrencyFormat)
+                If grandTotal(j) <> 0 Then
+                    valueText = Format(grandTotal(j), FormatObject.CurrencyFormat)
                 Else
                     valueText = "-"
                 End If
@@ -1624,7 +1614,7 @@ Module RensavioSummarySaleReport
 
             Next
 
-            valueText = Format(dailyTotal(dailyTotal.Length - 1), FormatObject.CurrencyFormat)
+            valueText = Format(grandTotal(grandTotal.Length - 1), FormatObject.CurrencyFormat)
             strHTML.Append("<td align=""right"" class=""" & smallTextTDClass & """ >" & valueText & "</td>")
             strHTML.Append("</tr>")
 

@@ -28,12 +28,10 @@ Public Class ReportShareSQL
     ''' </summary>
     Public Shared Function ListProductGroupByShop(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal shopID As Integer, ByVal displayDeletedGroup As Boolean) As DataTable
-        Dim result As DataTable
         Dim sGroupOfShopID As String
         If shopID = 0 Then sGroupOfShopID = "" Else sGroupOfShopID = CStr(shopID)
 
-        result = ListProductGroupByGroupOfShop(dbUtil, objCnn, sGroupOfShopID, displayDeletedGroup)
-        Return result
+        Return ListProductGroupByGroupOfShop(dbUtil, objCnn, sGroupOfShopID, displayDeletedGroup)
     End Function
 
     'Purpose: List Product Group by Group of Shop
@@ -98,8 +96,7 @@ Public Class ReportShareSQL
                 "From ProductGroup " & _
                 "Where 1=1 " & sDeleted & sAppend & _
                 " Order By ProductLevelID, ProductGroupOrdering, ProductGroupCode "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     ''' <summary>
@@ -107,7 +104,6 @@ Public Class ReportShareSQL
     ''' </summary>
     Public Shared Function ListProductGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal groupID As String, ByVal displayDeletedGroup As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = " "
         Dim sDeleted As String
         If groupID <> "" Then
@@ -124,13 +120,11 @@ Public Class ReportShareSQL
                 "From ProductGroup " & _
                 "Where 1=1 " & sDeleted & sAppend & _
                 " Order By ProductLevelID, ProductGroupOrdering, ProductGroupCode "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function ListProductDeptByProductGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal groupID As String, ByVal displayDeletedDept As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = ""
         Dim sDeleted As String
         If groupID <> "" Then
@@ -149,13 +143,11 @@ Public Class ReportShareSQL
                 "From ProductDept pd, ProductGroup pg " & _
                 "Where pg.ProductGroupID = pd.ProductGroupID " & sDeleted & sAppend & _
                 " Order By pg.ProductGroupOrdering, pg.ProductGroupCode, pd.ProductDeptOrdering, pd.ProductDeptCode "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function ListProductDept(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal deptID As String, ByVal displayDeletedDept As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = ""
         Dim sDeleted As String
         If deptID <> "" Then
@@ -172,13 +164,11 @@ Public Class ReportShareSQL
                 "From ProductDept pd, ProductGroup pg " & _
                 "Where pg.ProductGroupID = pd.ProductGroupID " & sDeleted & sAppend & _
                 " Order By pg.ProductGroupOrdering, pg.ProductGroupCode, pd.ProductDeptOrdering, pd.ProductDeptCode "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function ListProductByProductDept(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal deptID As String, ByVal displayDeletedProduct As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = ""
         Dim sDeleted As String
         If deptID <> "" Then
@@ -197,13 +187,11 @@ Public Class ReportShareSQL
                 "From Products p, ProductDept pd, ProductGroup pg " & _
                 "Where pg.ProductGroupID = pd.ProductGroupID AND pd.ProductDeptID = p.ProductDeptID " & sDeleted & sAppend & _
                 " Order By pg.ProductGroupOrdering, pg.ProductGroupCode, pd.ProductDeptOrdering, pd.ProductDeptCode, p.ProductOrdering, p.ProductCode "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function ListProduct(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal productID As String, ByVal displayDeletedProduct As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = ""
         Dim sDeleted As String
         If productID <> "" Then
@@ -220,13 +208,11 @@ Public Class ReportShareSQL
                 "From Products p, ProductDept pd, ProductGroup pg " & _
                 "Where pg.ProductGroupID = pd.ProductGroupID AND pd.ProductDeptID = p.ProductDeptID " & sDeleted & sAppend & _
                 " Order By pg.ProductGroupOrdering, pg.ProductGroupCode, pd.ProductDeptOrdering, pd.ProductDeptCode, p.ProductOrdering, p.ProductCode "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function ListPromotionData(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal displayOnlyNotExpire As Boolean, ByVal showNotActivated As Boolean, ByVal showDeleted As Boolean) As DataTable
-        Dim result As DataTable
         Dim sTypeID As String = _
             CInt(PromotionPriceType.PricePromotion) & ", " & _
             CInt(PromotionPriceType.SpecialPrice) & ", " & _
@@ -248,8 +234,8 @@ Public Class ReportShareSQL
         If displayOnlyNotExpire = True Then
             ' Expiry is checked against the database server clock, not the local one. Rows with
             ' NULL PriceToDate are always kept.
-            Dim dtInfo As Date = POSDBSQLFront.POSUtilSQL.GetServerCurrentDateTime(dbUtil, objCnn)
-            Dim sNow As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(dtInfo)
+            Dim serverNow As Date = POSDBSQLFront.POSUtilSQL.GetServerCurrentDateTime(dbUtil, objCnn)
+            Dim sNow As String = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(serverNow)
             sAppend = sAppend & " AND (PriceToDate IS NULL OR PriceToDate >= " & sNow & ") "
         End If
 
@@ -257,15 +243,12 @@ Public Class ReportShareSQL
             "From PromotionPriceGroup " & _
             "Where TypeID IN (" & sTypeID & ") " & sAppend & _
             " Order By PromotionPriceName "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
     Public Shared Function ListMemberGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As DataTable
-        Dim result As DataTable
         Dim sql As String = "Select MemberGroupID, MemberGroupCode, MemberGroupName From MemberGroup Where Deleted = 0 Order By MemberGroupCode, MemberGroupName "
 
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     '---------------------------------------------------------------------
@@ -344,25 +327,19 @@ Public Class ReportShareSQL
     End Function
 
     Public Shared Function ListIxlaZoPromotion(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As DataTable
-        Dim result As DataTable
         Dim sql As String = "Select * From VoucherDetail Where Deleted = 0 AND RequireReferenceNo = " & CInt(ReferenceNoType.IxlaZo) & _
                             " Order By VoucherTypeName "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function ListValueDesignFunctionTypeForReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As DataTable
-        Dim result As DataTable
         Dim sql As String = "Select * From ValueDesign_FunctionType Where DisplayInReport = 1 Order By FunctionType "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function Rensavio_ListOCEntGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As DataTable
-        Dim result As DataTable
         Dim sql As String = "Select * From CustomReport_OCEntGroup Order By GroupID "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
     Public Shared Function SystemHasRewardPointSetting(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection) As Boolean
@@ -384,8 +361,6 @@ Public Class ReportShareSQL
 
     Public Shared Function ListHistoryOfChangeMemberCode(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal memberID As Integer) As DataTable
-        Const CHANGE_MEMBERCODE As Integer = 50
-        Dim sChangeMemberCode As String = CStr(CHANGE_MEMBERCODE)
         ' Oldest change first.
         Dim sql As String = "Select * From HistoryOfChangeMemberCode Where MemberID = " & memberID & _
             " Order By HistoryDateTime "
@@ -408,7 +383,6 @@ Public Class ReportShareSQL
     'Purpose: List Prefinish Material Group
     Public Shared Function ListPrefinishMaterialGroup(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal groupID As String, ByVal displayDeletedGroup As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = " "
         Dim sDeleted As String
         If groupID <> "" Then
@@ -427,15 +401,13 @@ Public Class ReportShareSQL
                 "From MaterialGroup mg, MaterialDept md, Materials m " & _
                 "Where mg.MaterialGroupID = md.MaterialGroupID AND md.MaterialDeptID = m.MaterialDeptID AND m.MaterialTypeID = 2 " & sDeleted & sAppend & _
                 " Order By MaterialGroupCode, MaterialGroupName "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
 
     'Purpose: List Prefinish Material Dept
     Public Shared Function ListPrefinishMaterialDept(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, _
         ByVal groupID As Integer, ByVal deptID As String, ByVal displayDeletedDept As Boolean) As DataTable
-        Dim result As DataTable
         Dim sAppend As String = " "
         Dim sDeleted As String
         If groupID <> 0 Then
@@ -455,8 +427,7 @@ Public Class ReportShareSQL
                 "From MaterialDept md, Materials m " & _
                 "Where md.MaterialDeptID = m.MaterialDeptID AND m.MaterialTypeID = 2 " & sDeleted & sAppend & _
                 " Order By MaterialDeptCode, MaterialDeptName "
-        result = dbUtil.List(sql, objCnn)
-        Return result
+        Return dbUtil.List(sql, objCnn)
     End Function
 
 End Class
