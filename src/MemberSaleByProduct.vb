@@ -6,20 +6,19 @@ Imports POSMySQL.POSControl
 
 Module MemberSaleByProduct
     Friend Function CreateMemberSaleByProductReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, ByVal endDate As String, ByVal groupOfMemberGroupID As String, ByVal groupOfViewShopID As String, ByVal groupOfProductGroupID As String, ByVal groupOfProductDeptID As String, ByVal groupOfProduct As String, ByVal LangPath As String, ByVal reportID As String) As String
-        Dim tmpCultureInfo As New System.Globalization.CultureInfo(FormatObject.CultureString)
         Dim productColumnCount As Integer
         Dim firstColSpan As Integer
         Dim productColSpanMaster As Integer
         Dim rowClass As String = "smallText"
-        Dim logID As String = ""
+        Dim stepString As String = ""
 
         Dim earningSalesDt As New DataTable
-        Dim quantityDt As New DataTable
+        Dim memberInfoDt As New DataTable
         Dim totalPayPriceDt As New DataTable
-        Dim memberDt As DataTable
-        Dim patternDt, shopDt As DataTable
+        Dim productGroupLangDt As DataTable
+        Dim reportLangDt As DataTable
 
-        Dim orderByList As String = ""
+        Dim cellText As String = ""
         Dim headerText As String = ""
         Dim memberCode As String = ""
         Dim memberID As Integer = -1
@@ -28,13 +27,13 @@ Module MemberSaleByProduct
         Dim productSetType As Integer = -99
         Dim memberGroupID As Integer
 
-        Dim totalEarning As Decimal = 0
-        Dim amountPrice As Decimal = 0
+        Dim productQuantity As Decimal = 0
+        Dim groupQuantity As Decimal = 0
 
         Dim totalPoint As String = ""
         Dim totalEarningPrice As String = ""
         Dim birthDay As String = ""
-        Dim nextExpiredPoint As String = ""
+        Dim memberExpiryDate As String = ""
         Dim name As String = ""
         Dim productName As String = ""
         Dim address As String = ""
@@ -45,16 +44,14 @@ Module MemberSaleByProduct
         Dim memberGroupName As String = ""
         Dim memberGroupText As String = ""
 
-        logID = "Get Data From DB"
+        stepString = "Get Data From DB"
         Try
-            ' quantityDt and totalPayPriceDt are handed to the query call and are later searched
+            ' memberInfoDt and totalPayPriceDt are handed to the query call and are later searched
             ' by MemberID for each member's details and totals.
-            earningSalesDt = ReportSQL.MemberSaleByProduct_CreateMemberSaleByProductReport(dbUtil, objCnn, groupOfMemberGroupID, startDate, endDate, groupOfViewShopID, groupOfProductGroupID, groupOfProductDeptID, groupOfProduct, LangID, CInt(reportID), quantityDt, totalPayPriceDt)
+            earningSalesDt = ReportSQL.MemberSaleByProduct_CreateMemberSaleByProductReport(dbUtil, objCnn, groupOfMemberGroupID, startDate, endDate, groupOfViewShopID, groupOfProductGroupID, groupOfProductDeptID, groupOfProduct, LangID, CInt(reportID), memberInfoDt, totalPayPriceDt)
 
-            shopDt = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-
-            memberDt = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(105, 2, -1, LangPath)
-            patternDt = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(106, 2, -1, LangPath)
+            productGroupLangDt = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(SALEBYPRODUCTGROUPNEW_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
+            reportLangDt = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(MEMBERSALEBYPRODUCT_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
             Dim LanguageString As String = "lang" & CStr(LangID)
 
@@ -67,7 +64,7 @@ Module MemberSaleByProduct
             telephoneNo = ""
             totalPoint = ""
             totalEarningPrice = ""
-            nextExpiredPoint = ""
+            memberExpiryDate = ""
             birthDay = ""
             productName = ""
             memberGroupText = ""
@@ -119,26 +116,26 @@ Module MemberSaleByProduct
                 ' group it closes.
                 If newGroupIndex Then
                     sb.Append("<tr bgColor=""" & GrayBGColor & """ >")
-                    orderByList = System.Net.WebUtility.HtmlEncode(memberGroupText)
-                    sb.Append("<td colspan = " & firstColSpan & " align=""right"" class=""" & rowClass & """>" & orderByList & "</td>")
-                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & Format(amountPrice, FormatObject.QtyFormat) & "</td>")
+                    cellText = System.Net.WebUtility.HtmlEncode(memberGroupText)
+                    sb.Append("<td colspan = " & firstColSpan & " align=""right"" class=""" & rowClass & """>" & cellText & "</td>")
+                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & Format(groupQuantity, FormatObject.QtyFormat) & "</td>")
                     sb.Append("<td colspan = " & productColSpanMaster & " class=""" & rowClass & """></td>")
                     sb.Append("</tr>")
-                    ' The group total is folded into totalEarning before the product check below,
+                    ' The group total is folded into productQuantity before the product check below,
                     ' so the product summary includes the group just closed. Example: groups of 3
                     ' and 5 give a product summary of 8.
-                    totalEarning += amountPrice
-                    amountPrice = 0
+                    productQuantity += groupQuantity
+                    groupQuantity = 0
                 End If
 
                 If newProductIndex Then
                     sb.Append("<tr bgColor=""" & GrayBGColor & """ >")
-                    orderByList = ReportUtilModule.RetreiveLanguageText(memberDt, 13, LanguageString, "Summary")
-                    sb.Append("<td colspan = " & firstColSpan & " align=""right"" class=""" & rowClass & """>" & orderByList & "</td>")
-                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & Format(totalEarning, FormatObject.QtyFormat) & "</td>")
+                    cellText = ReportUtilModule.RetreiveLanguageText(productGroupLangDt, 13, LanguageString, "Summary")
+                    sb.Append("<td colspan = " & firstColSpan & " align=""right"" class=""" & rowClass & """>" & cellText & "</td>")
+                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & Format(productQuantity, FormatObject.QtyFormat) & "</td>")
                     sb.Append("<td colspan = " & productColSpanMaster & " class=""" & rowClass & """></td>")
                     sb.Append("</tr>")
-                    totalEarning = 0
+                    productQuantity = 0
                 End If
 
                 If index <> earningSalesDt.Rows.Count Then
@@ -148,12 +145,12 @@ Module MemberSaleByProduct
                     ' so such rows get separate headers but share one subtotal.
                     If (productID <> earningSalesDt.Rows(index)("ProductID")) Or (orderStatusID <> earningSalesDt.Rows(index)("OrderStatusID")) Or (productSetType <> earningSalesDt.Rows(index)("ProductSetType")) Then
                         headerText = "<tr bgColor=""" & AdminBGColor & """ class=""tdHeader"" >"
-                        headerText &= "<td align=""center"">" & GetLanguageText(patternDt, 14, LanguageString, "รายการ :") & "</td>"
+                        headerText &= "<td align=""center"">" & GetLanguageText(reportLangDt, 14, LanguageString, "รายการ :") & "</td>"
                         productName = earningSalesDt.Rows(index)("ProductCode") & " : " & earningSalesDt.Rows(index)("ProductName")
                         ' A status of 5 takes the "* " prefix and skips the ProductSetType check.
                         ' The "**" prefix applies only to other statuses.
                         Select Case earningSalesDt.Rows(index)("OrderStatusID")
-                            Case 5
+                            Case OrderDetailStatus.CANCEL
                                 productName = "* " & productName
                             Case Else
                                 If earningSalesDt.Rows(index)("ProductSetType") < 0 Then
@@ -163,23 +160,23 @@ Module MemberSaleByProduct
 
                         ' Encoding happens after the prefixes are added, so the whole label is
                         ' escaped.
-                        orderByList = "          " & System.Net.WebUtility.HtmlEncode(productName)
-                        headerText = headerText & "<td colspan = " & productColumnCount & " align=""left"" class=""" & rowClass & """>" & orderByList & "</td>"
+                        cellText = "          " & System.Net.WebUtility.HtmlEncode(productName)
+                        headerText = headerText & "<td colspan = " & productColumnCount & " align=""left"" class=""" & rowClass & """>" & cellText & "</td>"
                         sb.Append(headerText)
 
                         headerText = "<tr>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 3, LanguageString, "กลุ่มสมาชิก") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 4, LanguageString, "รหัสสมาชิก") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 5, LanguageString, "ชื่อ-นามสกุล") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 6, LanguageString, "สาขา") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 7, LanguageString, "จำนวนที่สั่ง (QTY)") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 8, LanguageString, "จำนวนแต้มสะสม ณ ปัจจุบัน") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 13, LanguageString, "ยอดซื้อรวมทั้งหมด") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 15, LanguageString, "วันเกิด") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 9, LanguageString, "วันหมดอายุสมาชิก") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 10, LanguageString, "ที่อยู่") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 11, LanguageString, "E mail") & "</td>"
-                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(patternDt, 12, LanguageString, "เบอร์โทรศัทพ์") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 3, LanguageString, "กลุ่มสมาชิก") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 4, LanguageString, "รหัสสมาชิก") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 5, LanguageString, "ชื่อ-นามสกุล") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 6, LanguageString, "สาขา") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 7, LanguageString, "จำนวนที่สั่ง (QTY)") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 8, LanguageString, "จำนวนแต้มสะสม ณ ปัจจุบัน") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 13, LanguageString, "ยอดซื้อรวมทั้งหมด") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 15, LanguageString, "วันเกิด") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 9, LanguageString, "วันหมดอายุสมาชิก") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 10, LanguageString, "ที่อยู่") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 11, LanguageString, "E mail") & "</td>"
+                        headerText &= "<td align=""center"" class=""smallTdHeader"" bgcolor=""" & AdminBGColor & """>" & GetLanguageText(reportLangDt, 12, LanguageString, "เบอร์โทรศัทพ์") & "</td>"
                         headerText &= "</tr>"
                         sb.Append(headerText)
                     End If
@@ -188,7 +185,7 @@ Module MemberSaleByProduct
                     If memberID <> earningSalesDt.Rows(index)("MemberID") Then
                         ' Details are looked up only when MemberID differs from the previous row.
                         ' Consecutive rows of the same member reuse the values already formatted.
-                        Dim quantityRow As DataRow() = quantityDt.Select("MemberID = " & earningSalesDt.Rows(index)("MemberID"))
+                        Dim memberInfoRow As DataRow() = memberInfoDt.Select("MemberID = " & earningSalesDt.Rows(index)("MemberID"))
                         Dim earningSaleRow As DataRow() = totalPayPriceDt.Select("MemberID = " & earningSalesDt.Rows(index)("MemberID"))
                         memberGroupName = ""
                         memberCode = ""
@@ -198,57 +195,57 @@ Module MemberSaleByProduct
                         telephoneNo = ""
                         totalPoint = ""
                         totalEarningPrice = ""
-                        nextExpiredPoint = ""
+                        memberExpiryDate = ""
                         birthDay = ""
 
-                        ' Without a match in quantityDt, every member field stays empty and the
+                        ' Without a match in memberInfoDt, every member field stays empty and the
                         ' row is still written.
-                        If quantityRow.Length <> 0 Then
+                        If memberInfoRow.Length <> 0 Then
                             ' DBNull values are overwritten in the DataTable row itself, so the
                             ' string concatenation and the comparisons below never see DBNull.
-                            If IsDBNull(quantityRow(0)("MemberGroupName")) Then quantityRow(0)("MemberGroupName") = ""
-                            If IsDBNull(quantityRow(0)("MemberFirstName")) Then quantityRow(0)("MemberFirstName") = ""
-                            If IsDBNull(quantityRow(0)("MemberLastName")) Then quantityRow(0)("MemberLastName") = ""
-                            If IsDBNull(quantityRow(0)("MemberAddress1")) Then quantityRow(0)("MemberAddress1") = ""
-                            If IsDBNull(quantityRow(0)("MemberAddress2")) Then quantityRow(0)("MemberAddress2") = ""
-                            If IsDBNull(quantityRow(0)("MemberCity")) Then quantityRow(0)("MemberCity") = ""
-                            If IsDBNull(quantityRow(0)("MemberZipCode")) Then quantityRow(0)("MemberZipCode") = ""
-                            If IsDBNull(quantityRow(0)("ProvinceName")) Then quantityRow(0)("ProvinceName") = ""
-                            If IsDBNull(quantityRow(0)("MemberTelephone")) Then quantityRow(0)("MemberTelephone") = ""
-                            If IsDBNull(quantityRow(0)("MemberMobile")) Then quantityRow(0)("MemberMobile") = ""
-                            If IsDBNull(quantityRow(0)("MemberEmail")) Then quantityRow(0)("MemberEmail") = ""
-                            If IsDBNull(quantityRow(0)("TotalPoint")) Then quantityRow(0)("TotalPoint") = 0
+                            If IsDBNull(memberInfoRow(0)("MemberGroupName")) Then memberInfoRow(0)("MemberGroupName") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberFirstName")) Then memberInfoRow(0)("MemberFirstName") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberLastName")) Then memberInfoRow(0)("MemberLastName") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberAddress1")) Then memberInfoRow(0)("MemberAddress1") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberAddress2")) Then memberInfoRow(0)("MemberAddress2") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberCity")) Then memberInfoRow(0)("MemberCity") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberZipCode")) Then memberInfoRow(0)("MemberZipCode") = ""
+                            If IsDBNull(memberInfoRow(0)("ProvinceName")) Then memberInfoRow(0)("ProvinceName") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberTelephone")) Then memberInfoRow(0)("MemberTelephone") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberMobile")) Then memberInfoRow(0)("MemberMobile") = ""
+                            If IsDBNull(memberInfoRow(0)("MemberEmail")) Then memberInfoRow(0)("MemberEmail") = ""
+                            If IsDBNull(memberInfoRow(0)("TotalPoint")) Then memberInfoRow(0)("TotalPoint") = 0
 
-                            memberGroupName = quantityRow(0)("MemberGroupName")
-                            memberCode = quantityRow(0)("MemberCode")
+                            memberGroupName = memberInfoRow(0)("MemberGroupName")
+                            memberCode = memberInfoRow(0)("MemberCode")
                             ' Trim removes the space left when one name part is empty. The address
                             ' is trimmed only at its ends, so an empty inner part leaves a double
                             ' space, e.g. "A", "", "City" gives "A  City".
-                            name = Trim(quantityRow(0)("MemberFirstName") & " " & quantityRow(0)("MemberLastName"))
-                            address = Trim((quantityRow(0)("MemberAddress1") & " " & quantityRow(0)("MemberAddress2")) & " " & quantityRow(0)("MemberCity") & " " & quantityRow(0)("ProvinceName") & " " & quantityRow(0)("MemberZipCode"))
-                            mail = quantityRow(0)("MemberEmail")
-                            telephoneNo = Trim(quantityRow(0)("MemberMobile"))
+                            name = Trim(memberInfoRow(0)("MemberFirstName") & " " & memberInfoRow(0)("MemberLastName"))
+                            address = Trim((memberInfoRow(0)("MemberAddress1") & " " & memberInfoRow(0)("MemberAddress2")) & " " & memberInfoRow(0)("MemberCity") & " " & memberInfoRow(0)("ProvinceName") & " " & memberInfoRow(0)("MemberZipCode"))
+                            mail = memberInfoRow(0)("MemberEmail")
+                            telephoneNo = Trim(memberInfoRow(0)("MemberMobile"))
                             ' Mobile comes first and the landline is appended after ", ". Either
                             ' one alone appears without a separator.
-                            If quantityRow(0)("MemberTelephone") <> "" Then
+                            If memberInfoRow(0)("MemberTelephone") <> "" Then
                                 If telephoneNo <> "" Then telephoneNo &= ", "
-                                telephoneNo &= Trim(quantityRow(0)("MemberTelephone"))
+                                telephoneNo &= Trim(memberInfoRow(0)("MemberTelephone"))
                             End If
                             If telephoneNo <> "" Then telephoneNo = "'" & telephoneNo
 
-                            If IsDBNull(quantityRow(0)("MemberExpiration")) Then
-                                nextExpiredPoint = ""
+                            If IsDBNull(memberInfoRow(0)("MemberExpiration")) Then
+                                memberExpiryDate = ""
                             Else
-                                Dim expiredDate As Date = quantityRow(0)("MemberExpiration")
-                                nextExpiredPoint = Format(expiredDate, FormatObject.FullDateFormat)
+                                Dim expiredDate As Date = memberInfoRow(0)("MemberExpiration")
+                                memberExpiryDate = Format(expiredDate, FormatObject.FullDateFormat)
                             End If
-                            If IsDBNull(quantityRow(0)("MemberBirthDay")) Then
+                            If IsDBNull(memberInfoRow(0)("MemberBirthDay")) Then
                                 birthDay = ""
                             Else
-                                Dim bDay As Date = quantityRow(0)("MemberBirthDay")
+                                Dim bDay As Date = memberInfoRow(0)("MemberBirthDay")
                                 birthDay = Format(bDay, FormatObject.FullDateFormat)
                             End If
-                            totalPoint = Format(quantityRow(0)("TotalPoint"), FormatObject.QtyFormat)
+                            totalPoint = Format(memberInfoRow(0)("TotalPoint"), FormatObject.QtyFormat)
                         End If
                         If earningSaleRow.Length <> 0 Then
                             ' A DBNull total is written back as 0, so the member still shows a
@@ -270,20 +267,20 @@ Module MemberSaleByProduct
                     ' product level with neither value shows just " : ".
                     If IsDBNull(earningSalesDt.Rows(index)("ProductLevelCode")) Then earningSalesDt.Rows(index)("ProductLevelCode") = ""
                     If IsDBNull(earningSalesDt.Rows(index)("ProductLevelName")) Then earningSalesDt.Rows(index)("ProductLevelName") = ""
-                    orderByList = System.Net.WebUtility.HtmlEncode(earningSalesDt.Rows(index)("ProductLevelCode") & " : " & earningSalesDt.Rows(index)("ProductLevelName"))
-                    sb.Append("<td align=""left"" class=""" & rowClass & """>" & orderByList & "</td>")
+                    cellText = System.Net.WebUtility.HtmlEncode(earningSalesDt.Rows(index)("ProductLevelCode") & " : " & earningSalesDt.Rows(index)("ProductLevelName"))
+                    sb.Append("<td align=""left"" class=""" & rowClass & """>" & cellText & "</td>")
 
                     ' The 0 is written back into the row, so both the cell below and the running
-                    ' amountPrice sum read 0 for a DBNull amount.
+                    ' groupQuantity sum read 0 for a DBNull amount.
                     If IsDBNull(earningSalesDt.Rows(index)("Amount")) Then earningSalesDt.Rows(index)("Amount") = 0
-                    orderByList = Format(earningSalesDt.Rows(index)("Amount"), FormatObject.QtyFormat)
+                    cellText = Format(earningSalesDt.Rows(index)("Amount"), FormatObject.QtyFormat)
 
-                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & orderByList & "</td>")
+                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & cellText & "</td>")
                     sb.Append("<td align=""center"" class=""" & rowClass & """>" & totalPoint & "</td>")
                     sb.Append("<td align=""center"" class=""" & rowClass & """>" & totalEarningPrice & "</td>")
 
                     sb.Append("<td align=""center"" class=""" & rowClass & """>" & birthDay & "</td>")
-                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & nextExpiredPoint & "</td>")
+                    sb.Append("<td align=""center"" class=""" & rowClass & """>" & memberExpiryDate & "</td>")
                     sb.Append("<td align=""left"" class=""" & rowClass & """>" & System.Net.WebUtility.HtmlEncode(address) & "</td>")
                     sb.Append("<td align=""left"" class=""" & rowClass & """>" & System.Net.WebUtility.HtmlEncode(mail) & "</td>")
                     sb.Append("<td align=""left"" class=""" & rowClass & """>" & System.Net.WebUtility.HtmlEncode(telephoneNo) & "</td>")
@@ -291,7 +288,7 @@ Module MemberSaleByProduct
                     sb.Append("</tr>")
 
                     'Row สรุปของสินค้า
-                    amountPrice = amountPrice + earningSalesDt.Rows(index)("Amount")
+                    groupQuantity = groupQuantity + earningSalesDt.Rows(index)("Amount")
                     ' These values are what the next pass compares against to decide on headers,
                     ' member lookups and subtotals. They must be set only after the row is
                     ' written.
@@ -314,7 +311,7 @@ Module MemberSaleByProduct
         Catch ex As Exception
             ' The failure is recorded through the same connection and then rethrown, so callers
             ' still receive the exception.
-            Dim ErrorText As String = "Member Sale By Product Report Error At Step : " & logID & " : " & ex.ToString
+            Dim ErrorText As String = "Member Sale By Product Report Error At Step : " & stepString & " : " & ex.ToString
             POSDBSQLFront.POSUtilSQL.InsertErrorDetail(dbUtil, objCnn, ErrorText)
             Throw ex
         End Try

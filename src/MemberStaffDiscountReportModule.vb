@@ -40,7 +40,7 @@ Module MemberStaffDiscountReportModule
         End If
 
         If forMemberDiscount Then
-            criteria = criteria & " AND ot.MemberDiscountID <> 0 AND op.TypeID = " & 1
+            criteria = criteria & " AND ot.MemberDiscountID <> 0 AND op.TypeID = " & POSDBSQLFront.PromotionUsedType.MEMBER
             If viewMemberGroupID <> 0 Then criteria = criteria & " AND m.MemberGroupID = " & viewMemberGroupID
             If memberOrStaffCode <> "" Then
                 criteria = criteria & " AND m.MemberCode Like '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(memberOrStaffCode) & "%' "
@@ -52,7 +52,7 @@ Module MemberStaffDiscountReportModule
                 criteria = criteria & " AND m.MemberLastName Like '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(memberOrStaffLastName) & "%' "
             End If
         Else
-            criteria = criteria & " AND ot.StaffDiscountID <> 0 AND op.TypeID = " & 3
+            criteria = criteria & " AND ot.StaffDiscountID <> 0 AND op.TypeID = " & POSDBSQLFront.PromotionUsedType.STAFF
             If viewMemberGroupID <> 0 Then criteria = criteria & " AND s.StaffRoleID = " & viewMemberGroupID
             If memberOrStaffCode <> "" Then
                 criteria = criteria & " AND s.StaffCode Like '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(memberOrStaffCode) & "%' "
@@ -80,7 +80,7 @@ Module MemberStaffDiscountReportModule
         Try
             If ReportByBill Then
                 stepString = "Get Data From DB"
-                Dim criteria2 As String = " AND ot.TransactionStatusID = " & 2 & " AND od.OrderStatusID IN (1,5) "
+                Dim criteria2 As String = " AND ot.TransactionStatusID = " & POSDBSQLFront.TransactionStatus.SALE & " AND od.OrderStatusID IN (1,5) "
                 If forMemberDiscount Then
                     sql = "Select pl.ProductLevelCode, pl.ProductLevelName, pg.PromotionPriceName, ot.SaleDate, dt.DocumentTypeHeader, ot.ReceiptYear, " & _
                           " ot.ReceiptMonth, ot.ReceiptID, mg.MemberGroupCode as GroupCode, mg.MemberGroupName as GroupName, " & _
@@ -127,7 +127,7 @@ Module MemberStaffDiscountReportModule
                 Return GenMemberStaffDiscountReportByTransaction(GrayBGColor, AdminBGColor, shopID, forMemberDiscount, dtDiscountData, LangID, LangPath, objCnn)
             Else
                 stepString = "Get Data From DB"
-                Dim criteria2 As String = " AND ot.TransactionStatusID = " & 2 & " "
+                Dim criteria2 As String = " AND ot.TransactionStatusID = " & POSDBSQLFront.TransactionStatus.SALE & " "
                 dateOrderString = ""
                 selectDateField = ""
                 groupDateField = ""
@@ -198,23 +198,22 @@ Module MemberStaffDiscountReportModule
                                                    ByVal isForMemberDiscount As Boolean, _
                                                    ByVal dtDiscountData As DataTable, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySqlConnection) As String
         Dim header As String
-        Dim breakShopID As Boolean
+        Dim breakMember As Boolean
         Dim total As Decimal
         Dim str As String
         Dim spanCount As Integer = 5
         Dim receiptNo As String
-        Dim dc As New DataTable
         Dim strClass As String
         Dim ld As DataTable
 
-        dc = ReportUtilModule.Fm.FormatParam(FormatObject, LangID, objCnn)
+        ReportUtilModule.Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim ci As New CultureInfo(FormatObject.CultureString)
 
         'Language
-        ld = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
+        ld = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(pRoMiSeLanguage.pRoMiSeLanguage.PageID.ReportPage, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim langSummaryByPromotion As DataTable
-        langSummaryByPromotion = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(101, 2, -1, LangPath)
+        langSummaryByPromotion = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(MEMBERSTAFFDISCOUNTREPORT_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim currentLang As String = "lang" & LangID
 
@@ -229,28 +228,28 @@ Module MemberStaffDiscountReportModule
 
         For ri As Integer = 0 To dtDiscountData.Rows.Count
             If ri = 0 Then
-                breakShopID = False
+                breakMember = False
             Else
                 If ri = dtDiscountData.Rows.Count Then
-                    breakShopID = True
+                    breakMember = True
                 Else
                     If isForMemberDiscount Then
                         If oldMemberID <> dtDiscountData.Rows(ri).Item("MemberID") Then
-                            breakShopID = True
+                            breakMember = True
                         Else
-                            breakShopID = False
+                            breakMember = False
                         End If
                     Else
                         If oldMemberID <> dtDiscountData.Rows(ri).Item("StaffID") Then
-                            breakShopID = True
+                            breakMember = True
                         Else
-                            breakShopID = False
+                            breakMember = False
                         End If
                     End If
                 End If
             End If
 
-            If breakShopID Then
+            If breakMember Then
                 For Each dis As DiscountSummary_Data In arrSummaryForDate
 
                     sb.Append("<tr bgColor=""#ebebeb"">")
@@ -370,23 +369,22 @@ Module MemberStaffDiscountReportModule
                                                    ByVal isForMemberDiscount As Boolean, ByVal displaySaleDate As Boolean, _
                                                    ByVal dtDiscountData As DataTable, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySqlConnection) As String
         Dim header As String
-        Dim breakShopID As Boolean
+        Dim breakMember As Boolean
         Dim subSpanCount As Integer
-        Dim dc As New DataTable
         Dim strClass As String
         Dim ld As DataTable
         Dim calTotalPrice As Decimal
         Dim calPrice As Decimal
         Dim calAmount As Decimal
 
-        dc = ReportUtilModule.Fm.FormatParam(FormatObject, LangID, objCnn)
+        ReportUtilModule.Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim ci As New CultureInfo(FormatObject.CultureString)
 
         'Language
-        ld = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
+        ld = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(pRoMiSeLanguage.pRoMiSeLanguage.PageID.ReportPage, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim langSummaryByPromotion As DataTable
-        langSummaryByPromotion = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(101, 2, -1, LangPath)
+        langSummaryByPromotion = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(MEMBERSTAFFDISCOUNTREPORT_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
 
         Dim currentLang As String = "lang" & LangID
 
@@ -406,28 +404,28 @@ Module MemberStaffDiscountReportModule
 
         For ri As Integer = 0 To dtDiscountData.Rows.Count
             If ri = 0 Then
-                breakShopID = False
+                breakMember = False
             Else
                 If ri = dtDiscountData.Rows.Count Then
-                    breakShopID = True
+                    breakMember = True
                 Else
                     If isForMemberDiscount Then
                         If oldMemberID <> dtDiscountData.Rows(ri).Item("MemberID") Then
-                            breakShopID = True
+                            breakMember = True
                         Else
-                            breakShopID = False
+                            breakMember = False
                         End If
                     Else
                         If oldMemberID <> dtDiscountData.Rows(ri).Item("StaffID") Then
-                            breakShopID = True
+                            breakMember = True
                         Else
-                            breakShopID = False
+                            breakMember = False
                         End If
                     End If
                 End If
             End If
 
-            If breakShopID Then
+            If breakMember Then
                 For Each dis As DiscountSummary_Data In arrSummaryForDate
 
                     sb.Append("<tr bgColor=""#ebebeb"">")
@@ -520,7 +518,7 @@ Module MemberStaffDiscountReportModule
             header = dtDiscountData.Rows(ri).Item("ProductName")
             If dtDiscountData.Rows(ri).Item("ProductSetType") < 0 Then
                 header &= "*"
-            ElseIf dtDiscountData.Rows(ri).Item("OrderStatusID") = 5 Then
+            ElseIf dtDiscountData.Rows(ri).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                 header &= "**"
             End If
             sb.Append("<td align=""left"" class=""" & strClass & """>" & header & "</td>")
@@ -528,7 +526,7 @@ Module MemberStaffDiscountReportModule
             If dtDiscountData.Rows(ri).Item("ProductSetType") < 0 Then
                 calPrice = dtDiscountData.Rows(ri).Item("Price")
             Else
-                If dtDiscountData.Rows(ri).Item("OrderStatusID") = 5 Then
+                If dtDiscountData.Rows(ri).Item("OrderStatusID") = POSDBSQLFront.OrderDetailStatus.CANCEL Then
                     calPrice = dtDiscountData.Rows(ri).Item("Price")
                 Else
                     calPrice = dtDiscountData.Rows(ri).Item("RetailPrice")
@@ -609,7 +607,7 @@ Module MemberStaffDiscountReportModule
             criteria = criteria & " AND m.MemberLastName Like '" & pRoMiSeUtil.pRoMiSeUtil.ReplaceSuitableStringForSQL(memberLastName) & "%' "
         End If
 
-        criteria2 = " AND ot.TransactionStatusID = " & 2 & " "
+        criteria2 = " AND ot.TransactionStatusID = " & POSDBSQLFront.TransactionStatus.SALE & " "
 
         Dim stepString As String = ""
         Try
@@ -668,13 +666,12 @@ Module MemberStaffDiscountReportModule
                                                    ByVal dtMemberUseData As DataTable, ByVal LangID As Integer, ByVal LangPath As String, ByVal objCnn As MySqlConnection) As String
 
         Dim header As String
-        Dim breakShopID As Boolean
+        Dim breakMemberDay As Boolean
         Dim NoOfTimeUse As Integer
         Dim str As String
         Dim receiptNo As String
         Dim dateTimeValue As DateTime
         Dim subSpanCount As Integer
-        Dim dc As New DataTable
         Dim receiptPrice As Decimal
         Dim memberDiscount As Decimal
         Dim receiptPayPrice As Decimal
@@ -682,15 +679,13 @@ Module MemberStaffDiscountReportModule
         Dim subTotalDiscount As Decimal
         Dim subTotalPayPrice As Decimal
         Dim strClass As String
-        Dim ld, ls As DataTable
+        Dim ls As DataTable
 
-        dc = ReportUtilModule.Fm.FormatParam(FormatObject, LangID, objCnn)
+        ReportUtilModule.Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim ci As New CultureInfo(FormatObject.CultureString)
 
         'Language
-        ld = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-        'Language
-        ls = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(101, 2, -1, LangPath)
+        ls = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(MEMBERSTAFFDISCOUNTREPORT_LANGID, pRoMiSeLanguage.pRoMiSeLanguage.TextType.PageText, -1, LangPath)
         Dim currentLang As String = "lang" & LangID
 
         subSpanCount = 6
@@ -706,22 +701,22 @@ Module MemberStaffDiscountReportModule
 
         For ri As Integer = 0 To dtMemberUseData.Rows.Count
             If ri = 0 Then
-                breakShopID = False
+                breakMemberDay = False
             Else
                 If ri = dtMemberUseData.Rows.Count Then
-                    breakShopID = True
+                    breakMemberDay = True
                 Else
                     If oldMemberID <> dtMemberUseData.Rows(ri).Item("MemberID") Then
-                        breakShopID = True
+                        breakMemberDay = True
                     ElseIf oldDate <> dtMemberUseData.Rows(ri).Item("SaleDate") Then
-                        breakShopID = True
+                        breakMemberDay = True
                     Else
-                        breakShopID = False
+                        breakMemberDay = False
                     End If
                 End If
             End If
 
-            If breakShopID Then
+            If breakMemberDay Then
                 sb.Append("<tr bgColor=""#ebebeb"">")
                 str = RetreiveLanguageText(ls, 15, currentLang, "Summary :")
                 sb.Append("<td align=""right""  colspan=""" & subSpanCount & """ class=""" & strClass & """>" & str & "</td>")

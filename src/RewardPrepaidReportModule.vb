@@ -20,21 +20,20 @@ Module RewardPrepaidReportModule
                         ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal isRefundReport As Boolean, _
                         ByVal startDate As Date, ByVal endDate As Date, _
                          ByVal groupOfShopID As String, ByVal searchPrepaidCardNo As String, _
-                        ByVal orderBy As Integer, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
+                        ByVal orderBy As Integer, ByVal LangPath As String, ByVal reportID As Integer) As String
 
         Dim htmlResult As New StringBuilder
         ' FormatObject must be filled for this language before any date or currency below is
         ' formatted.
         Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim className, StartDateString, EndDateString, dateString, strDisplayCurrentAmountFrom, strDisplayCurrentAmountTo As String
+        Dim className, StartDateString, EndDateString, dateString As String
         Dim bSameShop As Boolean
         Dim i As Integer
-        Dim total, amount, totalAmount As Decimal
+        Dim total As Decimal
         Dim thisDate As Date
         Dim thisCulture As CultureInfo
         Dim LangDataTable, prepaidTopupOrRefundTable As DataTable
         Dim colRowSpan As Integer
-        Dim Prefix As String
         Dim CellWidth As String
 
         StartDateString = pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(startDate)
@@ -56,7 +55,7 @@ Module RewardPrepaidReportModule
 
         Dim LanguageField As String = POSDBSQLFront.POSUtilSQL.GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
         thisCulture = New CultureInfo(LanguageField)
-        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(206, 1, -1, LangPath)
+        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(PREPAID_TOPUPREFUND_LANGID, 1, -1, LangPath)
         ' Column name for the language texts; for example, LangID 2 gives "lang2".
         Dim lang As String = "lang" & LangID
         CellWidth = "smallTdHeader"
@@ -64,7 +63,7 @@ Module RewardPrepaidReportModule
         htmlResult.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
         htmlResult.Append("<tr>")
         If isRefundReport Then
-            If orderBy = 0 Then
+            If orderBy = PREPAIDTOPUPREFUND_ORDERBY_DATE Then
                 className = BackOfficeReport.GetLanguageText(LangDataTable, 6, lang, "Refund Date")
                 htmlResult.Append("<th align=""center"" class=""" & CellWidth & """ bgcolor=""" & AdminBGColor & """ >" & className & "</th>")
                 If Not bSameShop Then
@@ -109,7 +108,7 @@ Module RewardPrepaidReportModule
 
                 For i = 0 To prepaidTopupOrRefundTable.Rows.Count - 1
                     htmlResult.Append("<tr bgColor= ""white"" >")
-                    If orderBy = 0 Then
+                    If orderBy = PREPAIDTOPUPREFUND_ORDERBY_DATE Then
                         thisDate = CType(prepaidTopupOrRefundTable.Rows(i)("RefundDate"), Date)
                         dateString = thisDate.ToString(FormatObject.DateFormat, thisCulture)
                         htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
@@ -118,7 +117,8 @@ Module RewardPrepaidReportModule
                             htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
                         End If
                         ' DBNull is replaced with "" in the row itself, since CStr and CType to
-                        ' String fail on DBNull. The same is done for every text column below.
+                        ' String fail on DBNull. The same is done for the member, receipt-header and
+                        ' note columns below.
                         If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("CardNo")) Then prepaidTopupOrRefundTable.Rows(i)("CardNo") = ""
                         dateString = WebUtility.HtmlEncode(CStr(prepaidTopupOrRefundTable.Rows(i)("CardNo")))
                         dateString = "<a class=""" & CellWidth & """ href=""JavaScript: " & _
@@ -154,11 +154,12 @@ Module RewardPrepaidReportModule
                     dateString = WebUtility.HtmlEncode(dateString)
                     htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
 
-                    'Member Name
+                    'Member Code
                     If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("MemberCode")) Then prepaidTopupOrRefundTable.Rows(i)("MemberCode") = ""
                     dateString = WebUtility.HtmlEncode(CType(prepaidTopupOrRefundTable.Rows(i)("MemberCode"), String))
                     htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
 
+                    'Member Name
                     If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("MemberFirstName")) Then prepaidTopupOrRefundTable.Rows(i)("MemberFirstName") = ""
                     If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("MemberLastName")) Then prepaidTopupOrRefundTable.Rows(i)("MemberLastName") = ""
                     ' First and last name are joined with two spaces; unlike the summary reports,
@@ -222,7 +223,7 @@ Module RewardPrepaidReportModule
 
 
         Else
-            If orderBy = 0 Then
+            If orderBy = PREPAIDTOPUPREFUND_ORDERBY_DATE Then
                 className = BackOfficeReport.GetLanguageText(LangDataTable, 20, lang, "Topup Date")
                 htmlResult.Append("<th align=""center"" class=""" & CellWidth & """ bgcolor=""" & AdminBGColor & """ >" & className & "</th>")
                 If Not bSameShop Then
@@ -259,7 +260,7 @@ Module RewardPrepaidReportModule
 
                 For i = 0 To prepaidTopupOrRefundTable.Rows.Count - 1
                     htmlResult.Append("<tr bgColor= ""white"" >")
-                    If orderBy = 0 Then
+                    If orderBy = PREPAIDTOPUPREFUND_ORDERBY_DATE Then
                         thisDate = CType(prepaidTopupOrRefundTable.Rows(i)("TopupDate"), Date)
                         dateString = thisDate.ToString(FormatObject.DateFormat, thisCulture)
                         htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
@@ -297,11 +298,12 @@ Module RewardPrepaidReportModule
                         "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & dateString & "</a>"
                     htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
 
-                    'Member Name
+                    'Member Code
                     If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("MemberCode")) Then prepaidTopupOrRefundTable.Rows(i)("MemberCode") = ""
                     dateString = WebUtility.HtmlEncode(CType(prepaidTopupOrRefundTable.Rows(i)("MemberCode"), String))
                     htmlResult.Append("<td align=""left"" class=""" & CellWidth & """ >" & dateString & "</td>")
 
+                    'Member Name
                     If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("MemberFirstName")) Then prepaidTopupOrRefundTable.Rows(i)("MemberFirstName") = ""
                     If IsDBNull(prepaidTopupOrRefundTable.Rows(i)("MemberLastName")) Then prepaidTopupOrRefundTable.Rows(i)("MemberLastName") = ""
                     dateString = prepaidTopupOrRefundTable.Rows(i)("MemberFirstName") & "  " & prepaidTopupOrRefundTable.Rows(i)("MemberLastName")
@@ -351,14 +353,13 @@ Module RewardPrepaidReportModule
                         ByVal memberGroupID As Integer, _
                         ByVal startDate As Date, ByVal endDate As Date, ByVal searchPrepaidCardNo As String, ByVal displayCurrentAmountFrom As Decimal, _
                         ByVal displayCurrentAmountTo As Decimal, ByVal includeZeroAmount As Boolean, ByVal isDisplayPrice As Boolean, _
-                        ByVal orderBy As Integer, ByVal displayOnlyRow As Integer, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
+                        ByVal orderBy As Integer, ByVal displayOnlyRow As Integer, ByVal LangPath As String, ByVal reportID As Integer) As String
 
         Dim htmlResult As New StringBuilder
         Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim StartDateString, EndDateString As String
         Dim className As String
         Dim count, pTypeIndex As Integer
-        Dim thisCulture As CultureInfo
         Dim LangDataTable, cardDataTable, prepaidTypeTable As DataTable
         Dim row() As DataRow
 
@@ -370,9 +371,7 @@ Module RewardPrepaidReportModule
                 StartDateString, EndDateString, searchPrepaidCardNo, displayCurrentAmountFrom, displayCurrentAmountTo, _
                 includeZeroAmount, orderBy, prepaidTypeTable) 'return prepaidtypeTable too
 
-        Dim LanguageField As String = POSDBSQLFront.POSUtilSQL.GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
-        thisCulture = New CultureInfo(LanguageField)
-        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(207, 1, -1, LangPath)
+        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(PREPAID_SUMMARYHISTORY_LANGID, 1, -1, LangPath)
         Dim lang As String = "lang" & LangID
         Dim CellWidth As String = "smallTdHeader"
         htmlResult.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
@@ -501,22 +500,19 @@ ExitForLoop:
     Friend Function CreatePrepaidCurrentInfoReport(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, _
                         ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal memberGroupID As Integer, ByVal searchPrepaidCardNo As String, _
                          ByVal displayCurrentAmountFrom As Decimal, ByVal displayCurrentAmountTo As Decimal, ByVal includeZeroAmount As Boolean, ByVal orderBy As Integer, _
-                        ByVal displayOnlyRow As Integer, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
+                        ByVal displayOnlyRow As Integer, ByVal LangPath As String, ByVal reportID As Integer) As String
 
         Dim htmlResult As New StringBuilder
         Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim className As String
         Dim count As Integer
         Dim thisDate As Date
-        Dim thisCulture As CultureInfo
         Dim LangDataTable, cardDataTable As DataTable
 
         cardDataTable = ReportSQL.Prepaid_CurrentInfo_GetReportData(dbUtil, objCnn, memberGroupID, searchPrepaidCardNo, _
                 displayCurrentAmountFrom, displayCurrentAmountTo, includeZeroAmount, orderBy)
 
-        Dim LanguageField As String = POSDBSQLFront.POSUtilSQL.GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
-        thisCulture = New CultureInfo(LanguageField)
-        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(207, 1, -1, LangPath)
+        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(PREPAID_SUMMARYHISTORY_LANGID, 1, -1, LangPath)
         Dim lang As String = "lang" & LangID
         Dim CellWidth As String = "smallTdHeader"
         htmlResult.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
@@ -582,7 +578,7 @@ ExitForLoop:
                     className = ""
                 Else
                     thisDate = CType(cardDataTable.Rows(count)("UpdateDate"), Date)
-                    ' Uses the format's own short date-time pattern, not thisCulture.
+                    ' Uses the format's own short date-time pattern, not the language's culture.
                     className = Format(thisDate, FormatObject.ShortDateTime)
                 End If
                 htmlResult.Append("<td align=""center"" class=""" & CellWidth & """ >" & className & "</td>")
@@ -614,29 +610,18 @@ ExitForLoop:
 
         Dim bHistoryWithinDate As Boolean
         Dim totalAmount As Decimal
-        Dim provider_DateTime As CultureInfo = New System.Globalization.CultureInfo(FormatObject.CultureString)
         Dim htmlResult As New StringBuilder
-        Dim dateString, className As String
+        Dim dateString As String
         Dim thisDate As Date
-        Dim thisCulture As CultureInfo
-        Dim LangDataTable As DataTable
         Dim PrepaidInfoTable As DataTable
         Dim PrepaidHistoryTable As DataTable
         Dim i As Integer
         Dim keyDateForCheck As DateTime
 
-        className = ""
-        dateString = "headerText"
-        Dim CellWidth As String
-        CellWidth = "smallText"
         Fm.FormatParam(FormatObject, LangID, objCnn)
         PrepaidInfoTable = ReportSQL.Prepaid_GetPrepaidInfo(dbUtil, objCnn, cardID, cardProductLevelID, LangID)
         PrepaidHistoryTable = ReportSQL.Prepaid_GetPrepaidHistory(dbUtil, objCnn, cardID, cardProductLevelID)
-        Dim LanguageField As String = POSDBSQLFront.POSUtilSQL.GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
-        thisCulture = New CultureInfo(LanguageField)
-        LangDataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(207, 1, -1, langPath)
-        Dim lang As String = "lang" & LangID
-        CellWidth = "smallTdHeader"
+        Dim CellWidth As String = "smallTdHeader"
         htmlResult.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
         htmlResult.Append("<tr>")
         dateString = "Receipt No"
