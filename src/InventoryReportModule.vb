@@ -32,7 +32,7 @@ Module InventoryReportModule
         ' current thread culture.
         Dim formater As New System.Globalization.CultureInfo(strUserCulture)
 
-        Dim dttLanguage As DataTable = LangInfo(210, 1, , LangPath)
+        Dim dttLanguage As DataTable = LangInfo(PREFINISH_REPORT_LANGID, 1, , LangPath)
         Dim langText As String = "lang" & LangID
 
         Dim strBuild As New System.Text.StringBuilder
@@ -42,18 +42,18 @@ Module InventoryReportModule
         ' The flat listing uses one header for all rows. In by-date mode a header is written for
         ' each material when its group starts.
         If Not isDisplayDetailByDate Then
-            GenereatePrefinishByMaterialReportHeader(strBuild, isDisplayOrderAmount, isDisplayDetailByDate, AdminBGColor, dttLanguage, langText)
+            GeneratePrefinishByMaterialReportHeader(strBuild, isDisplayOrderAmount, isDisplayDetailByDate, AdminBGColor, dttLanguage, langText)
         End If
 
-        Dim cIndex As Integer = -1
+        Dim currentMaterialID As Integer = -1
         Dim sumIndex As Integer = 0
         Dim showSumDif As Boolean = False
         Dim bgColor As String = GrayBGColor
         Dim totalQty As Decimal
         Dim totalOrderQty As Decimal
         Dim currDate As Date
-        Dim amount1 As Decimal
-        Dim amount2 As Decimal
+        Dim prefinishSmallAmount As Decimal
+        Dim orderSmallAmount As Decimal
         Dim diffAmount As Decimal
 
         ' The loop runs one pass past the last row so the final material's summary row and closing
@@ -72,7 +72,7 @@ Module InventoryReportModule
                 ElseIf i = dttPrefinishMaterial.Rows.Count Then
                     showSumDif = True
 
-                ElseIf cIndex <> dttPrefinishMaterial.Rows(i)("MaterialID") Then
+                ElseIf currentMaterialID <> dttPrefinishMaterial.Rows(i)("MaterialID") Then
                     showSumDif = True
 
                 Else
@@ -145,15 +145,15 @@ Module InventoryReportModule
 
             If isDisplayDetailByDate = True Then
 
-                If cIndex <> dttPrefinishMaterial.Rows(i)("MaterialID") Then
+                If currentMaterialID <> dttPrefinishMaterial.Rows(i)("MaterialID") Then
                     strText = System.Net.WebUtility.HtmlEncode(Convert.ToString(dttPrefinishMaterial.Rows(i)("MaterialCode"))) & " : " & System.Net.WebUtility.HtmlEncode(Convert.ToString(dttPrefinishMaterial.Rows(i)("MaterialName")))
                     strBuild.Append(strText)
                     strText = "<br>"
                     strBuild.Append(strText)
-                    ' cIndex starts at -1, so the first row always starts a new group.
-                    cIndex = dttPrefinishMaterial.Rows(i)("MaterialID")
+                    ' currentMaterialID starts at -1, so the first row always starts a new group.
+                    currentMaterialID = dttPrefinishMaterial.Rows(i)("MaterialID")
 
-                    GenereatePrefinishByMaterialReportHeader(strBuild, isDisplayOrderAmount, isDisplayDetailByDate, AdminBGColor, dttLanguage, langText)
+                    GeneratePrefinishByMaterialReportHeader(strBuild, isDisplayOrderAmount, isDisplayDetailByDate, AdminBGColor, dttLanguage, langText)
 
                     ' The row numbering and totals restart for each material.
                     sumIndex = 0
@@ -191,8 +191,8 @@ Module InventoryReportModule
             strBuild.Append("<td align=""right"" class=""" & smallClass & """ bgcolor=""" & bgColor & """>" & strText & "</td>")
 
             ' The total is kept in small units and converted only in the summary row.
-            amount1 = dttPrefinishMaterial.Rows(i)("TotalSmallAmount")
-            totalQty = totalQty + amount1
+            prefinishSmallAmount = dttPrefinishMaterial.Rows(i)("TotalSmallAmount")
+            totalQty = totalQty + prefinishSmallAmount
 
             If isDisplayOrderAmount Then
                 If IsDBNull(dttPrefinishMaterial.Rows(i)("TotalOrderSmallAmount")) Then dttPrefinishMaterial.Rows(i)("TotalOrderSmallAmount") = 0
@@ -204,18 +204,18 @@ Module InventoryReportModule
                 strText = Format(diffAmount, FormatObject.MaterialQtyFormat)
                 strBuild.Append("<td align=""right"" class=""" & smallClass & """ bgcolor=""" & bgColor & """>" & strText & "</td>")
 
-                amount2 = dttPrefinishMaterial.Rows(i)("TotalOrderSmallAmount")
+                orderSmallAmount = dttPrefinishMaterial.Rows(i)("TotalOrderSmallAmount")
 
-                totalOrderQty = totalOrderQty + amount2
+                totalOrderQty = totalOrderQty + orderSmallAmount
 
-                diffAmount = ((amount1 - amount2) * dttPrefinishMaterial.Rows(i)("UnitLargeRatio")) / dttPrefinishMaterial.Rows(i)("UnitSmallRatio")
+                diffAmount = ((prefinishSmallAmount - orderSmallAmount) * dttPrefinishMaterial.Rows(i)("UnitLargeRatio")) / dttPrefinishMaterial.Rows(i)("UnitSmallRatio")
                 strText = Format(diffAmount, FormatObject.MaterialQtyFormat)
                 strBuild.Append("<td align=""right"" class=""" & smallClass & """ bgcolor=""" & bgColor & """>" & strText & "</td>")
 
-                If amount2 = 0 Then
+                If orderSmallAmount = 0 Then
                     strText = "N/A"
                 Else
-                    diffAmount = ((amount1 - amount2) / amount2) * 100
+                    diffAmount = ((prefinishSmallAmount - orderSmallAmount) / orderSmallAmount) * 100
                     strText = Format(diffAmount, FormatObject.MaterialQtyFormat) & "%"
                 End If
                 strBuild.Append("<td align=""center"" class=""" & smallClass & """ bgcolor=""" & bgColor & """>" & strText & "</td>")
@@ -245,22 +245,22 @@ Module InventoryReportModule
     ''' <summary>
     ''' Opens a table and writes its header row. The caller must close the table.
     ''' </summary>
-    Private Sub GenereatePrefinishByMaterialReportHeader(ByRef strBuild As System.Text.StringBuilder, _
+    Private Sub GeneratePrefinishByMaterialReportHeader(ByRef strBuild As System.Text.StringBuilder, _
                                                          ByVal displayOrderAmount As Boolean, ByVal isDisplayDetailByDate As Boolean, ByVal adminBGColor As String, _
                                                          ByVal dtLangData As DataTable, ByVal langText As String)
 
         Dim strText As String
         Dim smallClass As String = "smallTdHeader"
 
-        Dim rowspan2 As Integer
-        Dim rowspan3 As Integer
+        Dim amountColWidth As Integer
+        Dim unitColWidth As Integer
         ' Without the three order columns, the amount and unit columns take the freed width.
         If displayOrderAmount Then
-            rowspan2 = 10
-            rowspan3 = 15
+            amountColWidth = 10
+            unitColWidth = 15
         Else
-            rowspan2 = 20
-            rowspan3 = 25
+            amountColWidth = 20
+            unitColWidth = 25
         End If
 
         strBuild.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
@@ -282,22 +282,22 @@ Module InventoryReportModule
         strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ >" & strText & "</th>")
 
         strText = BackOfficeReport.GetLanguageText(dtLangData, 11, langText, "Prefinish Amount")
-        strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & rowspan2 & "%"">" & strText & "</th>")
+        strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & amountColWidth & "%"">" & strText & "</th>")
 
         If displayOrderAmount Then
             strText = BackOfficeReport.GetLanguageText(dtLangData, 12, langText, "PAR")
-            strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & rowspan2 & "%"">" & strText & "</th>")
+            strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & amountColWidth & "%"">" & strText & "</th>")
 
             strText = BackOfficeReport.GetLanguageText(dtLangData, 13, langText, "Diff")
-            strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & rowspan2 & "%"">" & strText & "</th>")
+            strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & amountColWidth & "%"">" & strText & "</th>")
 
             strText = BackOfficeReport.GetLanguageText(dtLangData, 14, langText, "Diff %")
-            strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & rowspan2 & "%"">" & strText & "</th>")
+            strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & amountColWidth & "%"">" & strText & "</th>")
 
         End If
 
         strText = BackOfficeReport.GetLanguageText(dtLangData, 15, langText, "Unit Name")
-        strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & rowspan3 & "%"">" & strText & "</th>")
+        strBuild.Append("<th align=""center"" class=""" & smallClass & """ bgcolor=""" & adminBGColor & """ width=""" & unitColWidth & "%"">" & strText & "</th>")
 
         strBuild.Append("</tr>")
 

@@ -15,13 +15,12 @@ Module IxlaZoValueDesignReportModule
     ''' each voucher type and shop group, and a grand total row. With no data only the header row is
     ''' written.
     ''' </summary>
-    Friend Function CreateIxlaZoPromotionReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal groupOfVoucherTypeID As String, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
+    Friend Function CreateIxlaZoPromotionReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal groupOfVoucherTypeID As String, ByVal LangPath As String, ByVal reportID As Integer) As String
         Dim strLineTemplate As New StringBuilder
 
         ' Sub total
-        Dim ItemSubTotalPerShop As Integer
-        Dim SumDiscountSubTotalPerShop As Decimal
-        Dim TotalPriceSubTotalPerShop As Decimal
+        Dim SalePriceSubTotalPerShop As Decimal
+        Dim DiscountSubTotalPerShop As Decimal
 
         ' Grand total
         Dim SumCounterGrandTotal As Integer
@@ -46,7 +45,7 @@ Module IxlaZoValueDesignReportModule
         Dim strCellStyle As String
 
         Dim strTempDate As String
-        Dim strTempNo As String
+        Dim langText As String
 
         Dim dtmReportDate As Date
         Dim cultureTempDate As CultureInfo
@@ -67,8 +66,6 @@ Module IxlaZoValueDesignReportModule
         CellHeaderStyleClass = "smallTdHeader"
         CellStyleClass = "smallText"
 
-        ItemSubTotalPerShop = 0
-
         ' Runs before any Format call, all of which take their patterns from FormatObject.
         Fm.FormatParam(FormatObject, LangID, objCnn)
 
@@ -82,28 +79,28 @@ Module IxlaZoValueDesignReportModule
         cultureTempDate = New CultureInfo(strCulture)
 
 
-        tblLanguage = LangInfo(200, 1, -1, LangPath)
-        strTempNo = "lang" & LangID
+        tblLanguage = LangInfo(BZB_REDEEM_LANGID, 1, -1, LangPath)
+        langText = "lang" & LangID
 
         strLineTemplate.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
 
         strLineTemplate.Append("<tr>")
-        strFullHeader = GetLanguageText(tblLanguage, 7, strTempNo, "ShopName")
+        strFullHeader = GetLanguageText(tblLanguage, 7, langText, "ShopName")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 8, strTempNo, "VoucherTypeName")
+        strFullHeader = GetLanguageText(tblLanguage, 8, langText, "VoucherTypeName")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 9, strTempNo, "SaleDate")
+        strFullHeader = GetLanguageText(tblLanguage, 9, langText, "SaleDate")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 10, strTempNo, "ReceiptNo")
+        strFullHeader = GetLanguageText(tblLanguage, 10, langText, "ReceiptNo")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 11, strTempNo, "Reference")
+        strFullHeader = GetLanguageText(tblLanguage, 11, langText, "Reference")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
 
-        strFullHeader = GetLanguageText(tblLanguage, 17, strTempNo, "POS TransactionID")
+        strFullHeader = GetLanguageText(tblLanguage, 17, langText, "POS TransactionID")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 12, strTempNo, "Discount")
+        strFullHeader = GetLanguageText(tblLanguage, 12, langText, "Discount")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 13, strTempNo, "Total Price")
+        strFullHeader = GetLanguageText(tblLanguage, 13, langText, "Total Price")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
         strLineTemplate.Append("</tr>")
 
@@ -113,8 +110,8 @@ Module IxlaZoValueDesignReportModule
 
         SumDiscountGrandTotal = 0
 
-        SumDiscountSubTotalPerShop = 0
-        TotalPriceSubTotalPerShop = 0
+        SalePriceSubTotalPerShop = 0
+        DiscountSubTotalPerShop = 0
 
         RowsColspanForSubTotal = 7
         strPromoNameForPrint = ""
@@ -154,30 +151,28 @@ Module IxlaZoValueDesignReportModule
 
                     ' strPromoNameForPrint still holds the voucher type of the previous row, which
                     ' is the group being closed, not the row about to be written.
-                    strTempDate = GetLanguageText(tblLanguage, 14, strTempNo, "Summary for") & " " & WebUtility.HtmlEncode(strPromoNameForPrint) & "  "
+                    strTempDate = GetLanguageText(tblLanguage, 14, langText, "Summary for") & " " & WebUtility.HtmlEncode(strPromoNameForPrint) & "  "
 
                     strLineTemplate.Append("<td align=""right"" class=""" & CellStyleClass & """ colspan=""" & RowsColspanForSubTotal & """>" & strTempDate & "</td>")
                     strTempDate = Format(lngDisplayCounter, FormatObject.QtyFormat)
                     strLineTemplate.Append("<td align=""center"" class=""" & CellStyleClass & """ >" & strTempDate & "</td>")
-                    strTempDate = Format(TotalPriceSubTotalPerShop, FormatObject.CurrencyFormat)
+                    strTempDate = Format(DiscountSubTotalPerShop, FormatObject.CurrencyFormat)
                     strLineTemplate.Append("<td align=""right"" class=""" & CellStyleClass & """ >" & strTempDate & "</td>")
-                    strTempDate = Format(SumDiscountSubTotalPerShop, FormatObject.CurrencyFormat)
+                    strTempDate = Format(SalePriceSubTotalPerShop, FormatObject.CurrencyFormat)
                     strLineTemplate.Append("<td align=""right"" class=""" & CellStyleClass & """ >" & strTempDate & "</td>")
 
                     strLineTemplate.Append("</tr>")
 
                     ' Add to grand total
                     SumCounterGrandTotal = SumCounterGrandTotal + lngDisplayCounter
-                    ' Same crossing as the subtotals: SumDiscountGrandTotal gathers the discount
-                    ' sums and SumTotalAmountGrandTotal the sale price sums.
-                    SumDiscountGrandTotal = SumDiscountGrandTotal + TotalPriceSubTotalPerShop
-                    SumTotalAmountGrandTotal = SumTotalAmountGrandTotal + SumDiscountSubTotalPerShop
+                    SumDiscountGrandTotal = SumDiscountGrandTotal + DiscountSubTotalPerShop
+                    SumTotalAmountGrandTotal = SumTotalAmountGrandTotal + SalePriceSubTotalPerShop
 
                     ' Reset display counter
                     lngDisplayCounter = 0
 
-                    TotalPriceSubTotalPerShop = 0
-                    SumDiscountSubTotalPerShop = 0
+                    DiscountSubTotalPerShop = 0
+                    SalePriceSubTotalPerShop = 0
 
                 End If
 
@@ -218,16 +213,16 @@ Module IxlaZoValueDesignReportModule
 
                 strTempDate = tblReportData.Rows(intRowIndex)("ReferenceNo")
 
-                Dim SplitHeader() As String
+                Dim referenceParts() As String
                 ' ReferenceNo holds "reference|POS transaction ID". The first part fills the
                 ' Reference column and the second the POS TransactionID column. With no "|" the
                 ' second column is blank, and anything after a second "|" is not shown.
-                SplitHeader = Split(strTempDate, "|")
+                referenceParts = Split(strTempDate, "|")
 
-                strTempDate = SplitHeader(0)
+                strTempDate = referenceParts(0)
                 strLineTemplate.Append("<td align=""center"" class=""" & CellStyleClass & """ >" & WebUtility.HtmlEncode(strTempDate) & "</td>")
-                If SplitHeader.Length > 1 Then
-                    strTempDate = SplitHeader(1)
+                If referenceParts.Length > 1 Then
+                    strTempDate = referenceParts(1)
                 Else
                     strTempDate = ""
                 End If
@@ -246,11 +241,8 @@ Module IxlaZoValueDesignReportModule
 
                 lngDisplayCounter = lngDisplayCounter + 1
 
-                ' The names are crossed: TotalPriceSubTotalPerShop sums DiscountPrice and
-                ' SumDiscountSubTotalPerShop sums ReceiptSalePrice. The subtotal rows print them
-                ' in that order, so they still land under the Discount and Total Price columns.
-                TotalPriceSubTotalPerShop = TotalPriceSubTotalPerShop + tblReportData.Rows(intRowIndex)("DiscountPrice")
-                SumDiscountSubTotalPerShop = SumDiscountSubTotalPerShop + tblReportData.Rows(intRowIndex)("ReceiptSalePrice")
+                DiscountSubTotalPerShop = DiscountSubTotalPerShop + tblReportData.Rows(intRowIndex)("DiscountPrice")
+                SalePriceSubTotalPerShop = SalePriceSubTotalPerShop + tblReportData.Rows(intRowIndex)("ReceiptSalePrice")
 
                 ' Group keys are stored after the row is counted, so the next pass compares
                 ' against this row.
@@ -269,7 +261,7 @@ Module IxlaZoValueDesignReportModule
 
                 strLineTemplate.Append("<tr bgColor=""" & GrayBGColor & """>")
 
-                strTempDate = GetLanguageText(tblLanguage, 15, strTempNo, "Summary All") & "  "
+                strTempDate = GetLanguageText(tblLanguage, 15, langText, "Summary All") & "  "
                 strLineTemplate.Append("<td align=""right"" class=""" & CellStyleClass & """ colspan=""" & RowsColspanForSubTotal & """>" & strTempDate & "</td>")
                 strTempDate = Format(SumCounterGrandTotal, FormatObject.QtyFormat)
                 strLineTemplate.Append("<td align=""center"" class=""" & CellStyleClass & """ >" & strTempDate & "</td>")
@@ -294,7 +286,7 @@ Module IxlaZoValueDesignReportModule
     ''' per receipt, date or shop. A summary row with a drill-down link per pay type follows. The
     ''' table is closed even when there is no data.
     ''' </summary>
-    Friend Function CreateIxlaZoSaleReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal isDailyReport As Boolean, ByVal isMonthlyReport As Boolean, ByVal isDateRangeReport As Boolean, ByVal isDisplayByReceipt As Boolean, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
+    Friend Function CreateIxlaZoSaleReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal isDailyReport As Boolean, ByVal isMonthlyReport As Boolean, ByVal isDateRangeReport As Boolean, ByVal isDisplayByReceipt As Boolean, ByVal LangPath As String, ByVal reportID As Integer) As String
         Dim strLineTemplate As New StringBuilder
 
         ' Sub total
@@ -310,7 +302,7 @@ Module IxlaZoValueDesignReportModule
         Dim strCellStyle As String
 
         Dim strTempDate As String
-        Dim strTempNo As String
+        Dim langText As String
 
         Dim dtmReportDate As Date
         Dim cultureTempDate As CultureInfo
@@ -319,7 +311,7 @@ Module IxlaZoValueDesignReportModule
         Dim DataCounter As Integer
         Dim SubDataCounter As Integer
 
-        Dim tblReportData As DataTable
+        Dim tblPayType As DataTable
         Dim tblMainData As DataTable
         Dim tblLanguage As DataTable
 
@@ -342,33 +334,33 @@ Module IxlaZoValueDesignReportModule
         Fm.FormatParam(FormatObject, LangID, objCnn)
 
         Dim groupOfShopStringSplit() As String
-        Dim isDisplayBySaleQty As Boolean
+        Dim isGroupByShop As Boolean
 
         ' One shop: lines per date or, for a daily report, forced to one line per receipt. More
         ' than one comma-separated shop: one line per shop, and the receipt view is turned off
         ' whatever the caller passed.
         groupOfShopStringSplit = Split(groupOfShopID, ",")
         If groupOfShopStringSplit.Length = 1 Then
-            isDisplayBySaleQty = False
+            isGroupByShop = False
             If isDailyReport Then
                 isDisplayByReceipt = True
             End If
         Else
-            isDisplayBySaleQty = True
+            isGroupByShop = True
             isDisplayByReceipt = False
         End If
 
 
         ' Handed in empty. After the call it is read as the pay-type list (PayTypeID,
         ' PayTypeName), one column per row.
-        tblReportData = New DataTable
-        tblMainData = IxlaZo_SaleReport_GetReportData(dbUtil, objCnn, groupOfShopID, StartDateMysqlFormat, EndDateMysqlFormat, LangID, isDisplayByReceipt, isDisplayBySaleQty, tblReportData)
+        tblPayType = New DataTable
+        tblMainData = IxlaZo_SaleReport_GetReportData(dbUtil, objCnn, groupOfShopID, StartDateMysqlFormat, EndDateMysqlFormat, LangID, isDisplayByReceipt, isGroupByShop, tblPayType)
 
         strCulture = GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
         cultureTempDate = New CultureInfo(strCulture)
 
-        tblLanguage = LangInfo(201, 1, -1, LangPath)
-        strTempNo = "lang" & LangID
+        tblLanguage = LangInfo(BZB_SALEREPORT_LANGID, 1, -1, LangPath)
+        langText = "lang" & LangID
 
 
         '---- Header creation date
@@ -376,35 +368,35 @@ Module IxlaZoValueDesignReportModule
         strLineTemplate.Append("<tr>")
 
         If isDisplayByReceipt Then
-            strFullHeader = GetLanguageText(tblLanguage, 5, strTempNo, "SaleDate")
+            strFullHeader = GetLanguageText(tblLanguage, 5, langText, "SaleDate")
             strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-            strFullHeader = GetLanguageText(tblLanguage, 7, strTempNo, "ReceiptNo")
+            strFullHeader = GetLanguageText(tblLanguage, 7, langText, "ReceiptNo")
             strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-            strFullHeader = GetLanguageText(tblLanguage, 10, strTempNo, "Ixlazos TransactionID")
+            strFullHeader = GetLanguageText(tblLanguage, 10, langText, "Ixlazos TransactionID")
             strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
         Else
-            If isDisplayBySaleQty Then
-                strFullHeader = GetLanguageText(tblLanguage, 6, strTempNo, "ShopName")
+            If isGroupByShop Then
+                strFullHeader = GetLanguageText(tblLanguage, 6, langText, "ShopName")
                 strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
             Else
-                strFullHeader = GetLanguageText(tblLanguage, 5, strTempNo, "SaleDate")
+                strFullHeader = GetLanguageText(tblLanguage, 5, langText, "SaleDate")
                 strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
             End If
         End If
 
-        For PayTypeCounter = 0 To tblReportData.Rows.Count - 1
-            strFullHeader = WebUtility.HtmlEncode(Convert.ToString(tblReportData.Rows(PayTypeCounter).Item("PayTypeName")))
+        For PayTypeCounter = 0 To tblPayType.Rows.Count - 1
+            strFullHeader = WebUtility.HtmlEncode(Convert.ToString(tblPayType.Rows(PayTypeCounter).Item("PayTypeName")))
             strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
         Next
 
-        strFullHeader = GetLanguageText(tblLanguage, 8, strTempNo, "Total Payment")
+        strFullHeader = GetLanguageText(tblLanguage, 8, langText, "Total Payment")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
         strLineTemplate.Append("</tr>")
 
         '-----------------------------------
 
         'Initialize Data
-        ReDim rowPayTotalPaymentAllShop(tblReportData.Rows.Count)
+        ReDim rowPayTotalPaymentAllShop(tblPayType.Rows.Count)
         For PayTypeCounter = 0 To rowPayTotalPaymentAllShop.Length - 1
             rowPayTotalPaymentAllShop(PayTypeCounter) = 0
         Next
@@ -437,7 +429,7 @@ Module IxlaZoValueDesignReportModule
                     strTempDate = tblMainData.Rows(DataCounter).Item("BZBSTransactionID")
                     strLineTemplate.Append("<td align=""left"" class=""" & CellStyleClass & """ >" & WebUtility.HtmlEncode(strTempDate) & "</td>")
                 Else
-                    If isDisplayBySaleQty Then
+                    If isGroupByShop Then
                         strTempDate = tblMainData.Rows(DataCounter).Item("ProductLevelName")
                         strLineTemplate.Append("<td align=""left"" class=""" & CellStyleClass & """ >" & WebUtility.HtmlEncode(strTempDate) & "</td>")
                     Else
@@ -450,14 +442,14 @@ Module IxlaZoValueDesignReportModule
 
                 TotalPaymentSubTotalPerShop = 0
 
-                For PayTypeCounter = 0 To tblReportData.Rows.Count - 1
+                For PayTypeCounter = 0 To tblPayType.Rows.Count - 1
 
                     ' 1. add select string
                     If isDisplayByReceipt Then
                         ' Receipt view keys a line on TransactionID and ComputerID together.
                         selectString = "TransactionID = " & tblMainData.Rows(DataCounter).Item("TransactionID") & " AND ComputerID = " & tblMainData.Rows(DataCounter).Item("ComputerID") & " "
                     Else
-                        If isDisplayBySaleQty Then
+                        If isGroupByShop Then
                             selectString = "ProductLevelID = " & tblMainData.Rows(DataCounter).Item("ProductLevelID") & " "
                         Else
                             ' Single-shop date view keys on the shop plus day, month and year of
@@ -469,7 +461,7 @@ Module IxlaZoValueDesignReportModule
 
                     ' IsAlreadyProcess = 0 keeps payments already summed into an earlier line from
                     ' being counted again.
-                    selectString &= " AND PayTypeID = " & tblReportData.Rows(PayTypeCounter).Item("PayTypeID") & " AND IsAlreadyProcess = 0 "
+                    selectString &= " AND PayTypeID = " & tblPayType.Rows(PayTypeCounter).Item("PayTypeID") & " AND IsAlreadyProcess = 0 "
 
 
                     tempRowsSubData = tblMainData.Select(selectString)
@@ -523,10 +515,10 @@ Module IxlaZoValueDesignReportModule
 
             strLineTemplate.Append("<tr bgColor=""" & GrayBGColor & """>")
 
-            strTempDate = GetLanguageText(tblLanguage, 9, strTempNo, "Summary") & "  "
+            strTempDate = GetLanguageText(tblLanguage, 9, langText, "Summary") & "  "
             strLineTemplate.Append("<td align=""right"" class=""" & CellStyleClass & """ colspan=""" & RowsColspanForSubTotal & """>" & strTempDate & "</td>")
             ' Covers the pay types only; the overall slot is written after this loop.
-            For PayTypeCounter = 0 To tblReportData.Rows.Count - 1
+            For PayTypeCounter = 0 To tblPayType.Rows.Count - 1
                 ' A pay type whose total is exactly zero gets "-" and no drill-down link; a
                 ' negative total still gets one.
                 If Not rowPayTotalPaymentAllShop(PayTypeCounter) = 0 Then
@@ -535,7 +527,7 @@ Module IxlaZoValueDesignReportModule
                     ' dates are escaped so they cannot end the JavaScript string literal passed to
                     ' window.open.
                     strTempDate = "<a class=""" & CellStyleClass & """ href=""JavaScript: newWindow = window.open( '../Reports/coupon_voucher.aspx?" _
-                        & "ViewOption=0&PayTypeID=" & tblReportData.Rows(PayTypeCounter).Item("PayTypeID") & "&ShopID=" & WebUtility.UrlEncode(groupOfShopID) & "&StartDate=" & StartDateMysqlFormat.Replace("'", "\'") & "&EndDate=" & EndDateMysqlFormat.Replace("'", "\'") & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & strTempDate & "</a>"
+                        & "ViewOption=0&PayTypeID=" & tblPayType.Rows(PayTypeCounter).Item("PayTypeID") & "&ShopID=" & WebUtility.UrlEncode(groupOfShopID) & "&StartDate=" & StartDateMysqlFormat.Replace("'", "\'") & "&EndDate=" & EndDateMysqlFormat.Replace("'", "\'") & "', '', 'width=600,height=530,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & strTempDate & "</a>"
                 Else
                     strTempDate = "-"
                 End If
@@ -557,11 +549,9 @@ Module IxlaZoValueDesignReportModule
     ''' Builds the prepaid card log table, one line per log row with no totals. The table is closed
     ''' even when there is no data.
     ''' </summary>
-    Friend Function CreateValueDesignLogReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal groupOfFunctionType As String, ByVal searchCardNo As String, ByVal LangPath As String, ByVal StaffRoleID As Integer) As String
+    Friend Function CreateValueDesignLogReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, ByVal groupOfShopID As String, ByVal groupOfFunctionType As String, ByVal searchCardNo As String, ByVal LangPath As String, ByVal reportID As Integer) As String
         Dim strLineTemplate As New StringBuilder
 
-
-        Dim RowsColspan As Integer
 
         Dim CellStyleClass As String
         Dim CellHeaderStyleClass As String
@@ -571,7 +561,7 @@ Module IxlaZoValueDesignReportModule
         Dim strLine As String
 
         Dim strTempDate As String
-        Dim strTempNo As String
+        Dim langText As String
 
         Dim dtmReportDate As Date
         Dim cultureTempDate As CultureInfo
@@ -598,30 +588,28 @@ Module IxlaZoValueDesignReportModule
         strCulture = GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
         cultureTempDate = New CultureInfo(strCulture)
 
-        tblLanguage = LangInfo(204, 1, -1, LangPath)
-        strTempNo = "lang" & LangID
+        tblLanguage = LangInfo(VD_LOGREPORT_LANGID, 1, -1, LangPath)
+        langText = "lang" & LangID
 
         strLineTemplate.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
         strLineTemplate.Append("<tr>")
-        strFullHeader = GetLanguageText(tblLanguage, 5, strTempNo, "Card No.")
+        strFullHeader = GetLanguageText(tblLanguage, 5, langText, "Card No.")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 6, strTempNo, "Function Type")
+        strFullHeader = GetLanguageText(tblLanguage, 6, langText, "Function Type")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 7, strTempNo, "Shop Name")
+        strFullHeader = GetLanguageText(tblLanguage, 7, langText, "Shop Name")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 10, strTempNo, "Sale Date")
+        strFullHeader = GetLanguageText(tblLanguage, 10, langText, "Sale Date")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 8, strTempNo, "Amount")
+        strFullHeader = GetLanguageText(tblLanguage, 8, langText, "Amount")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 14, strTempNo, "Bonus Amount")
+        strFullHeader = GetLanguageText(tblLanguage, 14, langText, "Bonus Amount")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 9, strTempNo, "Receipt No.")
+        strFullHeader = GetLanguageText(tblLanguage, 9, langText, "Receipt No.")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
-        strFullHeader = GetLanguageText(tblLanguage, 11, strTempNo, "Log Time")
+        strFullHeader = GetLanguageText(tblLanguage, 11, langText, "Log Time")
         strLineTemplate.Append("<th align=""center"" class=""" & CellHeaderStyleClass & """ bgcolor=""" & AdminBGColor & """ >" & strFullHeader & "</th>")
         strLineTemplate.Append("</tr>")
-
-        RowsColspan = 6
 
         CellStyleClass = "smallText"
         If tblReportData.Rows.Count > 0 Then

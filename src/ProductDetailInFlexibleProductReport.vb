@@ -21,7 +21,7 @@ Module ProductDetailInFlexibleProductReport
                                                         ByVal LangID As Integer, ByVal startDate As Date, ByVal endDate As Date, _
                                                         ByVal groupOfShopID As String, _
                                                         ByVal isDisplayByShop As Boolean, ByVal isDisplayBySaleMode As Boolean, ByVal LangPath As String, _
-                                                        ByVal StaffRoleID As Integer _
+                                                        ByVal reportID As Integer _
                                                         ) As String
 
         Dim startDateStr As String = FormatDateForMySQL(startDate)
@@ -31,17 +31,15 @@ Module ProductDetailInFlexibleProductReport
         Dim tblLanguage As DataTable
 
         Dim currentLang As String
-        Dim _ShopName As String
+        Dim cellText As String
 
         Dim productCode As String
         Dim lastProductAmount As Decimal
         Dim flexibleRetailPrice As Decimal
         Dim priceDiff As Decimal
 
-        Dim strInsertReportInfo As String
-        Dim cInfo As System.Globalization.CultureInfo
-        Dim strCulture As String
-        Dim rowspanVal As Integer
+        Dim strSelectFilter As String
+        Dim colspanVal As Integer
 
         Dim _Color As String
         Dim _SetProductName As String
@@ -51,16 +49,13 @@ Module ProductDetailInFlexibleProductReport
         ' below.
         tblSellData = ProductDetailInFlexibleSetReport(dbUtil, objCnn, groupOfShopID, startDateStr, endDateStr, isDisplayByShop, isDisplayBySaleMode, LangID, tblProductData)
 
-        strCulture = POSDBSQLFront.POSUtilSQL.GetCultureStringFromLanguage(dbUtil, objCnn, LangID)
-        cInfo = New System.Globalization.CultureInfo(strCulture)
 
-
-        ' Row 8 of this table labels the per-set total row, and row 9 titles the summary table.
-        tblLanguage = LangInfo(203, 1, -1, LangPath)
+        ' TextID 8 of this table labels the per-set total row, and TextID 9 titles the summary table.
+        tblLanguage = LangInfo(PRODUCTINFLEXIBLE_LANGID, 1, -1, LangPath)
 
         ' Column titles come from fixed row positions 33 to 40 of this table. Moving those rows
         ' changes the headings.
-        Dim tblReportHeader As DataTable = LangInfo(6, 2, -1, LangPath)
+        Dim tblReportHeader As DataTable = LangInfo(PageID.ReportPage, TextType.PageText, -1, LangPath)
 
         ' Language tables have one column per language named "lang" plus the language ID. Both
         ' tables must contain this column.
@@ -78,7 +73,7 @@ Module ProductDetailInFlexibleProductReport
         strReport.Append("<table border=""1"" cellpadding=""4"" cellspacing=""0"" style=""border-collapse:collapse;"" width=""100%"">")
         strReport.Append("<tr>")
         ' Empty heading over the blank first cell that every detail row starts with.
-        strReport.Append("<th align=""center"" class=""" & headerClass & """ bgcolor=""" & AdminBGColor & """></th>") ' row number
+        strReport.Append("<th align=""center"" class=""" & headerClass & """ bgcolor=""" & AdminBGColor & """></th>")
 
         strReport.Append("<th align=""center"" class=""" & headerHasColorClass & """ bgcolor=""" & AdminBGColor & """>" & tblReportHeader.Rows(33)(currentLang) & "</th>") 'Product Code
         strReport.Append("<th align=""center"" class=""" & headerHasColorClass & """ bgcolor=""" & AdminBGColor & """>" & tblReportHeader.Rows(34)(currentLang) & "</th>") 'Product Name
@@ -109,11 +104,11 @@ Module ProductDetailInFlexibleProductReport
             strReport.Append("<td></td>") 'Give some margin to Set Product
 
             '**** Set Product's information ****
-            _ShopName = System.Net.WebUtility.HtmlEncode(tblProductData.Rows(i)("FlexibleProductCode"))
-            strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'FlexibleProductCode
+            cellText = System.Net.WebUtility.HtmlEncode(tblProductData.Rows(i)("FlexibleProductCode"))
+            strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'FlexibleProductCode
 
-            _ShopName = System.Net.WebUtility.HtmlEncode(tblProductData.Rows(i)("FlexibleProductName"))
-            strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'FlexibleProductName
+            cellText = System.Net.WebUtility.HtmlEncode(tblProductData.Rows(i)("FlexibleProductName"))
+            strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'FlexibleProductName
             ' A set with zero quantity gets a unit price of 0 instead of dividing by zero.
             If tblProductData.Rows(i)("FlexibleAmount") = 0 Then
                 flexibleRetailPrice = 0
@@ -121,42 +116,42 @@ Module ProductDetailInFlexibleProductReport
                 ' Unit price is total retail divided by quantity, e.g. 300 / 3 = 100.
                 flexibleRetailPrice = tblProductData.Rows(i)("FlexibleTotalRetailPrice") / tblProductData.Rows(i)("FlexibleAmount")
             End If
-            _ShopName = Format(flexibleRetailPrice, FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount per unti
+            cellText = Format(flexibleRetailPrice, FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount per unti
 
-            _ShopName = Format(tblProductData.Rows(i)("FlexibleAmount"), FormatObject.QtyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount
+            cellText = Format(tblProductData.Rows(i)("FlexibleAmount"), FormatObject.QtyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount
 
 
-            _ShopName = Format(tblProductData.Rows(i)("FlexibleTotalRetailPrice"), FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'TotalRetailPrice
+            cellText = Format(tblProductData.Rows(i)("FlexibleTotalRetailPrice"), FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'TotalRetailPrice
 
             ' Diff is retail total minus sale price, e.g. 300 - 250 = 50. It is negative when a
             ' set sold above its retail total.
             priceDiff = tblProductData.Rows(i)("FlexibleTotalRetailPrice") - tblProductData.Rows(i)("FlexibleSalePrice")
 
-            _ShopName = Format(priceDiff, FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Diff
+            cellText = Format(priceDiff, FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Diff
 
-            _ShopName = Format(tblProductData.Rows(i)("FlexibleSalePrice"), FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'SalePrice
+            cellText = Format(tblProductData.Rows(i)("FlexibleSalePrice"), FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'SalePrice
             '**** Set Product's information ****
 
             strReport.Append("</tr>")
 
             ' Filter for DataTable.Select. FlexibleProductID, FlexibleOrderStatusID and SaleMode are
             ' appended unquoted, so they are expected to be numeric; the shop code is quoted.
-            strInsertReportInfo = "FlexibleProductID = " & tblProductData.Rows(i)("FlexibleProductID")
-            strInsertReportInfo &= " AND FlexibleOrderStatusID = " & tblProductData.Rows(i)("FlexibleOrderStatusID")
+            strSelectFilter = "FlexibleProductID = " & tblProductData.Rows(i)("FlexibleProductID")
+            strSelectFilter &= " AND FlexibleOrderStatusID = " & tblProductData.Rows(i)("FlexibleOrderStatusID")
             ' Without sale mode, components of a set are matched across all sale modes. With it,
             ' only components from that set row's sale mode are shown.
-            If isDisplayBySaleMode = True Then strInsertReportInfo &= " AND SaleMode = " & tblProductData.Rows(i)("SaleMode")
-            If isDisplayByShop = True Then strInsertReportInfo &= " AND ProductLevelCode = '" & ReplaceSuitableStringForSQL(tblProductData.Rows(i)("ProductLevelCode")) & "'"
+            If isDisplayBySaleMode = True Then strSelectFilter &= " AND SaleMode = " & tblProductData.Rows(i)("SaleMode")
+            If isDisplayByShop = True Then strSelectFilter &= " AND ProductLevelCode = '" & ReplaceSuitableStringForSQL(tblProductData.Rows(i)("ProductLevelCode")) & "'"
             '*** Sold Product in SetProduct's information ****
-            Dim dtrSellSetProduct() As DataRow = tblSellData.Select(strInsertReportInfo)
+            Dim dtrSellSetProduct() As DataRow = tblSellData.Select(strSelectFilter)
 
             ' Reset for each set so the total row counts only this set's components.
-            lastProductAmount = 0 'Store value of last product's Amount
+            lastProductAmount = 0 'Sum of this set's component amounts
             _Color = "white" 'Sold product have white background
 
             For j As Integer = 0 To dtrSellSetProduct.Length - 1
@@ -165,31 +160,31 @@ Module ProductDetailInFlexibleProductReport
 
                 ' Codes and names come from the database and are HTML-encoded before going into a
                 ' cell. Formatted numbers are appended as they are.
-                _ShopName = System.Net.WebUtility.HtmlEncode(dtrSellSetProduct(j)("ProductCode"))
-                strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'ProductCode
+                cellText = System.Net.WebUtility.HtmlEncode(dtrSellSetProduct(j)("ProductCode"))
+                strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'ProductCode
 
-                _ShopName = "  " & System.Net.WebUtility.HtmlEncode(Convert.ToString(dtrSellSetProduct(j)("ProductName")))
-                strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'ProductName
+                cellText = "  " & System.Net.WebUtility.HtmlEncode(Convert.ToString(dtrSellSetProduct(j)("ProductName")))
+                strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'ProductName
 
                 ' Component rows leave the price columns blank. Prices are reported only on the
                 ' set row.
-                _ShopName = ""
-                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount per unti
+                cellText = ""
+                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount per unti
 
                 ' A null quantity is written back into the row as 0 so that both the formatted
                 ' cell and the running total below see a number.
                 If IsDBNull(dtrSellSetProduct(j)("Amount")) Then dtrSellSetProduct(j)("Amount") = 0
-                _ShopName = Format(dtrSellSetProduct(j)("Amount"), FormatObject.QtyFormat)
-                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount
+                cellText = Format(dtrSellSetProduct(j)("Amount"), FormatObject.QtyFormat)
+                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount
 
-                _ShopName = ""
-                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'TotalRetailPrice
+                cellText = ""
+                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'TotalRetailPrice
 
-                _ShopName = ""
-                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Diff
+                cellText = ""
+                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Diff
 
-                _ShopName = ""
-                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'SalePrice
+                cellText = ""
+                strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'SalePrice
 
                 strReport.Append("</tr>")
 
@@ -204,26 +199,26 @@ Module ProductDetailInFlexibleProductReport
 
             strReport.Append("<td></td>") 'Give some margin to Set Product
 
-            ' rowspanVal is used as a colspan here. Spanning the code and name columns keeps the
-            ' total row at the same eight columns as the header.
-            rowspanVal = 2
-            _ShopName = GetLanguageText(tblLanguage, 8, currentLang, "Total Product In") & " " & System.Net.WebUtility.HtmlEncode(Convert.ToString(tblProductData.Rows(i)("FlexibleProductName")))
-            strReport.Append("<td align=""right"" colspan=""" & rowspanVal & """ class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'FlexibleProductCode  | FlexibleProductName
+            ' Spanning the code and name columns keeps the total row at the same eight columns
+            ' as the header.
+            colspanVal = 2
+            cellText = GetLanguageText(tblLanguage, 8, currentLang, "Total Product In") & " " & System.Net.WebUtility.HtmlEncode(Convert.ToString(tblProductData.Rows(i)("FlexibleProductName")))
+            strReport.Append("<td align=""right"" colspan=""" & colspanVal & """ class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'FlexibleProductCode  | FlexibleProductName
 
-            _ShopName = ""
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount per unit
+            cellText = ""
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount per unit
 
-            _ShopName = Format(lastProductAmount, FormatObject.QtyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount
+            cellText = Format(lastProductAmount, FormatObject.QtyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount
 
-            _ShopName = ""
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Total Retail Price
+            cellText = ""
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Total Retail Price
 
-            _ShopName = ""
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Diff
+            cellText = ""
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Diff
 
-            _ShopName = ""
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'SalePrice
+            cellText = ""
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'SalePrice
 
             strReport.Append("</tr>")
             '**** Last total Product's information ****
@@ -245,9 +240,9 @@ Module ProductDetailInFlexibleProductReport
 
         strReport.Append("<tr>")
         ' Title row of the summary, spanning the columns beneath it.
-        rowspanVal = 6
+        colspanVal = 6
         _SetProductName = GetLanguageText(tblLanguage, 9, currentLang, "Product Set Summary")
-        strReport.Append("<th align=""center"" colspan=""" & rowspanVal & """ class=""" & headerClass & """ bgcolor=""" & AdminBGColor & """>" & _SetProductName & "</th>") 'Set Poduct
+        strReport.Append("<th align=""center"" colspan=""" & colspanVal & """ class=""" & headerClass & """ bgcolor=""" & AdminBGColor & """>" & _SetProductName & "</th>") 'Set Poduct
         strReport.Append("</tr>")
 
 
@@ -280,19 +275,19 @@ Module ProductDetailInFlexibleProductReport
             _SetProductName = System.Net.WebUtility.HtmlEncode(tblProductData.Rows(i)("FlexibleProductName"))
             strReport.Append("<td align=""left"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _SetProductName & "</td>") 'FlexibleProductName
 
-            _ShopName = Format(tblProductData.Rows(i)("FlexibleAmount"), FormatObject.QtyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Amount
+            cellText = Format(tblProductData.Rows(i)("FlexibleAmount"), FormatObject.QtyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Amount
 
-            _ShopName = Format(tblProductData.Rows(i)("FlexibleTotalRetailPrice"), FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'TotalRetailPrice
+            cellText = Format(tblProductData.Rows(i)("FlexibleTotalRetailPrice"), FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'TotalRetailPrice
 
             priceDiff = tblProductData.Rows(i)("FlexibleTotalRetailPrice") - tblProductData.Rows(i)("FlexibleSalePrice")
 
-            _ShopName = Format(priceDiff, FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'Diff
+            cellText = Format(priceDiff, FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'Diff
 
-            _ShopName = Format(tblProductData.Rows(i)("FlexibleSalePrice"), FormatObject.CurrencyFormat)
-            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & _ShopName & "</td>") 'SalePrice
+            cellText = Format(tblProductData.Rows(i)("FlexibleSalePrice"), FormatObject.CurrencyFormat)
+            strReport.Append("<td align=""right"" class=""" & cellClass & """ bgcolor=""" & _Color & """>" & cellText & "</td>") 'SalePrice
 
             strReport.Append("</tr>")
             '**** Product's information ****

@@ -19,8 +19,7 @@ Module ReceiptProcessTimeReportModule
                                        ByVal groupOfShopID As String, ByVal viewDateType As ViewSaleReportBy, ByVal viewReportType As ViewProcessTimeReportType, _
                                        ByVal LangPath As String, ByVal reportID As String) As String
         ' Display Receipt Process Time Report   
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim formatProvider As New System.Globalization.CultureInfo(FormatObject.CultureString)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim dtReport As New DataTable
         CreateReceiptProcessTimeReport = ""
 
@@ -73,14 +72,10 @@ Module ReceiptProcessTimeReportModule
                                        ByVal LangID As Integer, ByVal LangPath As String, ByVal dtReport As DataTable) As String
         ' Display Receipt Process Time Report  By Bill 
 
-        Dim formatProvider As New System.Globalization.CultureInfo(FormatObject.CultureString)
-
-        Dim dtRptLang As DataTable
         Dim dtProcessTimeLangData As DataTable
         Dim stepStr As String = ""
         Try
-            dtRptLang = LangInfo(6, 2, -1, LangPath)
-            dtProcessTimeLangData = LangInfo(108, 2, -1, LangPath)
+            dtProcessTimeLangData = LangInfo(RECEIPTPROCESSTIME_LANGID, TextType.PageText, -1, LangPath)
 
             Dim rowQty As Integer
             ' This selects the language column, e.g. LangID 2 gives "lang2".
@@ -140,10 +135,10 @@ Module ReceiptProcessTimeReportModule
 
             For i As Integer = 0 To dtReport.Rows.Count - 1
                 outputString.Append("<tr bgColor=""white"">")
-                ' Status 5 or 8 gets red text here and the displayVoidStatus suffix below. Both
-                ' checks must use the same status list.
+                ' REFUND or REFUND_CANCEL_RECEIPT gets red text here and the displayVoidStatus
+                ' suffix below. Both checks must use the same status list.
                 Select Case dtReport.Rows(i).Item("TransactionStatusID")
-                    Case Is = 5, 8
+                    Case POSDBSQLFront.TransactionStatus.REFUND, POSDBSQLFront.TransactionStatus.REFUND_CANCEL_RECEIPT
                         cssClass = "smallRedText"
                     Case Else
                         cssClass = "smallText"
@@ -155,13 +150,13 @@ Module ReceiptProcessTimeReportModule
                                                         CInt(dtReport.Rows(i).Item("ReceiptMonth")), CStr(dtReport.Rows(i).Item("ReceiptID")))
 
                 Select Case dtReport.Rows(i).Item("TransactionStatusID")
-                    Case Is = 5, 8
+                    Case POSDBSQLFront.TransactionStatus.REFUND, POSDBSQLFront.TransactionStatus.REFUND_CANCEL_RECEIPT
                         displayVoidStatus = " (" & GetLanguageText(dtProcessTimeLangData, 16, langText, "ยกเลิก") & ") "
                     Case Else
                         displayVoidStatus = ""
                 End Select
-                displayStr = CStr("<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtReport.Rows(i).Item("ComputerID") & "&ShopID=" & _
-    dtReport.Rows(i).Item("ShopID") & "&TransactionID=" & dtReport.Rows(i).Item("TransactionID") & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & displayReceiptHeader & "</a>" & displayVoidStatus)
+                displayStr = "<a class=""smallText"" href=""JavaScript: newWindow = window.open( 'BillDetails.aspx?ComputerID=" & dtReport.Rows(i).Item("ComputerID") & "&ShopID=" & _
+    dtReport.Rows(i).Item("ShopID") & "&TransactionID=" & dtReport.Rows(i).Item("TransactionID") & "', '', 'width=750,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & displayReceiptHeader & "</a>" & displayVoidStatus
                 outputString.Append("<td align=""left"" class=""" & cssClass & """>" & displayStr & "</td>")
 
                 displayStr = Format(dtReport.Rows(i).Item("ReceiptTotalAmount"), FormatObject.QtyFormat)
@@ -203,7 +198,7 @@ Module ReceiptProcessTimeReportModule
                 If IsDBNull(dtReport.Rows(i).Item("TotalBillTime")) Then
                     displayStr = ""
                 Else
-                    displayStr = ConvertToSecondToTime(CInt(dtReport.Rows(i).Item("TotalBillTime")), dtProcessTimeLangData, langText)
+                    displayStr = ConvertSecondsToTime(CInt(dtReport.Rows(i).Item("TotalBillTime")), dtProcessTimeLangData, langText)
                     ' A null time adds nothing to the total, but the row is still counted in
                     ' rowQty. Rows with null times therefore lower the summary average.
                     totalBillTime += CInt(dtReport.Rows(i).Item("TotalBillTime"))
@@ -215,7 +210,7 @@ Module ReceiptProcessTimeReportModule
                 If IsDBNull(dtReport.Rows(i).Item("OrderTime")) Then
                     displayStr = ""
                 Else
-                    displayStr = ConvertToSecondToTime(CInt(dtReport.Rows(i).Item("OrderTime")), dtProcessTimeLangData, langText)
+                    displayStr = ConvertSecondsToTime(CInt(dtReport.Rows(i).Item("OrderTime")), dtProcessTimeLangData, langText)
                     totalOrderTime += CInt(dtReport.Rows(i).Item("OrderTime"))
                 End If
                 outputString.Append("<td align=""center"" class=""" & cssClass & """>" & displayStr & "</td>")
@@ -223,15 +218,15 @@ Module ReceiptProcessTimeReportModule
                 If IsDBNull(dtReport.Rows(i).Item("ProcessTime")) Then
                     displayStr = ""
                 Else
-                    displayStr = ConvertToSecondToTime(CInt(dtReport.Rows(i).Item("ProcessTime")), dtProcessTimeLangData, langText)
+                    displayStr = ConvertSecondsToTime(CInt(dtReport.Rows(i).Item("ProcessTime")), dtProcessTimeLangData, langText)
                     totalProcessTime += CInt(dtReport.Rows(i).Item("ProcessTime"))
                 End If
                 outputString.Append("<td align=""center"" class=""" & cssClass & """>" & displayStr & "</td>")
 
                 outputString.Append("</tr>")
 
-                ' Every row is counted, including status 5 and 8 rows, so they share in the
-                ' summary averages.
+                ' Every row is counted, including REFUND and REFUND_CANCEL_RECEIPT rows, so they
+                ' share in the summary averages.
                 rowQty += 1
 
             Next
@@ -264,14 +259,10 @@ Module ReceiptProcessTimeReportModule
                                        ByVal LangID As Integer, ByVal LangPath As String, ByVal dtReport As DataTable) As String
         ' Display Receipt Process Time Report  By Date 
 
-        Dim formatProvider As New System.Globalization.CultureInfo(FormatObject.CultureString)
-
-        Dim dtRptLang As DataTable
         Dim dtProcessTimeLangData As DataTable
         Dim stepStr As String = ""
         Try
-            dtRptLang = LangInfo(6, 2, -1, LangPath)
-            dtProcessTimeLangData = LangInfo(108, 2, -1, LangPath)
+            dtProcessTimeLangData = LangInfo(RECEIPTPROCESSTIME_LANGID, TextType.PageText, -1, LangPath)
 
             Dim langText As String = "lang" & CStr(LangID)
 
@@ -332,11 +323,11 @@ Module ReceiptProcessTimeReportModule
                     If noReceipt = 0 Then
                         displayStr = ""
                     Else
-                        ' Dividing by an Integer gives a Double, and CInt rounds half to even. For
-                        ' example, 125 seconds over 2 receipts is 62.5, which becomes 62 and shows
-                        ' as "01:02".
+                        ' Dividing the summed seconds by the receipt count gives a Decimal, and CInt
+                        ' rounds half to even. For example, 125 seconds over 2 receipts is 62.5, which
+                        ' becomes 62 and shows as "01:02".
                         aveValue = CInt(dtReport.Rows(i).Item("TotalBillTime") / noReceipt)
-                        displayStr = ConvertToSecondToTime(aveValue, dtProcessTimeLangData, langText)
+                        displayStr = ConvertSecondsToTime(aveValue, dtProcessTimeLangData, langText)
                         ' The day's seconds are added only when the time is not null, while
                         ' totalBill below adds the day's receipts in every case.
                         totalBillTime += CInt(dtReport.Rows(i).Item("TotalBillTime"))
@@ -351,7 +342,7 @@ Module ReceiptProcessTimeReportModule
                         displayStr = ""
                     Else
                         aveValue = CInt(dtReport.Rows(i).Item("OrderTime") / noReceipt)
-                        displayStr = ConvertToSecondToTime(aveValue, dtProcessTimeLangData, langText)
+                        displayStr = ConvertSecondsToTime(aveValue, dtProcessTimeLangData, langText)
                         totalOrderTime += CInt(dtReport.Rows(i).Item("OrderTime"))
                     End If
                 End If
@@ -364,7 +355,7 @@ Module ReceiptProcessTimeReportModule
                         displayStr = ""
                     Else
                         aveValue = CInt(dtReport.Rows(i).Item("ProcessTime") / noReceipt)
-                        displayStr = ConvertToSecondToTime(aveValue, dtProcessTimeLangData, langText)
+                        displayStr = ConvertSecondsToTime(aveValue, dtProcessTimeLangData, langText)
                         totalProcessTime += CInt(dtReport.Rows(i).Item("ProcessTime"))
                     End If
                 End If
@@ -435,7 +426,7 @@ Module ReceiptProcessTimeReportModule
         Else
             ' CInt rounds half to even. For example, 7 / 2 gives 4 and 5 / 2 gives 2 seconds.
             aveValue = CInt(totalBillTime / totalBill)
-            displayStr = ConvertToSecondToTime(aveValue, dtProcessTimeLangData, langText)
+            displayStr = ConvertSecondsToTime(aveValue, dtProcessTimeLangData, langText)
         End If
 
         outputString.Append("<td align=""center"" class=""" & cssClass & """>" & displayStr & "</td>")
@@ -449,7 +440,7 @@ Module ReceiptProcessTimeReportModule
             displayStr = "-"
         Else
             aveValue = CInt(totalOrderTime / totalBill)
-            displayStr = ConvertToSecondToTime(aveValue, dtProcessTimeLangData, langText)
+            displayStr = ConvertSecondsToTime(aveValue, dtProcessTimeLangData, langText)
         End If
 
         outputString.Append("<td align=""center"" class=""" & cssClass & """>" & displayStr & "</td>")
@@ -463,7 +454,7 @@ Module ReceiptProcessTimeReportModule
             displayStr = "-"
         Else
             aveValue = CInt(totalProcessTime / totalBill)
-            displayStr = ConvertToSecondToTime(aveValue, dtProcessTimeLangData, langText)
+            displayStr = ConvertSecondsToTime(aveValue, dtProcessTimeLangData, langText)
         End If
 
         outputString.Append("<td align=""center"" class=""" & cssClass & """>" & displayStr & "</td>")
@@ -505,18 +496,18 @@ Module ReceiptProcessTimeReportModule
     ''' <summary>
     ''' Turns a count of seconds into mm:ss text.
     ''' </summary>
-    Private Function ConvertToSecondToTime(ByVal secondTime As Integer, ByVal dtProcessTimeLangData As DataTable, ByVal langText As String) As String
+    Private Function ConvertSecondsToTime(ByVal secondTime As Integer, ByVal dtProcessTimeLangData As DataTable, ByVal langText As String) As String
         Dim minute, second As Integer
         ' Integer division truncates toward zero. For example, 125 gives 2 minutes and 5 seconds.
-        minute = CInt(secondTime \ 60)
-        second = CInt(secondTime Mod 60)
+        minute = secondTime \ 60
+        second = secondTime Mod 60
 
-        ConvertToSecondToTime = ""
-        If minute <> 0 Then ConvertToSecondToTime = ConvertToSecondToTime & CStr(minute) & " " & GetLanguageText(dtProcessTimeLangData, 11, langText, "นาที") & " "
-        If second <> 0 Then ConvertToSecondToTime = ConvertToSecondToTime & CStr(second) & " " & GetLanguageText(dtProcessTimeLangData, 12, langText, "วินาที")
+        ConvertSecondsToTime = ""
+        If minute <> 0 Then ConvertSecondsToTime = ConvertSecondsToTime & CStr(minute) & " " & GetLanguageText(dtProcessTimeLangData, 11, langText, "นาที") & " "
+        If second <> 0 Then ConvertSecondsToTime = ConvertSecondsToTime & CStr(second) & " " & GetLanguageText(dtProcessTimeLangData, 12, langText, "วินาที")
         ' This value is what the function returns. For example, 125 gives "02:05". Minutes are not
         ' capped, so 6000 gives "100:00". A negative input gives negative parts, so -65 gives
         ' "-01:-05".
-        ConvertToSecondToTime = Format(minute, "00") & ":" & Format(second, "00")
+        ConvertSecondsToTime = Format(minute, "00") & ":" & Format(second, "00")
     End Function
 End Module

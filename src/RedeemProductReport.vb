@@ -11,8 +11,7 @@ Module RedeemProductReport
     ''' holds only header, data and summary rows plus a closing table tag.
     ''' </summary>
     Friend Function CreateRedeemProductReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal startDate As String, ByVal endDate As String, ByVal groupOfMemberGroupID As String, ByVal groupOfViewShopID As String, ByVal viewReportType As ViewRedeemProductType, ByVal LangPath As String, ByVal reportID As String) As String
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim ci As New Globalization.CultureInfo(FormatObject.CultureString)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
 
         Dim dtReport As New DataTable
         Dim textReturn As String
@@ -40,8 +39,7 @@ Module RedeemProductReport
     End Function
 
     Private Function DisplayRedeemProductByProductAndMemberDetailReport(ByVal dbUtil As CDBUtil, ByVal objCnn As MySqlConnection, ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, ByVal LangPath As String, ByVal dtReport As DataTable, ByVal viewType As ViewRedeemProductType) As String
-        Dim dtFormat As DataTable = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim ci As New Globalization.CultureInfo(FormatObject.CultureString)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
 
         Dim currentStep As String = ""
         Dim textReturn As System.Text.StringBuilder
@@ -49,8 +47,7 @@ Module RedeemProductReport
         Try
 
 
-            Dim dtLanguageStyle As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(6, 2, -1, LangPath)
-            Dim dtLayoutName As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(107, 2, -1, LangPath)
+            Dim dtLayoutName As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(REDEEMPRODUCTREPORT_LANGID, TextType.PageText, -1, LangPath)
 
             ' This selects the language column by id, so LangID 2 reads "lang2".
             Dim langField As String = "lang" & LangID
@@ -58,7 +55,7 @@ Module RedeemProductReport
             Dim colspanSummary As Integer
             Dim strHeader As String
             Dim countRow As Integer
-            Dim priceCard, priceSum, totalPrice, totalCardPrice As Decimal
+            Dim priceCard, priceSum, totalPoint, totalCardPrice As Decimal
 
             textReturn = New System.Text.StringBuilder
 
@@ -130,7 +127,7 @@ Module RedeemProductReport
 
 
             'Clear Sum
-            totalPrice = 0
+            totalPoint = 0
             totalCardPrice = 0
 
             ' With no rows, only the header and a summary of zeros are written.
@@ -209,7 +206,7 @@ Module RedeemProductReport
                 textReturn.Append("<td align=""right"" class=""" & fieldClass & """>" & Format(priceSum, FormatObject.CurrencyFormat) & "</td>")
 
                 'Sum Value 
-                totalPrice = totalPrice + dtReport.Rows(countRow).Item("TotalPoint")
+                totalPoint = totalPoint + dtReport.Rows(countRow).Item("TotalPoint")
                 ' totalCardPrice adds up the line values shown in the Price column.
                 totalCardPrice = totalCardPrice + priceSum
 
@@ -222,7 +219,7 @@ Module RedeemProductReport
             ' Point.
             textReturn.Append("<td align=""right"" class=""" & fieldClass & """  colspan=" & colspanSummary & " >" & fieldText & "</td>")
 
-            fieldText = Format(totalPrice, FormatObject.QtyFormat)
+            fieldText = Format(totalPoint, FormatObject.QtyFormat)
             textReturn.Append("<td align=""center"" class=""" & fieldClass & """>" & fieldText & "</td>")
 
             'Sum Price Unit

@@ -11,27 +11,24 @@ Module ReportHistoryOfFeatureOnComputer
                                                ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, _
                                                ByVal StartDate As String, ByVal EndDate As String, ByVal groupOfShopID As String, ByVal LangPath As String) As String
 
-        Dim dtFormat As DataTable
-        ' FormatParam fills FormatObject, so it must run before FormatObject.CultureString and the
-        ' date formats below are read.
-        dtFormat = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim ciCurEnglish As New System.Globalization.CultureInfo(FormatObject.CultureString)
+        ' FormatParam fills FormatObject, so it must run before the date formats below are read.
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim i As Integer
         Dim dt As DataTable
         Dim stb As StringBuilder
 
         Dim tdClass As String = "smallText"
-        Dim str As String = ""
+        Dim stepStr As String = ""
         Dim tmpStr As String
         Dim Errmsg As String
 
         Try
-            ' str names the current step so that the Catch block can log where the failure
+            ' stepStr names the current step so that the Catch block can log where the failure
             ' happened.
-            str = "Get Open Cash Drawer Data From Database"
+            stepStr = "Get Open Cash Drawer Data From Database"
             dt = CreateHistoryOfOpenCashDrawer(dbUtil, objCnn, groupOfShopID, StartDate, EndDate)
 
-            str = "Create Open Cash Drawer Report From DataTable"
+            stepStr = "Create Open Cash Drawer Report From DataTable"
             stb = New StringBuilder
             For i = 0 To dt.Rows.Count - 1
                 stb = stb.Append("<tr>")
@@ -77,41 +74,39 @@ Module ReportHistoryOfFeatureOnComputer
         Catch ex As Exception
             ' The step name and the full exception text are written to the database, then the
             ' exception is rethrown so the caller still sees the failure.
-            Errmsg = "Open Cash Drawer Report Error At Step : " & str & " : " & ex.ToString
+            Errmsg = "Open Cash Drawer Report Error At Step : " & stepStr & " : " & ex.ToString
             POSDBSQLFront.POSUtilSQL.InsertErrorDetail(dbUtil, objCnn, Errmsg)
             Throw ex
         End Try
     End Function
 
     ''' <summary>
-    ''' orderingType 1 moves the Shop Code and Shop Name columns to the end of each row; any other
-    ''' value puts them right after the row number. The header Select blocks and the row Select
-    ''' blocks must keep the same cases, or cells will sit under the wrong headings.
+    ''' orderingType ORDER_BY_GROUP moves the Shop Code and Shop Name columns to the end of each
+    ''' row; any other value puts them right after the row number. The header Select blocks and the
+    ''' row Select blocks must keep the same cases, or cells will sit under the wrong headings.
     ''' </summary>
     Friend Function CreateHistoryOfChangeMemberCodeReport(ByVal dbUtil As POSMySQL.POSControl.CDBUtil, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection, _
                                                ByVal GrayBGColor As String, ByVal AdminBGColor As String, ByVal LangID As Integer, _
                                                ByVal startDate As DateTime, ByVal endDate As DateTime, ByVal memberGroupID As Integer, ByVal searchMemberCode As String, ByVal groupOfShopID As String, ByVal displayFrontFunctionID As String, ByVal orderingType As Integer, ByVal LangPath As String, ByVal reportID As String) As String
 
-        Dim dtFormat As DataTable
-        dtFormat = Fm.FormatParam(FormatObject, LangID, objCnn)
-        Dim ciCurEnglish As New System.Globalization.CultureInfo(FormatObject.CultureString)
+        Fm.FormatParam(FormatObject, LangID, objCnn)
         Dim i As Integer
         Dim dt As DataTable
         Dim stb As StringBuilder
 
-        Dim str As String = ""
+        Dim stepStr As String = ""
         Dim tmpStr As String
         Dim Errmsg As String
-        ' Header texts are looked up by index in dtMessage, in the column named by ProgramName.
+        ' Header texts are looked up by index in dtMessage, in the column named by langText.
         ' For example, LangID 2 reads column lang2.
-        Dim dtMessage As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(209, 1, -1, LangPath)
-        Dim ProgramName As String = "lang" & CStr(LangID)
+        Dim dtMessage As DataTable = pRoMiSeLanguage.pRoMiSeLanguage.LangInfo(MEMBER_HISTORYCHANGEMEMBERCODE_LANGID, 1, -1, LangPath)
+        Dim langText As String = "lang" & CStr(LangID)
         Try
-            str = "Get Change Member Code From Database"
+            stepStr = "Get Change Member Code From Database"
             ' The DateTime bounds are turned into MySQL date strings before the query runs.
             dt = CreateHistoryOfChangeMembercode(dbUtil, objCnn, memberGroupID, searchMemberCode, groupOfShopID, pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(startDate), pRoMiSeUtil.pRoMiSeUtil.FormatDateForMySQL(endDate), displayFrontFunctionID, orderingType)
 
-            str = "Create Change Member Code Report From DataTable"
+            stepStr = "Create Change Member Code Report From DataTable"
             stb = New StringBuilder
 
             Dim tdClass As String = "smallTdHeader"
@@ -121,39 +116,39 @@ Module ReportHistoryOfFeatureOnComputer
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """></th>")
 
             Select Case orderingType
-                ' Case 1 is left empty on purpose, because those shop columns are added after
-                ' History Date Time.
-                Case 1
+                ' ORDER_BY_GROUP is left empty on purpose, because those shop columns are added
+                ' after History Date Time.
+                Case BackOfficeClass.BackOfficeUtil.ReportByGroupOrderType.ORDER_BY_GROUP
                 Case Else
-                    tmpStr = RetreiveLanguageText(dtMessage, 11, ProgramName, "Shop Code")
+                    tmpStr = RetreiveLanguageText(dtMessage, 11, langText, "Shop Code")
                     stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
 
-                    tmpStr = RetreiveLanguageText(dtMessage, 12, ProgramName, "Shop Name")
+                    tmpStr = RetreiveLanguageText(dtMessage, 12, langText, "Shop Name")
                     stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
             End Select
 
-            tmpStr = RetreiveLanguageText(dtMessage, 13, ProgramName, "Member Code")
+            tmpStr = RetreiveLanguageText(dtMessage, 13, langText, "Member Code")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 14, ProgramName, "Member Name")
+            tmpStr = RetreiveLanguageText(dtMessage, 14, langText, "Member Name")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 15, ProgramName, "Operation")
+            tmpStr = RetreiveLanguageText(dtMessage, 15, langText, "Operation")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 16, ProgramName, "Old Member Code")
+            tmpStr = RetreiveLanguageText(dtMessage, 16, langText, "Old Member Code")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 17, ProgramName, "New Member Code")
+            tmpStr = RetreiveLanguageText(dtMessage, 17, langText, "New Member Code")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 18, ProgramName, "Expire Date")
+            tmpStr = RetreiveLanguageText(dtMessage, 18, langText, "Expire Date")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 19, ProgramName, "Remark")
+            tmpStr = RetreiveLanguageText(dtMessage, 19, langText, "Remark")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
-            tmpStr = RetreiveLanguageText(dtMessage, 20, ProgramName, "History Date Time")
+            tmpStr = RetreiveLanguageText(dtMessage, 20, langText, "History Date Time")
             stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
             Select Case orderingType
-                Case 1
-                    tmpStr = RetreiveLanguageText(dtMessage, 11, ProgramName, "Shop Code")
+                Case BackOfficeClass.BackOfficeUtil.ReportByGroupOrderType.ORDER_BY_GROUP
+                    tmpStr = RetreiveLanguageText(dtMessage, 11, langText, "Shop Code")
                     stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
 
-                    tmpStr = RetreiveLanguageText(dtMessage, 12, ProgramName, "Shop Name")
+                    tmpStr = RetreiveLanguageText(dtMessage, 12, langText, "Shop Name")
                     stb.Append("<th align=""center"" class=""" & tdClass & """ bgcolor=""" & AdminBGColor & """>" & tmpStr & "</th>")
                 Case Else
             End Select
@@ -170,7 +165,7 @@ Module ReportHistoryOfFeatureOnComputer
                 stb.Append("<td align=""left"" class=""" & tdClass & """>" & (i + 1).ToString & "</td>")
 
                 Select Case orderingType
-                    Case 1
+                    Case BackOfficeClass.BackOfficeUtil.ReportByGroupOrderType.ORDER_BY_GROUP
                     Case Else
                         tmpStr = System.Net.WebUtility.HtmlEncode(CStr(dt.Rows(i)("ProductLevelCode")))
                         stb.Append("<td align=""left"" class=""" & tdClass & """ >" & tmpStr & "</td>")
@@ -186,7 +181,7 @@ Module ReportHistoryOfFeatureOnComputer
                 tmpStr = "<a href=""JavaScript: newWindow = window.open( '../members/member_stat.aspx?MemberID=" & dt.Rows(i)("MemberID") & "', '', 'width=950,height=700,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & tmpStr & "</a>"
                 stb.Append("<td align=""left"" class=""" & tdClass & """ >" & tmpStr & "</td>")
                 ' LangID 1 shows Description, and every other LangID shows Description_TH.
-                If LangID = 1 Then
+                If LangID = pRoMiSeLanguage.LanguageType.ENGLISH Then
                     tmpStr = System.Net.WebUtility.HtmlEncode(CStr(dt.Rows(i)("Description")))
                 Else
                     tmpStr = System.Net.WebUtility.HtmlEncode(CStr(dt.Rows(i)("Description_TH")))
@@ -223,7 +218,7 @@ Module ReportHistoryOfFeatureOnComputer
                 ' This block mirrors the header Select above, so the shop cells land under the
                 ' trailing Shop Code and Shop Name headers.
                 Select Case orderingType
-                    Case 1
+                    Case BackOfficeClass.BackOfficeUtil.ReportByGroupOrderType.ORDER_BY_GROUP
                         tmpStr = System.Net.WebUtility.HtmlEncode(CStr(dt.Rows(i)("ProductLevelCode")))
                         stb.Append("<td align=""left"" class=""" & tdClass & """ >" & tmpStr & "</td>")
                         tmpStr = System.Net.WebUtility.HtmlEncode(CStr(dt.Rows(i)("ProductLevelName")))
@@ -238,7 +233,7 @@ Module ReportHistoryOfFeatureOnComputer
             CreateHistoryOfChangeMemberCodeReport = stb.ToString
 
         Catch ex As Exception
-            Errmsg = "History Of Change Member Code Report Error At Step : " & str & " : " & ex.ToString
+            Errmsg = "History Of Change Member Code Report Error At Step : " & stepStr & " : " & ex.ToString
             POSDBSQLFront.POSUtilSQL.InsertErrorDetail(dbUtil, objCnn, Errmsg)
             Throw ex
         End Try
