@@ -1309,8 +1309,8 @@ Module RensavioSummarySaleReport
             isIncludeOCEntDetail = True
             isDisplayByReceipt = False
         End If
-        ' From here on isDisplayByReceipt is True whatever the branch above chose. Receipt and Remark
-        ' columns are always written, and rows are grouped per transaction.
+        ' From here on isDisplayByReceipt is True whatever the branch above chose. Receipt and
+        ' Remark columns are always written, and rows are grouped per transaction.
         isDisplayByReceipt = True
 
 
@@ -1321,8 +1321,9 @@ Module RensavioSummarySaleReport
         discountGroupIDList = ""
 
         ' ocEntColumnType and ocEntGroupID are read by the same index and must be the same
-        ' length. Type 1 IDs go to paymentGroupIDList and all other types to discountGroupIDList. IDs 4, 7
-        ' and 9 become "4, 7, 9" once the trailing separator is cut below.
+        ' length. Type 1 IDs go to paymentGroupIDList and all other types to
+        ' discountGroupIDList. IDs 4, 7 and 9 become "4, 7, 9" once the trailing separator is cut
+        ' below.
         For i = 0 To ocEntColumnType.Length - 1
 
             If ocEntColumnType(i) = BackOfficeClass.BackOfficeUtil.CommonProgramManagement.OCEntGroupTabType.PAYMENT Then
